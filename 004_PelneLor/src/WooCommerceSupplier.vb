@@ -263,7 +263,7 @@ Public Class WooCommerceSupplier
     <Description("List of fee names to remove when completing an order. Only works when OrderCompleteFeeRemovalMethod is set to OnlySpecified.")>
     <XmlArray("OrderCompleteFeesToRemove")>
     <XmlArrayItem("FeeName")>
-    <Editor(GetType(System.Windows.Forms.Design.StringCollectionEditor), GetType(System.Drawing.Design.UITypeEditor))>
+    <Editor(GetType(StringListEditor), GetType(System.Drawing.Design.UITypeEditor))>
     Public ReadOnly Property OrderCompleteFeesToRemove As New List(Of String)
 
     <Category("WooCommerce Metadata")>
@@ -352,7 +352,7 @@ Public Class WooCommerceSupplier
     ''' </summary>
     <Category("WooCommerce Settings")>
     <Description("Defines a list of metadata field names to search to find the product PLU when WooProductPluSource is set to one of the metadata options. Searching will happen from the first name in the list to the last, stopping as soona s a PLU is found.")>
-    <Editor(GetType(System.Windows.Forms.Design.StringCollectionEditor), GetType(System.Drawing.Design.UITypeEditor))>
+    <Editor(GetType(StringListEditor), GetType(System.Drawing.Design.UITypeEditor))>
     <XmlArray("WooProductPluMetadataFields")>
     <XmlArrayItem("Field")>
     Public ReadOnly Property WooProductPluMetadataFields As New List(Of String)

@@ -101,6 +101,10 @@ Public Class clsSettings
     <Editor(GetType(ConnectionStringEditor), GetType(UITypeEditor))>
     <System.ComponentModel.Category("Spotless Reporting")> Public Property SpotlessOrdersReportConnectionString As String = ""
 
+    <XmlArrayItem("Time")>
+    <Editor(GetType(StringListEditor), GetType(UITypeEditor))>
+    <System.ComponentModel.Category("Import")> Public ReadOnly Property ImportTimes As New List(Of String)
+
     <XmlArray("SSLCertificates")>
     <XmlArrayItem("Thumbprint")>
     <Editor(GetType(SslThumbprintEditor), GetType(UITypeEditor))>

@@ -27,7 +27,7 @@ Module modMain
         Log.AddListener(New ConsoleLogListener(LogLevel.DEBUG))
 
         If Settings.EnableAppInsightsLogging Then
-            Log.AddListener(New ApplicationInsightsListenerNet48(Settings.LogLevel, Settings.AppInsightsConnectionStringDev))
+            Log.AddListener(New AppInsightsLogListener(Settings.LogLevel, Settings))
         End If
 
         Log.LogInfo("PelneLor")

@@ -89,6 +89,11 @@ Namespace LogListeners.Valtatia.Logging.AppInsights
             m_tSubmitThread.Start()
         End Sub
 
+        Public Sub New(llLevel As LogLevel, clsSettings As clsSettings)
+            Me.New(llLevel)
+            AppInsightsTraceTelemetry.Instance.Initialise(clsSettings)
+        End Sub
+
         ''' <summary>
         ''' Each text line becomes its own queue item carrying the same level, exception and
         ''' properties. An error "A" CrLf "B" with an exception becomes two exception records. An
