@@ -373,7 +373,7 @@ Public Class ShopifyApi
     Public Sub CloseOrder(lngOrderID As Long)
         ' An empty JSON object is posted as the body; the path alone names the action. Close,
         ' reopen and cancel all follow this pattern.
-        m_rRequestor.ProcessPost("orders/" & lngOrderID & "/close.json", New Object)
+        m_rRequestor.ProcessPost(Of Object)("orders/" & lngOrderID & "/close.json", New Object)
     End Sub
 
     ''' <summary>
@@ -381,7 +381,7 @@ Public Class ShopifyApi
     ''' </summary>
     ''' <param name="lngOrderID">Shopify Order ID</param>
     Public Sub ReopenOrder(lngOrderID As Long)
-        m_rRequestor.ProcessPost("orders/" & lngOrderID & "/open.json", New Object)
+        m_rRequestor.ProcessPost(Of Object)("orders/" & lngOrderID & "/open.json", New Object)
     End Sub
 
     ''' <summary>
@@ -389,7 +389,7 @@ Public Class ShopifyApi
     ''' </summary>
     ''' <param name="lngOrderID">Shopify Order ID</param>
     Public Sub CancelOrder(lngOrderID As Long)
-        m_rRequestor.ProcessPost("orders/" & lngOrderID & "/cancel.json", New Object)
+        m_rRequestor.ProcessPost(Of Object)("orders/" & lngOrderID & "/cancel.json", New Object)
     End Sub
 
     ''' <summary>
