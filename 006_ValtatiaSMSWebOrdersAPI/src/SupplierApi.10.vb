@@ -116,7 +116,7 @@ Partial Public Class SupplierApi
         Dim response As SupplierProductGetAllCountResponse
         response = Await ProcessAsync(Of SupplierProductGetAllCountResponse)(m_strBaseUri, "supplier/product/getallcount", request)
         m_dtLastRequestUtc = Date.UtcNow
-        GetAllCountProductsAsync = response.Count
+        Return response.Count
     End Function
 
     Private Async Function GetAllLimitProductsAsync(intLimitCount As Integer, blnIncludeImage As Boolean, intLastID As Integer) As Task(Of ValueTuple(Of List(Of Supplier_Product), Integer))
@@ -137,7 +137,7 @@ Partial Public Class SupplierApi
             prod.IsDirty = False
         Next
 
-        GetAllLimitProductsAsync = New ValueTuple(Of List(Of Supplier_Product), Integer)(response.Products, response.LastID)
+        Return New ValueTuple(Of List(Of Supplier_Product), Integer)(response.Products, response.LastID)
     End Function
 
     Private Async Function RemoveListProductAsync(lstProductIDs As List(Of Integer)) As Task

@@ -31,7 +31,7 @@ Partial Public Class SupplierApiV3
   ''' <returns></returns>
   Public Async Function OrderTemplateGetAsync(intOrderTemplateID As Integer) As Task(Of Supplier_OrderTemplate)
 
-    OrderTemplateGetAsync = Await PerformGetAsync(Of Supplier_OrderTemplate)("v3/supplier/ordertemplates/" & intOrderTemplateID)
+    Return Await PerformGetAsync(Of Supplier_OrderTemplate)("v3/supplier/ordertemplates/" & intOrderTemplateID)
 
   End Function
 
@@ -88,7 +88,7 @@ Partial Public Class SupplierApiV3
   ''' <returns></returns>
   Public Async Function LoadCompanyGroupsAsync() As Task(Of SMSDataSource(Of Supplier_CompanyGroup))
 
-    LoadCompanyGroupsAsync = New SMSDataSource(Of Supplier_CompanyGroup)
+    Dim sdsGroups As New SMSDataSource(Of Supplier_CompanyGroup)
 
     SessionCheck()
     ' The total is not known before the count call, so -1 is passed for both values.
@@ -104,11 +104,12 @@ Partial Public Class SupplierApiV3
       ' IsDirty is cleared along with IsNew so downloaded groups do not count as changes.
       cgpCompanyGroup.IsNew = False
       cgpCompanyGroup.IsDirty = False
-      LoadCompanyGroupsAsync.Add(cgpCompanyGroup)
+      sdsGroups.Add(cgpCompanyGroup)
     Next
 
     ' Math.Max keeps the reported total from falling below the counter.
     ReportProgress("Downloading companies", intCounter, Math.Max(intCounter, intCompanyGroupCount))
+    Return sdsGroups
 
   End Function
 

@@ -20,7 +20,7 @@ Public Class Supplier_Company
     ''' <summary>
     ''' New companies default to Stripe until another payment method is assigned.
     ''' </summary>
-    Private m_pmePaymentMethod As Domain.PaymentMethodEnum = Domain.PaymentMethodEnum.Stripe
+    Private m_pmePaymentMethod As PaymentMethodEnum = PaymentMethodEnum.Stripe
     ''' <summary>
     ''' Nothing means no value. Object.Equals treats two Nothing values as equal, so setting
     ''' Nothing again raises nothing, while Nothing to 5 is a change.
@@ -109,11 +109,11 @@ Public Class Supplier_Company
         End Set
     End Property
 
-    Public Property PaymentMethod As Domain.PaymentMethodEnum
+    Public Property PaymentMethod As PaymentMethodEnum
         Get
             Return m_pmePaymentMethod
         End Get
-        Set(ByVal value As Domain.PaymentMethodEnum)
+        Set(ByVal value As PaymentMethodEnum)
             If Not Object.Equals(m_pmePaymentMethod, value) Then
                 m_pmePaymentMethod = value
                 OnPropertyChanged("PaymentMethod")
