@@ -74,7 +74,7 @@ Public Class ClientApi
   Private Class ClientUnitOfMeasureGetAllResponse
     Inherits ApiResponse
 
-    Public ReadOnly Property UnitsOfMeasure As SMSDataSource(Of Client_UnitOfMeasure)
+    Public ReadOnly Property UnitsOfMeasure As SMSDataSource(Of Client_UnitOfMeasure) = New SMSDataSource(Of Client_UnitOfMeasure)()
   End Class
 
   ' Product requests.
@@ -237,7 +237,7 @@ Public Class ClientApi
   Private Class ClientOrderTemplateGetAllResponse
     Inherits ApiResponse
 
-    Public ReadOnly Property OrderTemplates As SMSDataSource(Of Client_OrderTemplate)
+    Public ReadOnly Property OrderTemplates As SMSDataSource(Of Client_OrderTemplate) = New SMSDataSource(Of Client_OrderTemplate)()
   End Class
 
   Private Class ClientOrderTemplateGetHeadersRequest
@@ -248,7 +248,7 @@ Public Class ClientApi
   Private Class ClientOrderTemplateGetHeadersResponse
     Inherits ApiResponse
 
-    Public ReadOnly Property OrderTemplates As SMSDataSource(Of Client_OrderTemplate)
+    Public ReadOnly Property OrderTemplates As SMSDataSource(Of Client_OrderTemplate) = New SMSDataSource(Of Client_OrderTemplate)()
   End Class
 
   ' JSON conversion doesn't work well with Color objects, so roll our own.

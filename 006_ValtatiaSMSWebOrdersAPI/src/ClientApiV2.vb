@@ -135,6 +135,8 @@ Public Class ClientApiV2
 		res = Await PerformPostAsync(Of Client_AuthResponse)("v2/client/auth", _
 		 New Client_Auth(m_strUsername, m_strPassword, sSupplier.SupplierID))
 		SessionKey = res.SessionKey
+		m_strSessionKey = res.SessionKey
+		m_strBaseUri = BaseUri
 		m_csSupplier = res.Supplier
 		m_lstCompanies = res.AvailableCompanies
 		m_ccCompany = res.Company
@@ -161,6 +163,8 @@ Public Class ClientApiV2
 		res = PerformPost(Of Client_AuthResponse)("v2/client/auth", _
 		 New Client_Auth(m_strUsername, m_strPassword, sSupplier.SupplierID))
 		SessionKey = res.SessionKey
+		m_strSessionKey = res.SessionKey
+		m_strBaseUri = BaseUri
 		m_csSupplier = res.Supplier
 		m_lstCompanies = res.AvailableCompanies
 		m_ccCompany = res.Company
