@@ -364,7 +364,7 @@ Public MustInherit Class Schema
 	End Function
 	''' <summary>
 	''' The column list follows tToApply in its order. Columns found only in tExisting are not
-	''' carried over. Keys come only from tToApply, so keys held only by tExisting are dropped.
+	''' carried over. Keys and indexes come only from tToApply, so those held only by tExisting are dropped.
 	''' </summary>
 	Private Shared Function CombineTables(ByVal tExisting As Table, ByVal tToApply As Table) As Table
 		Dim tBase As New Table
@@ -387,6 +387,7 @@ Public MustInherit Class Schema
 			End If
 		Next
 		tBase.PrimaryKeys.AddRange(tToApply.PrimaryKeys)
+		tBase.Indexes.AddRange(tToApply.Indexes)
 		tBase.ForeignKeys.AddRange(tToApply.ForeignKeys)
 		Return tBase
 	End Function

@@ -217,7 +217,7 @@ Public Class Upgrader
         '   No point in being smart about this, let's just add 'em all
         '   We'll take out conflicts when filtering the adjusted database.
         For Each fkLocal As ForeignKey In tLocal.ForeignKeys
-            tAdjusted.ForeignKeys.Add(fkLocal)
+            tAdjusted.ForeignKeys.Add(fkLocal.Clone)
         Next
         ' The starting point is every local key. AddNew appends required keys not matched by name,
         ' AdjustExisting overwrites matched ones with the required definition, and RemoveOld drops
@@ -576,7 +576,7 @@ Public Class Upgrader
                         End If
 
                         '   if needed, create a new default value constraint
-                        If cRequired.DefaultValueConstraintName IsNot Nothing Then
+                        If cRequired.DefaultValue IsNot Nothing Then
                             lstResults.Add(Sql.GenerateAddDefaultConstraint(tRequired, cRequired))
                         End If
 
@@ -768,7 +768,7 @@ Public Class Upgrader
             End If
         End If
 
-        If strType1 <> strType2 Then
+        If Not strType1.Equals(strType2, StringComparison.OrdinalIgnoreCase) Then
             Return False
         ElseIf cLocal.IsIdentity <> cRequired.IsIdentity Then
             Return False
