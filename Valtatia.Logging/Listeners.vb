@@ -31,7 +31,7 @@ Public Class FileLogListener
         m_strPrefix = strPrefix
     End Sub
 
-    Public ReadOnly Property FileName(dtDay As Date) As String
+    Private ReadOnly Property FileName(dtDay As Date) As String
         Get
             Return Path.Combine(m_strFolder, $"{m_strPrefix}_{dtDay:yyyy-MM-dd}.log")
         End Get

@@ -7,7 +7,7 @@ Public Class Logger
         End SyncLock
     End Sub
 
-    Public Sub Write(leEntry As LogEntry)
+    Private Sub Write(leEntry As LogEntry)
         SyncLock m_lstListeners
             For Each llListener In m_lstListeners
                 If leEntry.Level >= llListener.MinLogLevel Then
