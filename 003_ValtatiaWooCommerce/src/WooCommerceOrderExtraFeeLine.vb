@@ -13,7 +13,7 @@ Public Class WooCommerceOrderExtraFeeLine
     Public Property Name As String
 
     <JsonProperty("tax_class")>
-    Public Property TaxClass As Integer
+    Public Property TaxClass As String
 
     <JsonProperty("tax_status")>
     Public Property TaxStatus As String

@@ -34,6 +34,7 @@ Public Class WooCommerceProductVariation
     Public Property Description As String
 
     <JsonProperty("regular_price")>
+    <JsonConverter(GetType(StringDecimalConverter))>
     Public Property RegularPrice As Decimal
 
     <JsonProperty("weight")>
