@@ -153,8 +153,9 @@ Public Class WooCommerceApi
         Return RequestAsync(Of WooCommerceProductCategory)(HttpMethod.Post, "wc/v3/products/categories", Nothing, wcpcCategory)
     End Function
 
+    ''' <summary>The store answers every attribute at once (no pages, no paging headers).</summary>
     Public Function DownloadAttributeDefinitionsAsync(Optional dicExtraParams As Dictionary(Of String, String) = Nothing) As Task(Of List(Of WooCommerceProductAttributeDefinition))
-        Return GetPagedAsync(Of WooCommerceProductAttributeDefinition)("wc/v3/products/attributes", AttributeDownloadChunkSize, Params(dicExtraParams))
+        Return RequestAsync(Of List(Of WooCommerceProductAttributeDefinition))(HttpMethod.Get, "wc/v3/products/attributes", Params(dicExtraParams, "per_page", AttributeDownloadChunkSize.ToString()))
     End Function
 
 #End Region

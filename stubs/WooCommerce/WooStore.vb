@@ -186,6 +186,7 @@ Public Class WooStore
             Return Create(name, item)
         End If
 
+        If name = "attributes" Then Return New JArray(_data(name))
         Dim list As IEnumerable(Of JObject) = _data(name)
         Dim statuses = If(q("status"), "any").Split(","c)
         If name = "orders" OrElse name = "products" Then list = list.Where(Function(o) If(statuses.Contains("any"), CStr(o("status")) <> "trash", statuses.Contains(CStr(o("status")))))
