@@ -139,9 +139,6 @@ Public Class WooCommerceApi
         Dim result = Await RequestAsync(Of JObject)(HttpMethod.Post, $"wc/v3/products/{intProductId}/variations/batch", Nothing, body).ConfigureAwait(False)
         Dim err = result.SelectTokens("$.*[*].error").FirstOrDefault()
         If err IsNot Nothing Then Throw New WooCommerceException(CStr(err("message")), CStr(err("code")), If(CType(err.SelectToken("data.status"), Integer?), 0))
-        For Each kind In {"create", "update", "delete"}
-            If TypeOf result(kind) Is JArray Then result(kind) = New JArray(result(kind).Where(Function(v) v.Type = JTokenType.Object))
-        Next
         Return result.ToObject(Of WooCommerceProductVariationSyncResult)()
     End Function
 
