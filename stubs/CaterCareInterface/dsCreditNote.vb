@@ -53,7 +53,6 @@ Public Class dsCreditNote
                 Me("InvoiceType") = value
             End Set
         End Property
-
         Public Property CreditNoteNo As String
             Get
                 Return Me("CreditNoteNo")
@@ -62,7 +61,6 @@ Public Class dsCreditNote
                 Me("CreditNoteNo") = value
             End Set
         End Property
-
         Public Property CreditNoteDate As Date
             Get
                 Return Me("CreditNoteDate")
@@ -71,7 +69,6 @@ Public Class dsCreditNote
                 Me("CreditNoteDate") = value
             End Set
         End Property
-
         Public Property InvoiceNo As String
             Get
                 Return Me("InvoiceNo")
@@ -80,7 +77,6 @@ Public Class dsCreditNote
                 Me("InvoiceNo") = value
             End Set
         End Property
-
         Public Property PoNo As String
             Get
                 Return Me("PoNo")
@@ -89,7 +85,6 @@ Public Class dsCreditNote
                 Me("PoNo") = value
             End Set
         End Property
-
         Public Property CreditTotal As Decimal
             Get
                 Return Me("CreditTotal")
@@ -98,7 +93,6 @@ Public Class dsCreditNote
                 Me("CreditTotal") = value
             End Set
         End Property
-
         Public Property Freight As Decimal
             Get
                 Return Me("Freight")
@@ -107,7 +101,6 @@ Public Class dsCreditNote
                 Me("Freight") = value
             End Set
         End Property
-
         Public Property TaxType As String
             Get
                 Return Me("TaxType")
@@ -116,7 +109,6 @@ Public Class dsCreditNote
                 Me("TaxType") = value
             End Set
         End Property
-
         Public Property TaxAmount As Decimal
             Get
                 Return Me("TaxAmount")
@@ -164,7 +156,6 @@ Public Class dsCreditNote
                 Me("CustomerAccount") = value
             End Set
         End Property
-
         Public Property Location As String
             Get
                 Return Me("Location")
@@ -173,7 +164,6 @@ Public Class dsCreditNote
                 Me("Location") = value
             End Set
         End Property
-
         Public Property ShipAddress1 As String
             Get
                 Return Me("ShipAddress1")
@@ -182,7 +172,6 @@ Public Class dsCreditNote
                 Me("ShipAddress1") = value
             End Set
         End Property
-
         Public Property ShipAddress2 As String
             Get
                 Return Me("ShipAddress2")
@@ -191,7 +180,6 @@ Public Class dsCreditNote
                 Me("ShipAddress2") = value
             End Set
         End Property
-
         Public Property ShipAddress3 As String
             Get
                 Return Me("ShipAddress3")
@@ -200,7 +188,6 @@ Public Class dsCreditNote
                 Me("ShipAddress3") = value
             End Set
         End Property
-
         Public Property ShipAddress4 As String
             Get
                 Return Me("ShipAddress4")
@@ -286,7 +273,6 @@ Public Class dsCreditNote
                 Me("CreditLineNo") = value
             End Set
         End Property
-
         Public Property SupplierProdCode As String
             Get
                 Return Me("SupplierProdCode")
@@ -295,7 +281,6 @@ Public Class dsCreditNote
                 Me("SupplierProdCode") = value
             End Set
         End Property
-
         Public Property ProductDescription As String
             Get
                 Return Me("ProductDescription")
@@ -304,7 +289,6 @@ Public Class dsCreditNote
                 Me("ProductDescription") = value
             End Set
         End Property
-
         Public Property Quantity As Decimal
             Get
                 Return Me("Quantity")
@@ -313,7 +297,6 @@ Public Class dsCreditNote
                 Me("Quantity") = value
             End Set
         End Property
-
         Public Property UOM As String
             Get
                 Return Me("UOM")
@@ -322,7 +305,6 @@ Public Class dsCreditNote
                 Me("UOM") = value
             End Set
         End Property
-
         Public Property UnitPrice As Decimal
             Get
                 Return Me("UnitPrice")
@@ -331,7 +313,6 @@ Public Class dsCreditNote
                 Me("UnitPrice") = value
             End Set
         End Property
-
         Public Property LineItemGST As Decimal
             Get
                 Return Me("LineItemGST")
@@ -340,7 +321,6 @@ Public Class dsCreditNote
                 Me("LineItemGST") = value
             End Set
         End Property
-
         Public Property ExtendedGST As Decimal
             Get
                 Return Me("ExtendedGST")
@@ -349,7 +329,6 @@ Public Class dsCreditNote
                 Me("ExtendedGST") = value
             End Set
         End Property
-
         Public Property ExtendedLineTotal As Decimal
             Get
                 Return Me("ExtendedLineTotal")
@@ -358,7 +337,6 @@ Public Class dsCreditNote
                 Me("ExtendedLineTotal") = value
             End Set
         End Property
-
         Public Property Currency As String
             Get
                 Return Me("Currency")

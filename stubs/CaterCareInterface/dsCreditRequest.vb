@@ -47,7 +47,6 @@ Public Class dsCreditRequest
                 Me("idCreditRequest") = value
             End Set
         End Property
-
         Public Property idInvoice As String
             Get
                 Return Me("idInvoice")
@@ -56,7 +55,6 @@ Public Class dsCreditRequest
                 Me("idInvoice") = value
             End Set
         End Property
-
         Public Property DateCreated As Date
             Get
                 Return Me("DateCreated")
@@ -65,7 +63,6 @@ Public Class dsCreditRequest
                 Me("DateCreated") = value
             End Set
         End Property
-
         Public Property Comment As String
             Get
                 Return Me("Comment")
@@ -144,7 +141,6 @@ Public Class dsCreditRequest
                 Me("ProductCode") = value
             End Set
         End Property
-
         Public Property QtyRequest As Decimal
             Get
                 Return Me("QtyRequest")
@@ -153,7 +149,6 @@ Public Class dsCreditRequest
                 Me("QtyRequest") = value
             End Set
         End Property
-
         Public Property Price_incTax As Decimal
             Get
                 Return Me("Price_incTax")

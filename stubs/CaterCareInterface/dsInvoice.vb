@@ -53,7 +53,6 @@ Public Class dsInvoice
                 Me("InvoiceType") = value
             End Set
         End Property
-
         Public Property InvoiceNo As String
             Get
                 Return Me("InvoiceNo")
@@ -62,7 +61,6 @@ Public Class dsInvoice
                 Me("InvoiceNo") = value
             End Set
         End Property
-
         Public Property InvoiceDate As Date
             Get
                 Return Me("InvoiceDate")
@@ -71,7 +69,6 @@ Public Class dsInvoice
                 Me("InvoiceDate") = value
             End Set
         End Property
-
         Public Property PoNo As String
             Get
                 Return Me("PoNo")
@@ -80,7 +77,6 @@ Public Class dsInvoice
                 Me("PoNo") = value
             End Set
         End Property
-
         Public Property TaxAmount As Decimal
             Get
                 Return Me("TaxAmount")
@@ -89,7 +85,6 @@ Public Class dsInvoice
                 Me("TaxAmount") = value
             End Set
         End Property
-
         Public Property InvoiceTotal As Decimal
             Get
                 Return Me("InvoiceTotal")
@@ -98,7 +93,6 @@ Public Class dsInvoice
                 Me("InvoiceTotal") = value
             End Set
         End Property
-
         Public Property Freight As Decimal
             Get
                 Return Me("Freight")
@@ -107,7 +101,6 @@ Public Class dsInvoice
                 Me("Freight") = value
             End Set
         End Property
-
         Public Property FreightGST As Decimal
             Get
                 Return Me("FreightGST")
@@ -116,7 +109,6 @@ Public Class dsInvoice
                 Me("FreightGST") = value
             End Set
         End Property
-
         Public Property FreightIncGST As Decimal
             Get
                 Return Me("FreightIncGST")
@@ -192,7 +184,6 @@ Public Class dsInvoice
                 Me("CustomerAccount") = value
             End Set
         End Property
-
         Public Property Location As String
             Get
                 Return Me("Location")
@@ -201,7 +192,6 @@ Public Class dsInvoice
                 Me("Location") = value
             End Set
         End Property
-
         Public Property CustomerAddress1 As String
             Get
                 Return Me("CustomerAddress1")
@@ -210,7 +200,6 @@ Public Class dsInvoice
                 Me("CustomerAddress1") = value
             End Set
         End Property
-
         Public Property CustomerAddress2 As String
             Get
                 Return Me("CustomerAddress2")
@@ -219,7 +208,6 @@ Public Class dsInvoice
                 Me("CustomerAddress2") = value
             End Set
         End Property
-
         Public Property CustomerAddress3 As String
             Get
                 Return Me("CustomerAddress3")
@@ -228,7 +216,6 @@ Public Class dsInvoice
                 Me("CustomerAddress3") = value
             End Set
         End Property
-
         Public Property CustomerAddress4 As String
             Get
                 Return Me("CustomerAddress4")
@@ -237,7 +224,6 @@ Public Class dsInvoice
                 Me("CustomerAddress4") = value
             End Set
         End Property
-
         Public Property ShipAddress1 As String
             Get
                 Return Me("ShipAddress1")
@@ -246,7 +232,6 @@ Public Class dsInvoice
                 Me("ShipAddress1") = value
             End Set
         End Property
-
         Public Property ShipAddress2 As String
             Get
                 Return Me("ShipAddress2")
@@ -255,7 +240,6 @@ Public Class dsInvoice
                 Me("ShipAddress2") = value
             End Set
         End Property
-
         Public Property ShipAddress3 As String
             Get
                 Return Me("ShipAddress3")
@@ -264,7 +248,6 @@ Public Class dsInvoice
                 Me("ShipAddress3") = value
             End Set
         End Property
-
         Public Property ShipAddress4 As String
             Get
                 Return Me("ShipAddress4")
@@ -308,7 +291,6 @@ Public Class dsInvoice
                 Me("SupplierFull") = value
             End Set
         End Property
-
         Public Property ABN As String
             Get
                 Return Me("ABN")
@@ -361,7 +343,6 @@ Public Class dsInvoice
                 Me("InvoiceLineNo") = value
             End Set
         End Property
-
         Public Property SupplierProdCode As String
             Get
                 Return Me("SupplierProdCode")
@@ -370,7 +351,6 @@ Public Class dsInvoice
                 Me("SupplierProdCode") = value
             End Set
         End Property
-
         Public Property ProductDescription As String
             Get
                 Return Me("ProductDescription")
@@ -379,7 +359,6 @@ Public Class dsInvoice
                 Me("ProductDescription") = value
             End Set
         End Property
-
         Public Property QuantityOrdered As Integer
             Get
                 Return Me("QuantityOrdered")
@@ -388,7 +367,6 @@ Public Class dsInvoice
                 Me("QuantityOrdered") = value
             End Set
         End Property
-
         Public Property QuantityInvoiced As Decimal
             Get
                 Return Me("QuantityInvoiced")
@@ -397,7 +375,6 @@ Public Class dsInvoice
                 Me("QuantityInvoiced") = value
             End Set
         End Property
-
         Public Property UOM As String
             Get
                 Return Me("UOM")
@@ -406,7 +383,6 @@ Public Class dsInvoice
                 Me("UOM") = value
             End Set
         End Property
-
         Public Property UnitPrice As Decimal
             Get
                 Return Me("UnitPrice")
@@ -415,7 +391,6 @@ Public Class dsInvoice
                 Me("UnitPrice") = value
             End Set
         End Property
-
         Public Property LineItemGST As Decimal
             Get
                 Return Me("LineItemGST")
@@ -424,7 +399,6 @@ Public Class dsInvoice
                 Me("LineItemGST") = value
             End Set
         End Property
-
         Public Property ExtendedGST As Decimal
             Get
                 Return Me("ExtendedGST")
@@ -433,7 +407,6 @@ Public Class dsInvoice
                 Me("ExtendedGST") = value
             End Set
         End Property
-
         Public Property ExtendedLineTotal As Decimal
             Get
                 Return Me("ExtendedLineTotal")
@@ -442,7 +415,6 @@ Public Class dsInvoice
                 Me("ExtendedLineTotal") = value
             End Set
         End Property
-
         Public Property Currency As String
             Get
                 Return Me("Currency")

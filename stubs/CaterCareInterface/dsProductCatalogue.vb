@@ -50,7 +50,6 @@ Public Class dsProductCatalogue
                 Me("ProductCode") = value
             End Set
         End Property
-
         Public Property BrandName As String
             Get
                 Return Me("BrandName")
@@ -59,7 +58,6 @@ Public Class dsProductCatalogue
                 Me("BrandName") = value
             End Set
         End Property
-
         Public Property ProductDesc As String
             Get
                 Return Me("ProductDesc")
@@ -68,7 +66,6 @@ Public Class dsProductCatalogue
                 Me("ProductDesc") = value
             End Set
         End Property
-
         Public Property PackSize As String
             Get
                 Return Me("PackSize")
@@ -77,7 +74,6 @@ Public Class dsProductCatalogue
                 Me("PackSize") = value
             End Set
         End Property
-
         Public Property UOM As String
             Get
                 Return Me("UOM")
@@ -86,7 +82,6 @@ Public Class dsProductCatalogue
                 Me("UOM") = value
             End Set
         End Property
-
         Public Property TaxPercent As Integer
             Get
                 Return Me("TaxPercent")
@@ -95,7 +90,6 @@ Public Class dsProductCatalogue
                 Me("TaxPercent") = value
             End Set
         End Property
-
         Public Property UnitCost As Decimal
             Get
                 Return Me("UnitCost")
@@ -104,7 +98,6 @@ Public Class dsProductCatalogue
                 Me("UnitCost") = value
             End Set
         End Property
-
         Public Property ProductCatCode As String
             Get
                 Return Me("ProductCatCode")
@@ -113,7 +106,6 @@ Public Class dsProductCatalogue
                 Me("ProductCatCode") = value
             End Set
         End Property
-
         Public Property ProductCatName As String
             Get
                 Return Me("ProductCatName")

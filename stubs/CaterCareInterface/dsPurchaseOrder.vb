@@ -48,7 +48,6 @@ Public Class dsPurchaseOrder
                 Me("PoNo") = value
             End Set
         End Property
-
         Public Property Comments As String
             Get
                 Return Me("Comments")
@@ -57,7 +56,6 @@ Public Class dsPurchaseOrder
                 Me("Comments") = value
             End Set
         End Property
-
         Public Property OrderDate As Date
             Get
                 Return Me("OrderDate")
@@ -66,7 +64,6 @@ Public Class dsPurchaseOrder
                 Me("OrderDate") = value
             End Set
         End Property
-
         Public Property DeliveryDate As Date
             Get
                 Return Me("DeliveryDate")
@@ -110,7 +107,6 @@ Public Class dsPurchaseOrder
                 Me("CustomerAccount") = value
             End Set
         End Property
-
         Public Property Location As String
             Get
                 Return Me("Location")
@@ -180,7 +176,6 @@ Public Class dsPurchaseOrder
                 Me("SupplierProdCode") = value
             End Set
         End Property
-
         Public Property Quantity As Decimal
             Get
                 Return Me("Quantity")
@@ -189,7 +184,6 @@ Public Class dsPurchaseOrder
                 Me("Quantity") = value
             End Set
         End Property
-
         Public Property UnitPrice As Decimal
             Get
                 Return Me("UnitPrice")
