@@ -7,32 +7,6 @@ Imports System.Text
 Partial Public Class DbIxrorioProduct
 	Implements System.ComponentModel.INotifyPropertyChanged
 
-	''' <summary>
-	''' These properties, together with those in the other part of this partial class, correspond by
-	''' name to the columns in #Source and in the SELECT list.
-	''' </summary>
-	Public Property ProductIsSynch As Boolean?
-	Public Property ProductLabel As String
-	Public Property ProductPrice2 As Decimal?
-	Public Property ProductPosForeColor As String
-	Public Property ProductPosBackColor As String
-	Public Property ProductPosSortOrder As Integer?
-	Public Property ProductMinPrice As Decimal?
-	Public Property PosAllowDiscount As Boolean
-	Public Property IgnoreVariableMeasure As Boolean?
-	Public Property ProductGLCode As String
-	Public Property fldMSARoastCombiOvenGradeID As Integer?
-	Public Property fldMSASousVideDicedGradeID As Integer?
-	Public Property fldMSARoastCold2GradeID As Integer?
-	Public Property fldMSARoastCold10GradeID As Integer?
-	Public Property fldModifiedDate As Date?
-	Public Property fldProductCartonTareWeight As Decimal?
-	Public Property IntegrationSystemProductSource As String
-	Public Property IntegrationSystemProductID As String
-	Public Property ProductFamilyBarcode As String
-	Public Property fldProductNutritionTransFats As Decimal?
-	Public Property fldProductNutritionPolyunsaturatedFats As Decimal?
-	Public Property fldProductNutritionMonounsaturatedFats As Decimal?
 
 	''' <summary>
 	''' Returns Nothing when no product has this code. If several rows match, only the first is

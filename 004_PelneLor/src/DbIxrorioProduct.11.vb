@@ -1,42 +1,6 @@
 Partial Public Class DbIxrorioProduct
     Implements ComponentModel.INotifyPropertyChanged
 
-    Public Property ProductIsSynch As Boolean?
-    Public Property ProductLabel As String
-    Public Property ProductPrice2 As Decimal?
-    Public Property ProductPosForeColor As String
-    Public Property ProductPosBackColor As String
-    Public Property ProductPosSortOrder As Integer?
-    Public Property ProductMinPrice As Decimal?
-    ''' <summary>
-    ''' Unlike the other POS fields this is a plain Boolean, so it always sends a value and defaults
-    ''' to False.
-    ''' </summary>
-    Public Property PosAllowDiscount As Boolean
-    Public Property IgnoreVariableMeasure As Boolean?
-    Public Property ProductGLCode As String
-
-    ''' <summary>
-    ''' Nothing in any of these grade IDs means no grade for that cooking method.
-    ''' </summary>
-    Public Property fldMSARoastCombiOvenGradeID As Integer?
-    Public Property fldMSASousVideDicedGradeID As Integer?
-    Public Property fldMSARoastCold2GradeID As Integer?
-    Public Property fldMSARoastCold10GradeID As Integer?
-    ''' <summary>
-    ''' Nothing here must go as DBNull.Value, because a default Date is outside the SQL datetime
-    ''' range.
-    ''' </summary>
-    Public Property fldModifiedDate As Date?
-    Public Property fldProductCartonTareWeight As Decimal?
-
-
-    Public Property IntegrationSystemProductSource As String
-    Public Property IntegrationSystemProductID As String
-    Public Property ProductFamilyBarcode As String
-    Public Property fldProductNutritionTransFats As Decimal?
-    Public Property fldProductNutritionPolyunsaturatedFats As Decimal?
-    Public Property fldProductNutritionMonounsaturatedFats As Decimal?
 
 
     ''' <summary>

@@ -8,11 +8,6 @@ Imports Valtatia.Logging
 Partial Public Class DbIxrorioProduct
     Implements System.ComponentModel.INotifyPropertyChanged
 
-    ''' <summary>
-    ''' Standard INotifyPropertyChanged event; Windows Forms data binding subscribes to it to
-    ''' refresh bound controls when a value changes.
-    ''' </summary>
-    Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 
     ''' <summary>
     ''' 30 * 1000 evaluates to 30000. As a Const, the value is copied into every assembly that reads

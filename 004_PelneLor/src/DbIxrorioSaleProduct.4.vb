@@ -12,24 +12,6 @@ Partial Public Class DbIxrorioSaleProduct
 #End Region
 
 #Region "Properties"
-    Public Property GiftCardID As Integer?
-    Public Property ScannedBarcode As String
-    Public Property IsWeightCalculated As Boolean?
-    Public Property ParentSaleProductID As Integer?
-    Public Property PosKitItemID As Guid?
-    Public Property PosKitID As Guid?
-    Public Property Notes As String
-    Public Property IsSpecial As Boolean?
-    Public Property PriceBreakPricePerUnitIncTax As Decimal?
-    Public Property PriceBreakTaxPerItem As Decimal?
-    Public Property Taxable As Boolean?
-    Public Property ProductPLU As String
-    Public Property Printed As Boolean?
-    Public Property GiftCardCode As String
-    Public Property IsPriceBreak As Boolean?
-    Public Property PosProductOptionID As Guid?
-    Public Property IsSurchargeRow As Boolean?
-    Public Property IsDiscountable As Boolean?
 
 #End Region
 

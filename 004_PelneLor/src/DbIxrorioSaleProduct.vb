@@ -8,11 +8,6 @@ Partial Public Class DbIxrorioSaleProduct
     Implements INotifyPropertyChanged
 
 
-    ''' <summary>
-    ''' Setters call RaisePropertyChanged only after the new value is stored, and only when it
-    ''' differs from the old one, so assigning the current value sends bound views no notification.
-    ''' </summary>
-    Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
     Public Const SQLTIMEOUT As Integer = 30000
 
     ''' <summary>
