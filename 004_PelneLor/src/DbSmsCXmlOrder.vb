@@ -2,6 +2,7 @@ Imports System.ComponentModel
 Imports System.Data.SqlClient
 Imports Valtatia.Data
 
+Namespace Global.Valtatia.SMSOrders.Data
 ''' <summary>
 ''' Maps one row of CXmlOrders. Each instance tracks whether its row is new or changed. Shared
 ''' members build the SQL and run single-row and bulk operations on a connection and optional
@@ -1044,3 +1045,4 @@ Public Class DbSmsCXmlOrder
     Public Shared ReadOnly EscapedSelectFields As String() = {"[CXmlOrderID]", "[CXmlSourceID]", "[CXmlSourceOrderPayload]", "[CXmlOrderAggregatorOrderID]", "[CXmlOrderIdentifierJson]", "[OrderID]"}
 
 End Class
+End Namespace

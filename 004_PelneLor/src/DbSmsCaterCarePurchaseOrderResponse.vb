@@ -1,7 +1,7 @@
 Imports System.ComponentModel
 Imports System.Data.SqlClient
 
-Public Class DbSmsCaterCarePurchaseOrderResponse
+Partial Public Class DbSmsCaterCarePurchaseOrderResponse
     Implements INotifyPropertyChanged
 
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged

@@ -1,6 +1,7 @@
 Imports System.Threading.Tasks
 Imports System.Data.SqlClient
 
+Namespace Global.Valtatia.SMSOrders
 Partial Public Class DbSmsPackSize
 
     ' ReSharper disable once MemberCanBePrivate.Global
@@ -523,3 +524,4 @@ Partial Public Class DbSmsPackSize
     End Function
 
 End Class
+End Namespace

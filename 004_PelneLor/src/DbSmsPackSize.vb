@@ -1,6 +1,7 @@
 Imports System.ComponentModel
 Imports System.Data.SqlClient
 
+Namespace Global.Valtatia.SMSOrders
 Partial Public Class DbSmsPackSize
     Implements INotifyPropertyChanged
 
@@ -1044,3 +1045,4 @@ Partial Public Class DbSmsPackSize
     End Function
 
 End Class
+End Namespace

@@ -1,12 +1,13 @@
 Imports System.Data.SqlClient
 Imports System.ComponentModel
 
+Namespace Global.Valtatia.SMSOrders
 ''' <summary>
 ''' One row of CompanyOrderGroupFilters with change tracking. Setters mark the record dirty and
 ''' Save writes it. The shared methods load, bulk-merge, sync or bulk-delete lists through a
 ''' #Source temp table.
 ''' </summary>
-Friend Class DbSmsCompanyOrderGroupFilter
+Public Class DbSmsCompanyOrderGroupFilter
     Implements INotifyPropertyChanged
 #Region " Implements INotifyPropertyChanged "
     Public Event PropertyChanged As System.ComponentModel.PropertyChangedEventHandler Implements System.ComponentModel.INotifyPropertyChanged.PropertyChanged
@@ -994,3 +995,4 @@ Friend Class DbSmsCompanyOrderGroupFilter
 #End Region
 
 End Class
+End Namespace

@@ -1,7 +1,8 @@
 Imports System.Data.SqlClient
 Imports System.ComponentModel
 
-Partial Class DbSmsOrderDelivery : Implements INotifyPropertyChanged
+Namespace Global.Valtatia.SMSOrders
+Partial Public Class DbSmsOrderDelivery : Implements INotifyPropertyChanged
 
    ''' <summary>
    ''' SqlCommand.CommandTimeout is measured in seconds, so 30000 allows each command about 8 hours
@@ -1562,3 +1563,4 @@ Partial Class DbSmsOrderDelivery : Implements INotifyPropertyChanged
 
 
 End Class
+End Namespace

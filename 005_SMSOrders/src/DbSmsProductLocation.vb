@@ -1,6 +1,7 @@
 Imports System.Data.SqlClient
 
-Friend Class DbSmsProductLocation
+Namespace Global.Valtatia.SMSOrders
+Public Class DbSmsProductLocation
   Implements ComponentModel.INotifyPropertyChanged
 
   Public Event PropertyChanged As ComponentModel.PropertyChangedEventHandler Implements ComponentModel.INotifyPropertyChanged.PropertyChanged
@@ -746,3 +747,4 @@ Friend Class DbSmsProductLocation
   End Function
 
 End Class
+End Namespace

@@ -1,7 +1,8 @@
 Imports System.ComponentModel
 Imports System.Data.SqlClient
 
-Friend Class DbSmsProductType
+Namespace Global.Valtatia.SMSOrders
+Public Class DbSmsProductType
 	Implements INotifyPropertyChanged
 
 	Public Event PropertyChanged(obj As Object, strProperty As PropertyChangedEventArgs) Implements INotifyPropertyChanged.PropertyChanged
@@ -1290,3 +1291,4 @@ Friend Class DbSmsProductType
 	End Function
 
 End Class
+End Namespace

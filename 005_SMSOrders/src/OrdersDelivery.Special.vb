@@ -1,6 +1,7 @@
 Imports System.Data.SqlClient
 
-Partial Class DbSmsOrderDelivery
+Namespace Global.Valtatia.SMSOrders
+Partial Public Class DbSmsOrderDelivery
 
    ' ============================================================================
    ' (GET JOIN) methods
@@ -24,3 +25,4 @@ Partial Class DbSmsOrderDelivery
    End Function
 
 End Class
+End Namespace
