@@ -773,6 +773,12 @@ Public Class DbSmsCompanyOrderGroupFilter
         End Using
     End Function
 
+    Public Shared Async Function LoadAllActiveAsync(ByVal scConnection As SqlConnection, Optional ByVal stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsCompanyOrderGroupFilter))
+        Using scCommand As SqlCommand = DbSmsCompanyOrderGroupFilter.CreateSelect({"[CompanyOrderGroupFilterActive] = 1"}, Nothing, Nothing, scConnection, stTransaction)
+            Return Await DbSmsCompanyOrderGroupFilter.LoadFromCommandListAsync(scCommand)
+        End Using
+    End Function
+
 #End Region
 
 #Region " Changes Structure "
