@@ -187,7 +187,6 @@ Friend Class Database
     End Function
 
     Friend Shared Sub UpdateOrderDelivery(ByVal dsodDelivery As DbSmsOrderDelivery, ByVal odDelivery As SMSOrderDelivery)
-        dsodDelivery.OrderDeliveryID = Guid.NewGuid
         dsodDelivery.OnlineOrderID = odDelivery.OnlineOrderID
         dsodDelivery.OrderDeliveryEmail = odDelivery.Email
         dsodDelivery.OrderDeliveryCompanyName = odDelivery.CompanyName

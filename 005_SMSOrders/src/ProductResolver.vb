@@ -2,7 +2,7 @@
 ''' Caches every product row from both databases when built, so lookups miss changes made
 ''' afterwards. Build a new instance to pick them up.
 ''' </summary>
-Friend Class ProductResolver
+Public Class ProductResolver
 	Private m_lstSmsProducts As List(Of DbSmsProduct)
 	Private m_lstIxrorioProducts As List(Of DbIxrorioProduct)
 	Public Sub New(scIxrorioConnection As SqlClient.SqlConnection, scSmsConnection As SqlClient.SqlConnection)
@@ -13,6 +13,9 @@ Friend Class ProductResolver
 		m_lstIxrorioProducts = DbIxrorioProduct.LoadAll(scIxrorioConnection, stIxrorioTransaction)
 		m_lstSmsProducts = DbSmsProduct.LoadAll(scSmsConnection, stSmsTransaction)
 	End Sub
+	Public Shared Function Create(scIxrorioConnection As SqlClient.SqlConnection, stIxrorioTransaction As SqlClient.SqlTransaction, scSmsConnection As SqlClient.SqlConnection, stSmsTransaction As SqlClient.SqlTransaction) As ProductResolver
+		Return New ProductResolver(scIxrorioConnection, stIxrorioTransaction, scSmsConnection, stSmsTransaction)
+	End Function
 	''' <summary>
 	''' Matches the code ignoring case. An active row is preferred, and an inactive one is returned
 	''' only when blnIgnoreInactiveProducts is False, so True makes inactive products look missing.

@@ -197,9 +197,12 @@ Public Class SMSImport
 
             End If
 
+        Catch ex As SMSImportException
+            Throw
+
         Catch ex As Exception
-            ' Any failure in this method, including network and service faults, leaves it as an
-            ' SMSImportException carrying the order.
+            ' Any other failure in this method, including network and service faults, leaves it as
+            ' an SMSImportException carrying the order.
             Throw New SMSImportException(ex.Message, soOrder)
         End Try
     End Function
@@ -656,7 +659,7 @@ Public Class SMSImport
     Public Shared Function ImportSpotless(scSmsConnection As SqlConnection, stSmsTransaction As SqlTransaction, scIxrorioConnection As SqlConnection, stIxrorioTransaction As SqlTransaction, soOrder As SMSOrder, strRequestPayloadID As String, strSpotlessBranchID As String, strMincomAxis As String) As Integer
 
         ' Check if payload was already processed.
-        If DbSmsSpotlessProcessedOrder.LoadByPayloadID(strRequestPayloadID, scIxrorioConnection, stIxrorioTransaction) IsNot Nothing Then
+        If DbSmsSpotlessProcessedOrder.LoadByPayloadID(strRequestPayloadID, scSmsConnection, stSmsTransaction) IsNot Nothing Then
             ' A payload ID that has already been recorded is rejected before the order is priced
             ' or written.
             Throw New SMSImportPayloadAlreadyProcessedException(soOrder)
@@ -706,7 +709,7 @@ Public Class SMSImport
     Public Shared Function ImportSpotless(scSmsConnection As SqlConnection, stSmsTransaction As SqlTransaction, scIxrorioConnection As SqlConnection, stIxrorioTransaction As SqlTransaction, soOrder As SMSOrder, strRequestPayloadID As String, strSpotlessBranchID As String, strMincomAxis As String, blnIgnoreInactiveProducts As Boolean) As Integer
 
         ' Check if payload was already processed.
-        If DbSmsSpotlessProcessedOrder.LoadByPayloadID(strRequestPayloadID, scIxrorioConnection, stIxrorioTransaction) IsNot Nothing Then
+        If DbSmsSpotlessProcessedOrder.LoadByPayloadID(strRequestPayloadID, scSmsConnection, stSmsTransaction) IsNot Nothing Then
             Throw New SMSImportPayloadAlreadyProcessedException(soOrder)
         End If
 
@@ -951,10 +954,10 @@ Public Class SMSImport
 
             Next
 
-            ' Find items to delete. Order items are keyed by product ID.
+            ' Find items to delete: stored lines whose product is no longer in the order.
             For Each dbOrderDetail As DbSmsOrderDetail In lstSmsOrderDetails
-                If Not dicOrderItems.ContainsKey(dbOrderDetail.ProductID) Then
-                    lstOrdersToDelete.Add(dicOrderItems(dbOrderDetail.ProductID))
+                If Not soOrder.OrderItems.Exists(Function(oi As SMSOrderItem) oi.ProductID = dbOrderDetail.ProductID) Then
+                    lstOrdersToDelete.Add(dbOrderDetail)
                 End If
             Next
 

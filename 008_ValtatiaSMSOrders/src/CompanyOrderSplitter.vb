@@ -109,6 +109,8 @@ Public Class CompanyOrderSplitter
 		End If
 
 		For Each l_soi In soOrder.OrderItems
+			' Failed lines, returned in the result, go into none of the split orders.
+			If (l_lstFailedItems.Exists(Function(l_fi) l_fi.OrderLine Is l_soi)) Then Continue For
 			' Products missing from the local product table cannot be filtered, so they stay
 			' with the ordering customer.
 			If (m_dicProduct.ContainsKey(l_soi.ProductID)) Then
