@@ -745,6 +745,23 @@ Public Class DbSmsOrder
         End Using 'scCommand
     End Function
 
+    ''' <summary>
+    ''' The order as the import model holds it, with the given detail rows as its lines. The delivery is not read here.
+    ''' </summary>
+    Public Function ToSmsOrder(lstDetails As Generic.List(Of DbSmsOrderDetail)) As Data.SMSOrder
+        Dim soOrder As New Data.SMSOrder With {.OrderID = m_intOrderID, .EmployeeID = m_intEmployeeID, .CustomerID = m_intCompanyID.GetValueOrDefault,
+            .SalesRepID = m_intSalesRepID, .OrderLocationID = m_intOrdersLocationID, .OrderDate = m_dOrderedDate, .DespatchDate = m_dOrderCheckoutDate,
+            .OrderNumber = m_strOrderNo, .OrderNote = m_strOrderNote, .DeliveryInstructions = m_strOrderInstructions, .OrderSource = m_strOrderSource,
+            .OrderCreationSource = m_strOrderCreatedSource, .InvoiceNumber = m_strOrderAccountID, .Active = Not m_blnOrderInactive, .IsPickup = m_blnOrderPickup}
+        For Each dbDetail As DbSmsOrderDetail In lstDetails
+            soOrder.OrderItems.Add(New Data.SMSOrderItem With {.ProductID = dbDetail.ProductID, .ItemType = dbDetail.OrderItemType,
+                .Qty = dbDetail.ItemQuantity.GetValueOrDefault, .Price = dbDetail.ItemUnitPrice, .ItemNotes = dbDetail.OrderItemNote,
+                .WeightBased = dbDetail.OrderItemWeightBased, .PickedWeight = dbDetail.OrderItemWeight, .PickedCount = dbDetail.OrderItemQuantity,
+                .HasBeenPicked = dbDetail.ProductPick})
+        Next dbDetail
+        Return soOrder
+    End Function
+
     Public Sub Save(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing)
         If m_blnIsNew Then
             Using scCommand As SqlCommand = CreateInsert(scConnection, stTransaction)
