@@ -2,6 +2,10 @@ Imports System.Data.SqlClient
 
 Partial Public Class DbIxrorioProduct
 
+    Public Sub New()
+        m_blnIsNew = True
+    End Sub
+
     ''' <summary>
     ''' Reads by position in the order of EscapedSelectFields, as CreateSelect returns them.
     ''' </summary>
