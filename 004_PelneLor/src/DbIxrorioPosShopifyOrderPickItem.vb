@@ -291,7 +291,7 @@ Public Class DbIxrorioPosShopifyOrderPickItem
         Dim sql As String = "DECLARE @Output TABLE([__Action__] NVARCHAR(10), [__RecordIndex__] BIGINT);" & vbNewLine &
             "MERGE INTO [PosShopifyOrderPickItem] AS d" & vbNewLine &
             "USING [#Source] AS s" & vbNewLine &
-            "ON ((((d.[OrderPickItemID] IS NOT NULL AND s.[OrderPickItemID] IS NOT NULL AND d.[OrderPickItemID] = s.[OrderPickItemID]) OR (d.[OrderPickItemID] IS NULL AND s.[OrderPickItemID] IS NULL))))" & vbNewLine
+            "ON (((d.[OrderPickItemID] IS NOT NULL AND s.[OrderPickItemID] IS NOT NULL AND d.[OrderPickItemID] = s.[OrderPickItemID]) OR (d.[OrderPickItemID] IS NULL AND s.[OrderPickItemID] IS NULL)))" & vbNewLine
         If blnInsert Then
             sql &= "WHEN NOT MATCHED BY TARGET" & vbNewLine
             sql &= "    THEN INSERT ([OrderPickItemID], [OrderPickID], [OrderPickItemShopifyID], [ProductCode], [OrderPickItemWeightBased], [OrderPickItemQuantity], [OrderPickItemWeight], [OrderPickItemNotes], [OrderPickItemTaxable], [OrderPickItemUnitPriceIncTax], [OrderPickItemUnitPriceTax])" & vbNewLine

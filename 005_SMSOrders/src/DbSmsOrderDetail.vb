@@ -637,7 +637,7 @@ Public Class DbSmsOrderDetail
         Dim sql As String = "DECLARE @Output TABLE([OrderDetailsID] INT, [__Action__] NVARCHAR(10), [__RecordIndex__] BIGINT);" & vbNewLine &
             "MERGE INTO [OrdersDetails] AS d" & vbNewLine &
             "USING [#Source] AS s" & vbNewLine &
-            "ON ((((d.[OrderDetailsID] IS NOT NULL AND s.[OrderDetailsID] IS NOT NULL AND d.[OrderDetailsID] = s.[OrderDetailsID]) OR (d.[OrderDetailsID] IS NULL AND s.[OrderDetailsID] IS NULL))))" & vbNewLine
+            "ON (((d.[OrderDetailsID] IS NOT NULL AND s.[OrderDetailsID] IS NOT NULL AND d.[OrderDetailsID] = s.[OrderDetailsID]) OR (d.[OrderDetailsID] IS NULL AND s.[OrderDetailsID] IS NULL)))" & vbNewLine
         If blnInsert Then
             sql &= "WHEN NOT MATCHED BY TARGET" & vbNewLine
             sql &= "    THEN INSERT ([OrderID], [ProductID], [OrderItemType], [ItemUnitPrice], [ItemQuantity], [OrderItemWeight], [OrderItemQuantity], [ProductPick], [PriceChangeReason], [OrderItemWeightBased], [InPickingList], [OrderItemNote], [OrderItemPickInfo], [OrderItemCost], [OrderItemStatusCode], [OrderItemReady], [OrderItemIsProduced], [OrdersDetailMinBBD], [OrdersDetailMaxBBD], [OrdersDetailBatchNo], [OrdersDetailLock], [OrdersDetailLockDate], [OrdersDetailLockMachine], [OrdersDetailLevelUpdated], [OrdersDetailCartonCount], [OrdersDetailCartonPicked], [OrdersDetailOnlineLineID], [OrdersDetailLotNo])" & vbNewLine
