@@ -446,7 +446,7 @@ Public Class Translator
             ElseIf notMatched AndAlso act.Is("INSERT") Then
                 Dim c1 = thenI + 2, c2 = Match(t, c1)
                 Dim cols = SplitTop(t, c1 + 1, c2).Select(Function(x) t(x.B - 1).V).ToList
-                Dim v1 = FindTop(t, c2, nextW, "VALUES") + 1
+                Dim v1 = FindTop(t, c2 + 1, nextW, "VALUES") + 1
                 Dim vals = SplitTop(t, v1 + 1, Match(t, v1)).Select(Function(x) Gen(t, x.A, x.B)).ToList
                 Dim needNew As String = Nothing
                 For Each it In items
