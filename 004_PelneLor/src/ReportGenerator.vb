@@ -102,7 +102,7 @@ Public Class ReportGenerator
         'Send the failure report
         Try
             If m_blnReportFailure AndAlso Not String.IsNullOrEmpty(m_strFailureTemplate) AndAlso ssStatuses.Failed.Count > 0 Then
-                Await SendReportAsync("SpotlessOrderLog.xslt", TaskStatusesToXml(ssStatuses.Failed), ssSupplier.EmailFailureTo)
+                Await SendReportAsync(m_strFailureTemplate, TaskStatusesToXml(ssStatuses.Failed), ssSupplier.EmailFailureTo)
             End If
         Catch ex As Exception
             Log.LogError("ReportGenerator.SendReportSpotless", ex)
@@ -111,7 +111,7 @@ Public Class ReportGenerator
         'Send the success report
         Try
             If m_blnReportSuccess AndAlso Not String.IsNullOrEmpty(m_strSuccessTemplate) AndAlso ssStatuses.Succeeded.Count > 0 Then
-                Await SendReportAsync("SpotlessOrderLog.xslt", TaskStatusesToXml(ssStatuses.Succeeded), ssSupplier.EmailSuccessTo)
+                Await SendReportAsync(m_strSuccessTemplate, TaskStatusesToXml(ssStatuses.Succeeded), ssSupplier.EmailSuccessTo)
             End If
         Catch ex As Exception
             Log.LogError("ReportGenerator.SendReportSpotless", ex)
