@@ -94,7 +94,7 @@ Public Class EmailProcessor
             Case SmtpAuthMethod.OAuth2MicrosoftGraphApi, SmtpAuthMethod.OAuth2GoogleGmail
                 ' Graph takes the MIME message base64-encoded as text; Gmail as base64url JSON.
                 Dim strMime As String
-                Using msMime As New IO.MemoryStream
+                Using msMime As New System.IO.MemoryStream
                     mmMime.WriteTo(msMime)
                     strMime = Convert.ToBase64String(msMime.ToArray())
                 End Using

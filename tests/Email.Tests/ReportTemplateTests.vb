@@ -1,4 +1,5 @@
 Imports System.Xml.Linq
+Imports PelneLor
 Imports Valtatia.EmailTemplate
 Imports Xunit
 
@@ -6,17 +7,17 @@ Public Class ReportTemplateTests
 
     <Fact>
     Public Sub FailureReportRendersSubjectAndRows()
-        Dim report = New XElement("Report",
-            New XElement("Item", New XElement("CompanyName", "Acme"), New XElement("CompanyCode", "AC1"), New XElement("OrderID", 17), New XElement("OrderAccountID", "A-17"),
-                         New XElement("FailureReason", "Upload refused"), New XElement("FailureItem", "Line 2 has no price")),
-            New XElement("Item", New XElement("CompanyName", "Bolt"), New XElement("CompanyCode", "BO2"), New XElement("OrderID", 18), New XElement("OrderAccountID", "B-18"),
-                         New XElement("FailureReason", "Timeout")))
+        Dim acme As New clsInvoiceStatusEntry("Acme", "AC1", 17, "A-17")
+        acme.SetFailure("Upload refused")
+        acme.AddItemFailure("Line 2 has no price")
+        Dim bolt As New clsInvoiceStatusEntry("Bolt", "BO2", 18, "B-18")
+        bolt.SetFailure("Timeout")
         Dim tp As TemplateProcessor
-        Using s = GetType(ReportTemplateTests).Assembly.GetManifestResourceStream("PelneLor.InvoiceFailureReport.xslt")
+        Using s = GetType(ReportGenerator).Assembly.GetManifestResourceStream("PelneLor.InvoiceFailureReport.xslt")
             tp = TemplateProcessor.FromStream(s)
         End Using
 
-        tp.Process(New XDocument(report))
+        tp.Process(New XDocument(New XElement("Report", acme.ToReportElementItem(), bolt.ToReportElementItem())))
         Dim body = Text.RegularExpressions.Regex.Replace(tp.Body, ">\s+<", "><")
 
         Assert.Equal("CaterCare invoices failed (2)", tp.Subject)
