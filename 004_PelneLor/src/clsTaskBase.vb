@@ -10,7 +10,7 @@ Public MustInherit Class clsTaskBase
     Private m_schSchedule As clsSchedule
     Private m_tmrSchedule As Timer
     Private ReadOnly m_objLock As New Object
-    Private m_intRunning As Integer
+    Private Shared ReadOnly s_hsRunning As New HashSet(Of Type)
 
     Public Event OperationProgress(ByVal sender As clsTaskBase, ByVal strOperation As String, ByVal intCurrent As Integer, ByVal intTotal As Integer)
 
@@ -48,13 +48,15 @@ Public MustInherit Class clsTaskBase
 
     ''' <summary>
     ''' Runs the task once for each supplier whose feature is enabled; a run that finds another
-    ''' still going does nothing.
+    ''' of the same task still going (by the schedule or the combined import) does nothing.
     ''' </summary>
     Public Async Function RunAsync(ByVal blnIsManualRun As Boolean) As Task
-        If Interlocked.Exchange(m_intRunning, 1) = 1 Then
-            LogWarning("Still running; this run is skipped")
-            Return
-        End If
+        SyncLock s_hsRunning
+            If Not s_hsRunning.Add(Me.GetType()) Then
+                LogWarning("Still running; this run is skipped")
+                Return
+            End If
+        End SyncLock
 
         Try
             For Each seSupplier In GetSuppliers()
@@ -68,7 +70,9 @@ Public MustInherit Class clsTaskBase
                 End If
             Next
         Finally
-            Interlocked.Exchange(m_intRunning, 0)
+            SyncLock s_hsRunning
+                s_hsRunning.Remove(Me.GetType())
+            End SyncLock
         End Try
     End Function
 
