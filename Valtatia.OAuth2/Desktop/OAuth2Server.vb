@@ -14,7 +14,15 @@ Namespace Desktop
         Private Shared s_hlListener As HttpListener
 
         ''' <summary>Opens the sign-in page; the system browser unless replaced.</summary>
-        Public Shared Property OpenBrowser As Action(Of String) = Sub(strUrl) Process.Start(strUrl)
+        Public Shared Property OpenBrowser As Action(Of String) =
+            Sub(strUrl)
+                ' Mono's shell execute opens no URL on Linux; xdg-open does.
+                If Environment.OSVersion.Platform = PlatformID.Unix Then
+                    Process.Start("xdg-open", """" & strUrl & """")
+                Else
+                    Process.Start(strUrl)
+                End If
+            End Sub
 
         Public Shared Async Function AuthorizeAsync(ksStore As OAuth2KeyStore) As Task
             Dim tlPort As New TcpListener(IPAddress.Loopback, 0)
