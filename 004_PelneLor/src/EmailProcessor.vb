@@ -4,6 +4,7 @@ Imports System.Text
 Imports MailKit.Security
 Imports MimeKit
 Imports Newtonsoft.Json.Linq
+Imports Valtatia.Logging
 Imports Valtatia.OAuth2.Core
 Imports Valtatia.OAuth2.Desktop
 Imports Valtatia.OAuth2.Smtp
@@ -135,8 +136,8 @@ Public Class EmailProcessor
     End Function
 
     ''' <summary>
-    ''' Splits a ';' or ',' separated list. Entries that are no address are left out and added to
-    ''' lstInvalid when one is given.
+    ''' Splits a ';' or ',' separated list. Entries that are no address are left out, logged and
+    ''' added to lstInvalid when one is given.
     ''' </summary>
     Public Shared Function ParseEmailAddresses(strAddresses As String, lstInvalid As List(Of String)) As List(Of MailAddress)
         Dim lstResult As New List(Of MailAddress)
@@ -145,6 +146,7 @@ Public Class EmailProcessor
             Try
                 lstResult.Add(New MailAddress(strEntry.Trim()))
             Catch ex As FormatException
+                Log.LogWarning($"Skipped the invalid email address ""{strEntry.Trim()}"".")
                 lstInvalid?.Add(strEntry.Trim())
             End Try
         Next
