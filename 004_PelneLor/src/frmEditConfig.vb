@@ -7,6 +7,7 @@ Public Class frmEditConfig
 
     Private WithEvents butOk As New Button With {.Text = "OK", .Name = "butOk"}
     Private WithEvents butCancel As New Button With {.Text = "Cancel", .Name = "butCancel"}
+    Private WithEvents butEmail As New Button With {.Text = "Email...", .Name = "butEmail"}
     Friend ReadOnly pgSettings As New PropertyGrid With {.Dock = DockStyle.Fill, .Name = "pgSettings"}
 
     Public Sub New()
@@ -15,7 +16,7 @@ Public Class frmEditConfig
         StartPosition = FormStartPosition.CenterScreen
 
         Dim pnlButtons As New FlowLayoutPanel With {.Dock = DockStyle.Bottom, .FlowDirection = FlowDirection.RightToLeft, .Height = 36}
-        pnlButtons.Controls.AddRange({butCancel, butOk})
+        pnlButtons.Controls.AddRange({butCancel, butOk, butEmail})
         Controls.AddRange({pgSettings, pnlButtons})
         AcceptButton = butOk
         CancelButton = butCancel
@@ -27,6 +28,12 @@ Public Class frmEditConfig
         Settings.SaveSettings()
         DialogResult = DialogResult.OK
         Close()
+    End Sub
+
+    Private Sub butEmail_Click(sender As Object, e As EventArgs) Handles butEmail.Click
+        Using frmEmail As New frmConfigEmail
+            frmEmail.ShowDialog(Me)
+        End Using
     End Sub
 
     Private Sub butCancel_Click(sender As Object, e As EventArgs) Handles butCancel.Click
