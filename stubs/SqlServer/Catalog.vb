@@ -3,7 +3,9 @@
 ' translated DDL calls. Column comments hold 'Name|declared type|default name|default text'.
 Public Module Catalog
     Public Const InitSql As String = "
-CREATE SCHEMA IF NOT EXISTS sys;
+DROP SCHEMA IF EXISTS sys CASCADE;
+CREATE SCHEMA sys;
+CREATE COLLATION IF NOT EXISTS public.tsql_ci (provider = icu, locale = 'und-u-ks-level2', deterministic = false);
 UPDATE pg_cast SET castcontext = 'a' WHERE castsource = 'integer'::regtype AND casttarget = 'boolean'::regtype;
 CREATE OR REPLACE FUNCTION public.tsql_bool_eq(boolean, integer) RETURNS boolean LANGUAGE sql IMMUTABLE AS 'SELECT $1 = ($2 <> 0)';
 CREATE OR REPLACE FUNCTION public.tsql_bool_ne(boolean, integer) RETURNS boolean LANGUAGE sql IMMUTABLE AS 'SELECT $1 <> ($2 <> 0)';
@@ -43,23 +45,23 @@ BEGIN
     WHEN 'numeric' THEN CASE WHEN ""precision"" <= 9 THEN 5 WHEN ""precision"" <= 19 THEN 9 WHEN ""precision"" <= 28 THEN 13 ELSE 17 END
     ELSE CASE WHEN p1 = 'max' THEN -1 WHEN tname IN ('nvarchar', 'nchar') THEN 2 * COALESCE(p1::int, 1) ELSE COALESCE(p1::int, 1) END END;
 END $f$;
-CREATE OR REPLACE VIEW sys.types AS SELECT v.user_type_id, v.user_type_id AS system_type_id, v.name::varchar(128) AS name FROM (VALUES
+CREATE OR REPLACE VIEW sys.types AS SELECT v.user_type_id, v.user_type_id AS system_type_id, v.name::varchar(128) COLLATE public.tsql_ci AS name FROM (VALUES
   (56, 'int'), (127, 'bigint'), (52, 'smallint'), (48, 'tinyint'), (104, 'bit'), (106, 'decimal'), (108, 'numeric'), (60, 'money'),
   (122, 'smallmoney'), (62, 'float'), (59, 'real'), (61, 'datetime'), (58, 'smalldatetime'), (42, 'datetime2'), (40, 'date'), (41, 'time'),
   (43, 'datetimeoffset'), (36, 'uniqueidentifier'), (231, 'nvarchar'), (167, 'varchar'), (239, 'nchar'), (175, 'char'), (99, 'ntext'),
   (35, 'text'), (165, 'varbinary'), (173, 'binary'), (34, 'image'), (241, 'xml')) v(user_type_id, name);
-CREATE OR REPLACE VIEW sys.schemas AS SELECT 1 AS schema_id, 'dbo'::varchar(128) AS name;
-CREATE OR REPLACE VIEW sys.tables AS SELECT c.oid::int AS object_id, COALESCE(obj_description(c.oid, 'pg_class'), c.relname)::varchar(128) AS name,
+CREATE OR REPLACE VIEW sys.schemas AS SELECT 1 AS schema_id, 'dbo'::varchar(128) COLLATE public.tsql_ci AS name;
+CREATE OR REPLACE VIEW sys.tables AS SELECT c.oid::int AS object_id, COALESCE(obj_description(c.oid, 'pg_class'), c.relname)::varchar(128) COLLATE public.tsql_ci AS name,
   1 AS schema_id, false AS is_ms_shipped, 'U'::varchar(2) AS type
   FROM pg_class c WHERE c.relkind IN ('r', 'p') AND c.relnamespace = 'public'::regnamespace;
-CREATE OR REPLACE VIEW sys.views AS SELECT c.oid::int AS object_id, COALESCE(sys.part(obj_description(c.oid, 'pg_class'), 1), c.relname)::varchar(128) AS name,
+CREATE OR REPLACE VIEW sys.views AS SELECT c.oid::int AS object_id, COALESCE(sys.part(obj_description(c.oid, 'pg_class'), 1), c.relname)::varchar(128) COLLATE public.tsql_ci AS name,
   1 AS schema_id, false AS is_ms_shipped, 'V'::varchar(2) AS type
   FROM pg_class c WHERE c.relkind = 'v' AND c.relnamespace = 'public'::regnamespace;
 CREATE OR REPLACE VIEW sys.sql_modules AS SELECT c.oid::int AS object_id,
   COALESCE(substring(obj_description(c.oid, 'pg_class') from '^[^|]*\|(.*)$'), 'CREATE VIEW ' || c.relname || ' AS ' || pg_get_viewdef(c.oid)) AS definition
   FROM pg_class c WHERE c.relkind = 'v' AND c.relnamespace = 'public'::regnamespace;
 CREATE OR REPLACE VIEW sys.columns AS SELECT a.attrelid::int AS object_id, a.attnum::int AS column_id,
-  COALESCE(sys.part(d.description, 1), a.attname)::varchar(128) AS name, ty.user_type_id, ty.system_type_id, ti.max_length, ti.""precision"", ti.scale,
+  COALESCE(sys.part(d.description, 1), a.attname)::varchar(128) COLLATE public.tsql_ci AS name, ty.user_type_id, ty.system_type_id, ti.max_length, ti.""precision"", ti.scale,
   NOT a.attnotnull AS is_nullable, a.attidentity <> '' AS is_identity, COALESCE(ad.oid::int, 0) AS default_object_id
   FROM pg_attribute a JOIN pg_class c ON c.oid = a.attrelid
   LEFT JOIN pg_description d ON d.objoid = a.attrelid AND d.classoid = 'pg_class'::regclass AND d.objsubid = a.attnum
@@ -68,14 +70,14 @@ CREATE OR REPLACE VIEW sys.columns AS SELECT a.attrelid::int AS object_id, a.att
   LEFT JOIN sys.types ty ON ty.name = ti.tname
   WHERE a.attnum > 0 AND NOT a.attisdropped AND c.relkind IN ('r', 'v', 'p') AND c.relnamespace = 'public'::regnamespace;
 CREATE OR REPLACE VIEW sys.default_constraints AS SELECT ad.oid::int AS object_id,
-  COALESCE(sys.part(d.description, 3), 'DF__' || c.relname || '__' || a.attname)::varchar(128) AS name, ad.adrelid::int AS parent_object_id,
+  COALESCE(sys.part(d.description, 3), 'DF__' || c.relname || '__' || a.attname)::varchar(128) COLLATE public.tsql_ci AS name, ad.adrelid::int AS parent_object_id,
   ad.adnum::int AS parent_column_id, COALESCE(sys.part(d.description, 4), '(' || pg_get_expr(ad.adbin, ad.adrelid) || ')') AS definition,
   1 AS schema_id, 'D'::varchar(2) AS type
   FROM pg_attrdef ad JOIN pg_class c ON c.oid = ad.adrelid JOIN pg_attribute a ON a.attrelid = ad.adrelid AND a.attnum = ad.adnum
   LEFT JOIN pg_description d ON d.objoid = ad.adrelid AND d.classoid = 'pg_class'::regclass AND d.objsubid = ad.adnum
   WHERE c.relnamespace = 'public'::regnamespace;
 CREATE OR REPLACE VIEW sys.indexes AS SELECT i.indrelid::int AS object_id, i.indexrelid::int AS index_id,
-  COALESCE(sys.part(obj_description(i.indexrelid, 'pg_class'), 1), ic.relname)::varchar(128) AS name, i.indisunique AS is_unique,
+  COALESCE(sys.part(obj_description(i.indexrelid, 'pg_class'), 1), ic.relname)::varchar(128) COLLATE public.tsql_ci AS name, i.indisunique AS is_unique,
   i.indisprimary AS is_primary_key, EXISTS (SELECT 1 FROM pg_constraint k WHERE k.conindid = i.indexrelid AND k.contype = 'u') AS is_unique_constraint,
   (CASE WHEN COALESCE(sys.part(obj_description(i.indexrelid, 'pg_class'), 2), CASE WHEN i.indisprimary THEN '1' END) = '1' THEN 1 ELSE 2 END)::smallint AS type
   FROM pg_index i JOIN pg_class ic ON ic.oid = i.indexrelid JOIN pg_class t ON t.oid = i.indrelid
@@ -85,7 +87,7 @@ CREATE OR REPLACE VIEW sys.index_columns AS SELECT i.indrelid::int AS object_id,
   (i.indoption[k.ord - 1] & 1) = 1 AS is_descending_key
   FROM pg_index i JOIN pg_class t ON t.oid = i.indrelid CROSS JOIN LATERAL unnest(i.indkey::int2[]) WITH ORDINALITY k(attnum, ord)
   WHERE t.relnamespace = 'public'::regnamespace AND k.attnum > 0;
-CREATE OR REPLACE VIEW sys.foreign_keys AS SELECT k.oid::int AS object_id, COALESCE(obj_description(k.oid, 'pg_constraint'), k.conname)::varchar(128) AS name,
+CREATE OR REPLACE VIEW sys.foreign_keys AS SELECT k.oid::int AS object_id, COALESCE(obj_description(k.oid, 'pg_constraint'), k.conname)::varchar(128) COLLATE public.tsql_ci AS name,
   k.conrelid::int AS parent_object_id, k.confrelid::int AS referenced_object_id,
   (CASE k.confdeltype WHEN 'c' THEN 1 WHEN 'n' THEN 2 WHEN 'd' THEN 3 ELSE 0 END)::smallint AS delete_referential_action,
   (CASE k.confupdtype WHEN 'c' THEN 1 WHEN 'n' THEN 2 WHEN 'd' THEN 3 ELSE 0 END)::smallint AS update_referential_action,
@@ -124,7 +126,8 @@ BEGIN
   SELECT pg_get_expr(ad.adbin, ad.adrelid) INTO d FROM pg_attrdef ad JOIN pg_attribute a ON a.attrelid = ad.adrelid AND a.attnum = ad.adnum
     WHERE ad.adrelid = t::regclass AND a.attname = col;
   IF d IS NOT NULL THEN EXECUTE format('ALTER TABLE %s ALTER COLUMN %I DROP DEFAULT', t::regclass, col); END IF;
-  EXECUTE format('ALTER TABLE %s ALTER COLUMN %I TYPE %s USING %I::%s', t::regclass, col, pg, col, pg);
+  EXECUTE format('ALTER TABLE %s ALTER COLUMN %I TYPE %s%s USING %I::%s', t::regclass, col, pg,
+    CASE WHEN pg ~ '^(text|varchar|char\()' THEN ' COLLATE public.tsql_ci' ELSE '' END, col, pg);
   IF d IS NOT NULL THEN
     BEGIN EXECUTE format('ALTER TABLE %s ALTER COLUMN %I SET DEFAULT %s', t::regclass, col, d); EXCEPTION WHEN others THEN NULL; END;
   END IF;

@@ -490,7 +490,8 @@ Public Class Translator
     ''' <summary>A column definition; meta receives the CALL that records its SQL Server name, type and default.</summary>
     Private Function ColumnDef(t As List(Of Tok), a As Integer, b As Integer, table As String, meta As List(Of String)) As String
         Dim col = t(a).V, i = a + 1, sqlText As String = Nothing
-        Dim sb As New StringBuilder(Q(col) & " " & ReadType(t, i, sqlText))
+        Dim pg = ReadType(t, i, sqlText)
+        Dim sb As New StringBuilder(Q(col) & " " & pg & If(IsText(pg), " COLLATE tsql_ci", ""))
         Dim conName As String = Nothing, dfName As String = Nothing, dfDef As String = Nothing
         While i < b
             Dim k = t(i)
@@ -511,7 +512,7 @@ Public Class Translator
                 ElseIf Op(t, i + 2, "(") Then
                     e = Match(t, i + 2) + 1
                 End If
-                dfDef = Raw(t, i + 1, e) : If Not dfDef.StartsWith("(") Then dfDef = "(" & dfDef & ")"
+                dfDef = DefaultText(Raw(t, i + 1, e))
                 dfName = If(conName, "DF__" & table & "__" & col & "__" & Guid.NewGuid.ToString("N").Substring(0, 8).ToUpperInvariant)
                 sb.Append(" DEFAULT " & Gen(t, i + 1, e)) : i = e - 1
             ElseIf k.Is("PRIMARY") Then
@@ -525,6 +526,22 @@ Public Class Translator
         End While
         If meta IsNot Nothing Then meta.Add("CALL sys.colmeta(" & Lit(Q(table)) & ", " & Lit(col.ToLowerInvariant) & ", ARRAY[" & Lit(col) & ", " & Lit(sqlText) & ", " & Lit(If(dfName, "")) & ", " & Lit(If(dfDef, "")) & "])")
         Return sb.ToString
+    End Function
+
+    ''' <summary>String columns compare case-insensitively, as under SQL Server's default collation.</summary>
+    Public Shared Function IsText(pg As String) As Boolean
+        Return pg = "text" OrElse pg.StartsWith("varchar") OrElse pg.StartsWith("char(")
+    End Function
+
+    ''' <summary>A default as sys.default_constraints shows it: ((0)) for numbers, (getdate()), (N'x').</summary>
+    Private Shared Function DefaultText(raw As String) As String
+        Dim core = raw.Trim()
+        While core.StartsWith("(") AndAlso core.EndsWith(")") AndAlso Match(Tokenize(core), 0) = Tokenize(core).Count - 1
+            core = core.Substring(1, core.Length - 2).Trim()
+        End While
+        If RegularExpressions.Regex.IsMatch(core, "^[-+]?[0-9.]+$") Then Return "((" & core & "))"
+        If RegularExpressions.Regex.IsMatch(core, "^\w+\(\)$") Then core = core.ToLowerInvariant
+        Return "(" & core & ")"
     End Function
 
     Private Shared Function IsConstraint(k As Tok) As Boolean
@@ -598,7 +615,7 @@ Public Class Translator
                 If t(a).Is("CONSTRAINT") AndAlso a + 2 < x.B AndAlso t(a + 2).Is("DEFAULT") Then conName = t(a + 1).V : a += 2
                 If t(a).Is("DEFAULT") Then
                     Dim fr = FindTop(t, a, x.B, "FOR"), col = t(fr + 1).V
-                    Dim def = Raw(t, a + 1, fr) : If Not def.StartsWith("(") Then def = "(" & def & ")"
+                    Dim def = DefaultText(Raw(t, a + 1, fr))
                     parts.Add("ALTER TABLE " & tbl & " ALTER COLUMN " & Q(col) & " SET DEFAULT " & Gen(t, a + 1, fr))
                     meta.Add("CALL sys.colmeta(" & Lit(tbl) & ", " & Lit(col.ToLowerInvariant) & ", ARRAY[NULL, NULL, " & Lit(If(conName, "DF__" & name & "__" & col & "__" & Guid.NewGuid.ToString("N").Substring(0, 8).ToUpperInvariant)) & ", " & Lit(def) & "])")
                 ElseIf IsConstraint(t(a)) Then
