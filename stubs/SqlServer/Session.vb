@@ -367,8 +367,8 @@ Public Class Session
                 If inTx Then Exec("ROLLBACK TO SAVEPOINT tsql_stmt")
             Catch
             End Try
-            If Environment.GetEnvironmentVariable("SQLSERVER_STANDIN_DEBUG") IsNot Nothing Then Console.WriteLine(String.Join(" | ", st.Parts) & vbLf & ex.ToString)
             Dim pe = TryCast(ex, PostgresException)
+            Console.WriteLine("failed: " & ex.Message & " in: " & String.Join("; ", st.Parts))
             WriteError(w, If(pe Is Nothing, 50000, ErrorNumber(pe)), If(pe Is Nothing, ex.Message, pe.MessageText), rpc)
             Return False
         End Try

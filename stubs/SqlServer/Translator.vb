@@ -536,7 +536,7 @@ Public Class Translator
     ''' <summary>A default as sys.default_constraints shows it: ((0)) for numbers, (getdate()), (N'x').</summary>
     Private Shared Function DefaultText(raw As String) As String
         Dim core = raw.Trim()
-        While core.StartsWith("(") AndAlso core.EndsWith(")") AndAlso Match(Tokenize(core), 0) = Tokenize(core).Count - 1
+        While core.StartsWith("(") AndAlso Match(Tokenize(core), 0) = Tokenize(core).Count - 1
             core = core.Substring(1, core.Length - 2).Trim()
         End While
         If RegularExpressions.Regex.IsMatch(core, "^[-+]?[0-9.]+$") Then Return "((" & core & "))"
