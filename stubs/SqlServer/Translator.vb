@@ -227,12 +227,20 @@ Public Class Translator
                     Else
                         n = t(i + 1).V : i += 2
                     End If
-                    beforeClose(depth) = " LIMIT " & n
+                    If i < b AndAlso t(i).Is("PERCENT") Then
+                        i += 1
+                    Else
+                        beforeClose(depth) = " LIMIT " & n
+                    End If
                 End If
                 Continue While
             End If
             If k.Is("GETDATE", "SYSDATETIME") AndAlso Op(t, i + 1, "(") Then
                 put("LOCALTIMESTAMP") : i += 3 : Continue While
+            End If
+            If k.Is("CONVERT") AndAlso Op(t, i + 1, "(") Then
+                Dim e = Match(t, i + 1), args = SplitTop(t, i + 2, e), j = i + 2, st As String = Nothing
+                put("CAST(" & Gen(t, args(1).A, args(1).B) & " AS " & ReadType(t, j, st) & ")") : i = e + 1 : Continue While
             End If
             If k.Is("COUNT", "COUNT_BIG") AndAlso Op(t, i + 1, "(") Then
                 put("CAST(COUNT") : afterClose(depth + 1) = If(k.Is("COUNT"), " AS integer)", " AS bigint)") : i += 1 : Continue While
@@ -250,6 +258,9 @@ Public Class Translator
                 sb.Append(")")
                 If afterClose.TryGetValue(depth, s) Then sb.Append(s) : afterClose.Remove(depth)
                 depth -= 1 : i += 1 : Continue While
+            End If
+            If k.Is("LIKE") AndAlso i + 1 < b AndAlso "svqn".IndexOf(t(i + 1).K) >= 0 Then
+                put("ILIKE " & Emit(t(i + 1)) & " COLLATE ""default""") : i += 2 : Continue While
             End If
             If k.Is("ISNULL") Then
                 put("COALESCE")
