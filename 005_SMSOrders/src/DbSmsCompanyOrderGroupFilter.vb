@@ -1,12 +1,13 @@
 Imports System.Data.SqlClient
 Imports System.ComponentModel
 
+Namespace Global.Valtatia.SMSOrders
 ''' <summary>
 ''' One row of CompanyOrderGroupFilters with change tracking. Setters mark the record dirty and
 ''' Save writes it. The shared methods load, bulk-merge, sync or bulk-delete lists through a
 ''' #Source temp table.
 ''' </summary>
-Friend Class DbSmsCompanyOrderGroupFilter
+Public Class DbSmsCompanyOrderGroupFilter
     Implements INotifyPropertyChanged
 #Region " Implements INotifyPropertyChanged "
     Public Event PropertyChanged As System.ComponentModel.PropertyChangedEventHandler Implements System.ComponentModel.INotifyPropertyChanged.PropertyChanged
@@ -772,6 +773,12 @@ Friend Class DbSmsCompanyOrderGroupFilter
         End Using
     End Function
 
+    Public Shared Async Function LoadAllActiveAsync(ByVal scConnection As SqlConnection, Optional ByVal stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsCompanyOrderGroupFilter))
+        Using scCommand As SqlCommand = DbSmsCompanyOrderGroupFilter.CreateSelect({"[CompanyOrderGroupFilterActive] = 1"}, Nothing, Nothing, scConnection, stTransaction)
+            Return Await DbSmsCompanyOrderGroupFilter.LoadFromCommandListAsync(scCommand)
+        End Using
+    End Function
+
 #End Region
 
 #Region " Changes Structure "
@@ -994,3 +1001,4 @@ Friend Class DbSmsCompanyOrderGroupFilter
 #End Region
 
 End Class
+End Namespace
