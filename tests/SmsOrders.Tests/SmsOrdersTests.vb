@@ -90,6 +90,14 @@ Public Class SmsOrdersTests
     End Sub
 
     <Fact>
+    Public Sub SpecifiedPriceIsKept()
+        Dim soOrder = NewOrder(10, "A100")
+        soOrder.UseSpecifiedPrice = True
+        soOrder.OrderItems(0).PriceExTax = 3.33D
+        Assert.Equal(3.33D, Prices(SMSImport.Import(m_scSms, m_scIxrorio, soOrder))(1))
+    End Sub
+
+    <Fact>
     Public Sub MissingProductFailsTheImportUnlessIgnored()
         Dim ex = Assert.Throws(Of SMSImportProductsNotFoundException)(Function() SMSImport.Import(m_scSms, m_scIxrorio, NewOrder(10, "A100", "ZZZ")))
         Assert.Equal("ZZZ", ex.FailedItems.Single().OrderLine.ProductCode)
@@ -162,7 +170,11 @@ Public Class SmsOrdersTests
             Dim ex = Assert.Throws(Of SMSImportProductsNotFoundException)(Function() SMSImport.ImportRemote("http://127.0.0.1:18377/ReceiveSoap", "secret", soMissing))
             Assert.Same(soMissing.OrderItems(1), ex.OrderItems.Single())
             Assert.Throws(Of SMSImportException)(Function() SMSImport.ImportRemote("http://127.0.0.1:18377/ReceiveSoap", "wrong", NewOrder(10, "A100")))
-            Assert.Single(Rows("SELECT [OrderID] FROM [Orders]"))
+
+            Dim intSpotlessID = SMSImport.ImportSpotlessRemote("http://127.0.0.1:18377/ElriRex", "secret", NewOrder(10, "B200"), "PAY-9", "BR", "AX")
+            Assert.Equal(intSpotlessID, Rows("SELECT [OrderID] FROM [SpotlessProcessedOrders] WHERE [PayloadID] = 'PAY-9'").Single()(0))
+            Assert.Throws(Of SMSImportException)(Function() SMSImport.ImportSpotlessRemote("http://127.0.0.1:18377/ElriRex", "secret", NewOrder(10, "B200"), "PAY-9", "BR", "AX"))
+            Assert.Equal(2, Rows("SELECT [OrderID] FROM [Orders]").Count)
         End Using
     End Sub
 
