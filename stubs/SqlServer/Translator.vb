@@ -262,6 +262,9 @@ Public Class Translator
             If k.Is("LIKE") AndAlso i + 1 < b AndAlso "svqn".IndexOf(t(i + 1).K) >= 0 Then
                 put("ILIKE " & Emit(t(i + 1)) & " COLLATE ""default""") : i += 2 : Continue While
             End If
+            If k.K = "v"c AndAlso i + 1 < b AndAlso t(i + 1).Is("IS") AndAlso Not TableVars.Contains(Q(k.V)) Then
+                put("CAST(" & Emit(k) & " AS text)") : i += 1 : Continue While
+            End If
             If k.Is("ISNULL") Then
                 put("COALESCE")
             ElseIf k.Is("NEWID") Then
