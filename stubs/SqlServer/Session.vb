@@ -349,7 +349,7 @@ Public Class Session
                     Using rd = c.ExecuteReader()
                         Do
                             If rd.FieldCount > 0 Then
-                                Dim n = WriteResult(w, rd)
+                                Dim n = WriteResult(w, rd, part.Contains("""sys""."))
                                 w.Done(doneTok, &H11, &HC1, n)
                                 results += 1
                             End If
@@ -378,11 +378,12 @@ Public Class Session
         Return True
     End Function
 
-    ''' <summary>Writes COLMETADATA and the rows of the current result; returns the row count.</summary>
-    Private Function WriteResult(w As TdsWriter, rd As NpgsqlDataReader) As Integer
+    ''' <summary>Writes COLMETADATA and the rows of the current result; returns the row count. In sys.* reads
+    ''' the smallint columns SQL Server types as tinyint (precision, scale, ...) go out as tinyint.</summary>
+    Private Function WriteResult(w As TdsWriter, rd As NpgsqlDataReader, catalogRead As Boolean) As Integer
         Dim cols As New List(Of ColInfo)
         For i = 0 To rd.FieldCount - 1
-            cols.Add(ColFor(rd.GetName(i), rd.GetDataTypeName(i)))
+            cols.Add(ColFor(rd.GetName(i), rd.GetDataTypeName(i), catalogRead))
         Next
         Dim rows As New List(Of Object())
         While rd.Read()
@@ -409,13 +410,13 @@ Public Class Session
     Private Shared ReadOnly TinyNames As New HashSet(Of String) From {"precision", "scale", "key_ordinal", "type", "delete_referential_action", "update_referential_action"}
     Private Shared ReadOnly TypeRx As New Regex("^([a-z ]+?)(?:\((\d+)(?:,\s*(\d+))?\))?( without time zone| with time zone)?$")
 
-    Private Shared Function ColFor(name As String, pgType As String) As ColInfo
+    Private Shared Function ColFor(name As String, pgType As String, Optional catalogRead As Boolean = False) As ColInfo
         Dim m = TypeRx.Match(pgType)
         Dim baseT = If(m.Success, m.Groups(1).Value & m.Groups(4).Value, pgType)
         Dim a1 = If(m.Success AndAlso m.Groups(2).Success, CInt(m.Groups(2).Value), -1)
         Dim a2 = If(m.Success AndAlso m.Groups(3).Success, CInt(m.Groups(3).Value), 0)
         Select Case baseT
-            Case "smallint" : Return New ColInfo(name, ColKind.Int, If(TinyNames.Contains(name), 1, 2))
+            Case "smallint" : Return New ColInfo(name, ColKind.Int, If(catalogRead AndAlso TinyNames.Contains(name), 1, 2))
             Case "integer", "oid" : Return New ColInfo(name, ColKind.Int, 4)
             Case "bigint" : Return New ColInfo(name, ColKind.Int, 8)
             Case "boolean" : Return New ColInfo(name, ColKind.Bit)
