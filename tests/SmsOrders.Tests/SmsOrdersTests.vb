@@ -144,6 +144,18 @@ Public Class SmsOrdersTests
     End Sub
 
     <Fact>
+    Public Sub SearchFindsOrdersWithTheirLines()
+        Dim soWeb = NewOrder(10, "A100", "C300")
+        soWeb.OrderSource = "Web"
+        Dim intWebID = SMSImport.Import(m_scSms, m_scIxrorio, soWeb)
+        SMSImport.Import(m_scSms, m_scIxrorio, NewOrder(10, "B200"))
+
+        Dim soFound = SMSImport.SearchOrders(m_scSms, Nothing, Date.Today, intCustomerID:=10, strOrderSource:="Web").Single()
+        Assert.Equal({intWebID, 10}, {soFound.OrderID, soFound.CustomerID})
+        Assert.Equal({"1:8.0000", "3:6.2500"}, soFound.OrderItems.Select(Function(i) i.ProductID & ":" & i.Price.ToString("0.0000")).OrderBy(Function(x) x))
+    End Sub
+
+    <Fact>
     Public Sub SplitterMovesFilteredLinesToTheGroupsCompany()
         Dim gGroup = Guid.NewGuid()
         Exec(m_scSms, "INSERT INTO [CompanyOrderGroups] ([CompanyOrderGroupID], [SourceCompanyID], [CompanyOrderGroupActive]) VALUES ('" & gGroup.ToString() & "', 10, 1)")
