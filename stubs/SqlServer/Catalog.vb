@@ -120,9 +120,45 @@ BEGIN
         OR lower(sys.part(obj_description(conindid, 'pg_class'), 1)) = lower(n)) LIMIT 1), lower(n)));
   END IF;
 END $f$;
+CREATE SCHEMA IF NOT EXISTS tsql_state;
+CREATE TABLE IF NOT EXISTS tsql_state.pending_views (name text PRIMARY KEY, def text, note text, lvl int);
+CREATE OR REPLACE PROCEDURE sys.saveviews(t text) LANGUAGE plpgsql AS $f$
+DECLARE r record;
+BEGIN
+  IF to_regclass(t) IS NULL THEN RETURN; END IF;
+  FOR r IN WITH RECURSIVE deps(oid, lvl) AS (
+      SELECT rw.ev_class, 1 FROM pg_depend d JOIN pg_rewrite rw ON rw.oid = d.objid
+        WHERE d.classid = 'pg_rewrite'::regclass AND d.refobjid = to_regclass(t) AND rw.ev_class <> d.refobjid
+      UNION
+      SELECT rw.ev_class, deps.lvl + 1 FROM deps JOIN pg_depend d ON d.refobjid = deps.oid AND d.classid = 'pg_rewrite'::regclass
+        JOIN pg_rewrite rw ON rw.oid = d.objid WHERE rw.ev_class <> deps.oid)
+    SELECT c.relname::text AS name, pg_get_viewdef(c.oid) AS def, obj_description(c.oid, 'pg_class') AS note, max(deps.lvl) AS lvl
+      FROM deps JOIN pg_class c ON c.oid = deps.oid GROUP BY c.oid, c.relname
+  LOOP
+    INSERT INTO tsql_state.pending_views VALUES (r.name, r.def, r.note, r.lvl)
+      ON CONFLICT (name) DO UPDATE SET def = EXCLUDED.def, note = EXCLUDED.note, lvl = EXCLUDED.lvl;
+  END LOOP;
+  FOR r IN SELECT name FROM tsql_state.pending_views LOOP
+    EXECUTE format('DROP VIEW IF EXISTS %I CASCADE', r.name);
+  END LOOP;
+END $f$;
+CREATE OR REPLACE PROCEDURE sys.retryviews() LANGUAGE plpgsql AS $f$
+DECLARE r record;
+BEGIN
+  DELETE FROM tsql_state.pending_views p WHERE to_regclass(quote_ident(p.name)) IS NOT NULL;
+  FOR r IN SELECT * FROM tsql_state.pending_views ORDER BY lvl LOOP
+    BEGIN
+      EXECUTE format('CREATE VIEW %I AS %s', r.name, r.def);
+      IF r.note IS NOT NULL THEN EXECUTE format('COMMENT ON VIEW %I IS %L', r.name, r.note); END IF;
+      DELETE FROM tsql_state.pending_views WHERE name = r.name;
+    EXCEPTION WHEN others THEN NULL;
+    END;
+  END LOOP;
+END $f$;
 CREATE OR REPLACE PROCEDURE sys.altercolumn(t text, col text, pg text, nn boolean) LANGUAGE plpgsql AS $f$
 DECLARE d text;
 BEGIN
+  CALL sys.saveviews(t);
   SELECT pg_get_expr(ad.adbin, ad.adrelid) INTO d FROM pg_attrdef ad JOIN pg_attribute a ON a.attrelid = ad.adrelid AND a.attnum = ad.adnum
     WHERE ad.adrelid = t::regclass AND a.attname = col;
   IF d IS NOT NULL THEN EXECUTE format('ALTER TABLE %s ALTER COLUMN %I DROP DEFAULT', t::regclass, col); END IF;

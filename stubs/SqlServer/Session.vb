@@ -13,7 +13,8 @@ Public Class Session
         Public Type As Integer, Status As Integer, Data As Byte()
     End Class
 
-    Private Shared NextTx As Long
+    Private Shared NextTx As Long, SchemaVersion As Integer
+    Private NamesVersion As Integer = -1, Names As New Dictionary(Of String, String)
     Private ReadOnly Client As TcpClient, Net As NetworkStream
     Private ReadOnly Gate As New Object
     Private Pg As NpgsqlConnection
@@ -333,6 +334,7 @@ Public Class Session
     Private Function RunStmt(w As TdsWriter, st As PgStmt, prms As List(Of NpgsqlParameter), rpc As Boolean) As Boolean
         Dim inTx = TxId <> 0, wrap = TxId = 0 AndAlso st.Parts.Count > 1
         Dim doneTok = If(rpc, &HFF, &HFD), total As Long = 0, results = 0
+        If NamesVersion <> SchemaVersion Then LoadNames()
         If inTx Then Exec("SAVEPOINT tsql_stmt")
         If wrap Then Exec("BEGIN")
         Try
@@ -372,18 +374,37 @@ Public Class Session
             WriteError(w, If(pe Is Nothing, 50000, ErrorNumber(pe)), If(pe Is Nothing, ex.Message, pe.MessageText), rpc)
             Return False
         End Try
+        If st.Cmd = 0 AndAlso Not st.Parts.Any(Function(x) x.Contains("""#")) Then
+            Interlocked.Increment(SchemaVersion)
+            Exec("CALL sys.retryviews()")
+        End If
         If results = 0 AndAlso st.Cmd >= 0 Then
             If st.Cmd = 0 Then w.Done(doneTok, 1, 0, 0) Else w.Done(doneTok, &H11, st.Cmd, total)
         End If
         Return True
     End Function
 
+    ''' <summary>Result columns of tables come back under their declared names, as SQL Server returns them.</summary>
+    Private Sub LoadNames()
+        NamesVersion = SchemaVersion
+        Names.Clear()
+        Using c As New NpgsqlCommand("SELECT a.attname::text, sys.part(d.description, 1) FROM pg_description d JOIN pg_attribute a ON a.attrelid = d.objoid AND a.attnum = d.objsubid WHERE d.classoid = 'pg_class'::regclass AND d.objsubid > 0", Pg)
+            Using rd = c.ExecuteReader()
+                While rd.Read()
+                    If Not rd.IsDBNull(1) Then Names(rd.GetString(0)) = rd.GetString(1)
+                End While
+            End Using
+        End Using
+    End Sub
+
     ''' <summary>Writes COLMETADATA and the rows of the current result; returns the row count. In sys.* reads
     ''' the smallint columns SQL Server types as tinyint (precision, scale, ...) go out as tinyint.</summary>
     Private Function WriteResult(w As TdsWriter, rd As NpgsqlDataReader, catalogRead As Boolean) As Integer
         Dim cols As New List(Of ColInfo)
         For i = 0 To rd.FieldCount - 1
-            cols.Add(ColFor(rd.GetName(i), rd.GetDataTypeName(i), catalogRead))
+            Dim name As String = Nothing
+            If Not Names.TryGetValue(rd.GetName(i), name) Then name = rd.GetName(i)
+            cols.Add(ColFor(name, rd.GetDataTypeName(i), catalogRead))
         Next
         Dim rows As New List(Of Object())
         While rd.Read()

@@ -328,6 +328,18 @@ Public Class Translator
             s.Parts.Add("COMMENT ON VIEW " & Q(name) & " IS " & Lit(name & "|" & Raw(t, 0, n)))
         ElseIf f.Is("ALTER") AndAlso t(1).Is("TABLE") Then
             AlterTable(t, s.Parts)
+        ElseIf f.Is("DROP") AndAlso t(1).Is("TABLE", "VIEW") AndAlso Not t.Any(Function(x) x.K = "t"c) Then
+            ' SQL Server keeps views over a dropped table (they work again once it is back); PostgreSQL
+            ' does not, so such views are saved, dropped and re-created after later DDL.
+            Dim i = 2, ifExists = t(2).Is("IF")
+            If ifExists Then i = 4
+            Dim name = NameAt(t, i)
+            If t(1).Is("TABLE") Then
+                s.Parts.Add("CALL sys.saveviews(" & Lit(Q(name)) & ")")
+            Else
+                s.Parts.Add("DELETE FROM tsql_state.pending_views WHERE name = " & Lit(name.ToLowerInvariant))
+            End If
+            s.Parts.Add("DROP " & t(1).V.ToUpperInvariant & If(ifExists, " IF EXISTS ", " ") & Q(name))
         ElseIf f.Is("DROP") AndAlso t(1).Is("INDEX") Then
             Dim i = 2, name = NameAt(t, i)
             s.Parts.Add("DROP INDEX IF EXISTS " & Q(name))
@@ -651,6 +663,7 @@ Public Class Translator
                 If t(a).Is("COLUMN", "CONSTRAINT") Then kind = t(a).V.ToUpperInvariant : a += 1
                 If t(a).Is("IF") Then a += 2
                 If kind = "COLUMN" Then
+                    parts.Add("CALL sys.saveviews(" & Lit(tbl) & ")")
                     parts.Add("ALTER TABLE " & tbl & " DROP COLUMN " & Q(t(a).V))
                 Else
                     parts.Add("CALL sys.dropconstraint(" & Lit(tbl) & ", " & Lit(t(a).V) & ")")
