@@ -227,12 +227,20 @@ Public Class Translator
                     Else
                         n = t(i + 1).V : i += 2
                     End If
-                    beforeClose(depth) = " LIMIT " & n
+                    If i < b AndAlso t(i).Is("PERCENT") Then
+                        i += 1
+                    Else
+                        beforeClose(depth) = " LIMIT " & n
+                    End If
                 End If
                 Continue While
             End If
             If k.Is("GETDATE", "SYSDATETIME") AndAlso Op(t, i + 1, "(") Then
                 put("LOCALTIMESTAMP") : i += 3 : Continue While
+            End If
+            If k.Is("CONVERT") AndAlso Op(t, i + 1, "(") Then
+                Dim e = Match(t, i + 1), args = SplitTop(t, i + 2, e), j = i + 2, st As String = Nothing
+                put("CAST(" & Gen(t, args(1).A, args(1).B) & " AS " & ReadType(t, j, st) & ")") : i = e + 1 : Continue While
             End If
             If k.Is("COUNT", "COUNT_BIG") AndAlso Op(t, i + 1, "(") Then
                 put("CAST(COUNT") : afterClose(depth + 1) = If(k.Is("COUNT"), " AS integer)", " AS bigint)") : i += 1 : Continue While
@@ -250,6 +258,12 @@ Public Class Translator
                 sb.Append(")")
                 If afterClose.TryGetValue(depth, s) Then sb.Append(s) : afterClose.Remove(depth)
                 depth -= 1 : i += 1 : Continue While
+            End If
+            If k.Is("LIKE") AndAlso i + 1 < b AndAlso "svqn".IndexOf(t(i + 1).K) >= 0 Then
+                put("ILIKE " & Emit(t(i + 1)) & " COLLATE ""default""") : i += 2 : Continue While
+            End If
+            If k.K = "v"c AndAlso i + 1 < b AndAlso t(i + 1).Is("IS") AndAlso Not TableVars.Contains(Q(k.V)) Then
+                put("CAST(" & Emit(k) & " AS text)") : i += 1 : Continue While
             End If
             If k.Is("ISNULL") Then
                 put("COALESCE")
@@ -490,7 +504,8 @@ Public Class Translator
     ''' <summary>A column definition; meta receives the CALL that records its SQL Server name, type and default.</summary>
     Private Function ColumnDef(t As List(Of Tok), a As Integer, b As Integer, table As String, meta As List(Of String)) As String
         Dim col = t(a).V, i = a + 1, sqlText As String = Nothing
-        Dim sb As New StringBuilder(Q(col) & " " & ReadType(t, i, sqlText))
+        Dim pg = ReadType(t, i, sqlText)
+        Dim sb As New StringBuilder(Q(col) & " " & pg & If(IsText(pg), " COLLATE tsql_ci", ""))
         Dim conName As String = Nothing, dfName As String = Nothing, dfDef As String = Nothing
         While i < b
             Dim k = t(i)
@@ -511,7 +526,7 @@ Public Class Translator
                 ElseIf Op(t, i + 2, "(") Then
                     e = Match(t, i + 2) + 1
                 End If
-                dfDef = Raw(t, i + 1, e) : If Not dfDef.StartsWith("(") Then dfDef = "(" & dfDef & ")"
+                dfDef = DefaultText(Raw(t, i + 1, e))
                 dfName = If(conName, "DF__" & table & "__" & col & "__" & Guid.NewGuid.ToString("N").Substring(0, 8).ToUpperInvariant)
                 sb.Append(" DEFAULT " & Gen(t, i + 1, e)) : i = e - 1
             ElseIf k.Is("PRIMARY") Then
@@ -525,6 +540,22 @@ Public Class Translator
         End While
         If meta IsNot Nothing Then meta.Add("CALL sys.colmeta(" & Lit(Q(table)) & ", " & Lit(col.ToLowerInvariant) & ", ARRAY[" & Lit(col) & ", " & Lit(sqlText) & ", " & Lit(If(dfName, "")) & ", " & Lit(If(dfDef, "")) & "])")
         Return sb.ToString
+    End Function
+
+    ''' <summary>String columns compare case-insensitively, as under SQL Server's default collation.</summary>
+    Public Shared Function IsText(pg As String) As Boolean
+        Return pg = "text" OrElse pg.StartsWith("varchar") OrElse pg.StartsWith("char(")
+    End Function
+
+    ''' <summary>A default as sys.default_constraints shows it: ((0)) for numbers, (getdate()), (N'x').</summary>
+    Private Shared Function DefaultText(raw As String) As String
+        Dim core = raw.Trim()
+        While core.StartsWith("(") AndAlso Match(Tokenize(core), 0) = Tokenize(core).Count - 1
+            core = core.Substring(1, core.Length - 2).Trim()
+        End While
+        If RegularExpressions.Regex.IsMatch(core, "^[-+]?[0-9.]+$") Then Return "((" & core & "))"
+        If RegularExpressions.Regex.IsMatch(core, "^\w+\(\)$") Then core = core.ToLowerInvariant
+        Return "(" & core & ")"
     End Function
 
     Private Shared Function IsConstraint(k As Tok) As Boolean
@@ -598,7 +629,7 @@ Public Class Translator
                 If t(a).Is("CONSTRAINT") AndAlso a + 2 < x.B AndAlso t(a + 2).Is("DEFAULT") Then conName = t(a + 1).V : a += 2
                 If t(a).Is("DEFAULT") Then
                     Dim fr = FindTop(t, a, x.B, "FOR"), col = t(fr + 1).V
-                    Dim def = Raw(t, a + 1, fr) : If Not def.StartsWith("(") Then def = "(" & def & ")"
+                    Dim def = DefaultText(Raw(t, a + 1, fr))
                     parts.Add("ALTER TABLE " & tbl & " ALTER COLUMN " & Q(col) & " SET DEFAULT " & Gen(t, a + 1, fr))
                     meta.Add("CALL sys.colmeta(" & Lit(tbl) & ", " & Lit(col.ToLowerInvariant) & ", ARRAY[NULL, NULL, " & Lit(If(conName, "DF__" & name & "__" & col & "__" & Guid.NewGuid.ToString("N").Substring(0, 8).ToUpperInvariant)) & ", " & Lit(def) & "])")
                 ElseIf IsConstraint(t(a)) Then
