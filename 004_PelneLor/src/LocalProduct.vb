@@ -8,7 +8,7 @@ Imports System.Security.Cryptography
 ''' names and an image hash that are all fixed at construction.
 ''' </summary>
 <DebuggerDisplay("{ProductID}: {ProductDescription} @ {ProductPriceExTax} ({DefaultUom})")>
-Public Class LocalProduct
+Partial Public Class LocalProduct
 
     ''' <summary>
     ''' This is the name of the alternate data stream that caches image hashes. Renaming it orphans

@@ -62,6 +62,7 @@ Public Class LocalSyncData
         Dim dicLocalBarcodesByComposite As Dictionary(Of BarcodeCompositeKey, LocalBarcode)
         Dim dicLocalBarcodesByPLU As Dictionary(Of String, List(Of LocalBarcode))
         Dim dicLocalCompanyProductNotes As Dictionary(Of Guid, LocalCompanyProductNote)
+        Dim eachMeasure, kiloMeasure As LocalUnitOfMeasure
 
         ' Both connections stay open for the whole load, because several loaders read from both
         ' databases. All filtering below works in memory only, after they are closed.
@@ -81,8 +82,8 @@ Public Class LocalSyncData
             dicLocalUomTranslation = LocalUomTranslation.Load(smsConnection)
             dicLocalMeasures = LocalUnitOfMeasure.Load(smsConnection)
             ' Get each measures
-            Dim eachMeasure = LocalUnitOfMeasure.FindUnitOfMeasure(dicLocalMeasures, swsSupplier.ProductMeasureEach)
-            Dim kiloMeasure = LocalUnitOfMeasure.FindUnitOfMeasure(dicLocalMeasures, swsSupplier.ProductMeasureKilo)
+            eachMeasure = LocalUnitOfMeasure.FindUnitOfMeasure(dicLocalMeasures, swsSupplier.ProductMeasureEach)
+            kiloMeasure = LocalUnitOfMeasure.FindUnitOfMeasure(dicLocalMeasures, swsSupplier.ProductMeasureKilo)
 
             ' Both measures must exist before products are loaded, since the product loader
             ' receives them and the fallback units after filtering use them.
@@ -399,6 +400,7 @@ Public Class LocalSyncData
         Dim dicLocalBarcodesByComposite As Dictionary(Of BarcodeCompositeKey, LocalBarcode)
         Dim dicLocalBarcodesByPLU As Dictionary(Of String, List(Of LocalBarcode))
         Dim dicLocalCompanyProductNotes As Dictionary(Of Guid, LocalCompanyProductNote)
+        Dim eachMeasure, kiloMeasure As LocalUnitOfMeasure
 
         Using smsConnection = New SqlConnection(swsSupplier.SMSConnectionString), ixrorioConnection = New SqlConnection(swsSupplier.IXRORIOConnectionString)
             ' Load data
@@ -413,8 +415,8 @@ Public Class LocalSyncData
             dicLocalUomTranslation = Await LocalUomTranslation.LoadAsync(smsConnection)
             dicLocalMeasures = Await LocalUnitOfMeasure.LoadAsync(smsConnection)
             ' Get each measures
-            Dim eachMeasure = LocalUnitOfMeasure.FindUnitOfMeasure(dicLocalMeasures, swsSupplier.ProductMeasureEach)
-            Dim kiloMeasure = LocalUnitOfMeasure.FindUnitOfMeasure(dicLocalMeasures, swsSupplier.ProductMeasureKilo)
+            eachMeasure = LocalUnitOfMeasure.FindUnitOfMeasure(dicLocalMeasures, swsSupplier.ProductMeasureEach)
+            kiloMeasure = LocalUnitOfMeasure.FindUnitOfMeasure(dicLocalMeasures, swsSupplier.ProductMeasureKilo)
 
             If eachMeasure Is Nothing Then Throw New ApplicationException("UOM for settings value ProductMeasureEach not found")
             If kiloMeasure Is Nothing Then Throw New ApplicationException("UOM for settings value ProductMeasureKilo not found")

@@ -7,6 +7,7 @@ Module modDeclarations
     ''' Keys each item by the public property named in strProperty, read by reflection. The name
     ''' must exist on TValue, or the first item throws. Empty input gives an empty dictionary.
     ''' </summary>
+    <Runtime.CompilerServices.Extension()>
     Public Function ToDictionary(Of Tkey, TValue)(ieSource As IEnumerable(Of TValue), strProperty As String) As Dictionary(Of Tkey, TValue)
         Dim dicReturn As New Dictionary(Of Tkey, TValue)
         Dim objProperty As Reflection.PropertyInfo = GetType(TValue).GetProperty(strProperty)
@@ -28,6 +29,7 @@ Module modDeclarations
     ''' With blnUpperCase, "abc" and "ABC" become one key and the later item wins. A Nothing
     ''' property value throws, either in ToUpper or in Add.
     ''' </summary>
+    <Runtime.CompilerServices.Extension()>
     Public Function ToDictionary(Of TValue)(ieSource As IEnumerable(Of TValue), strProperty As String, Optional blnUpperCase As Boolean = False) As Dictionary(Of String, TValue)
         Dim dicReturn As New Dictionary(Of String, TValue)
         Dim objProperty As Reflection.PropertyInfo = GetType(TValue).GetProperty(strProperty)
