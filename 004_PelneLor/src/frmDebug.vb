@@ -11,7 +11,47 @@ Public Class frmDebug
         InitializeComponent()
         lbTasks.DataSource = clsTaskBase.CreateTasks()
         Log.AddListener(Me)
+        AddScreen("SMS web data", AddressOf OpenSmsWebDataView)
     End Sub
+
+    Private Sub AddScreen(strText As String, actOpen As Action)
+        Dim btnScreen As New Button With {.Text = strText, .AutoSize = True}
+        AddHandler btnScreen.Click, Sub() actOpen()
+        flpScreens.Controls.Add(btnScreen)
+    End Sub
+
+    ''' <summary>
+    ''' The sync data of the SMS web supplier: the only one of the settings, or the one picked when
+    ''' there are several.
+    ''' </summary>
+    Private Sub OpenSmsWebDataView()
+        Dim lstSuppliers = modDeclarations.Settings.SMSWebSuppliers
+        If lstSuppliers.Count = 0 Then
+            MessageBox.Show(Me, "No SMS web supplier is set up.", Text)
+            Return
+        End If
+        Dim swsSupplier = If(lstSuppliers.Count = 1, lstSuppliers(0), ChooseSupplier(lstSuppliers))
+        If swsSupplier Is Nothing Then Return
+        Dim frmView As New frmSmsWebDataView()
+        frmView.Show(Me)
+        Try
+            frmView.Supplier = swsSupplier
+        Catch ex As Exception
+            MessageBox.Show(Me, ex.Message, Text)
+        End Try
+    End Sub
+
+    Private Function ChooseSupplier(lstSuppliers As List(Of SMSWebSupplier)) As SMSWebSupplier
+        Using frmChooser As New Form With {.Text = "SMS web supplier", .FormBorderStyle = FormBorderStyle.FixedDialog, .StartPosition = FormStartPosition.CenterParent, .ClientSize = New Size(300, 70), .MinimizeBox = False, .MaximizeBox = False}
+            Dim cmbSuppliers As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList, .DisplayMember = "Name", .DataSource = lstSuppliers}
+            cmbSuppliers.SetBounds(10, 10, 280, 24)
+            Dim btnOK As New Button With {.Text = "OK", .DialogResult = DialogResult.OK}
+            btnOK.SetBounds(215, 40, 75, 24)
+            frmChooser.Controls.AddRange({cmbSuppliers, btnOK})
+            frmChooser.AcceptButton = btnOK
+            Return If(frmChooser.ShowDialog(Me) = DialogResult.OK, TryCast(cmbSuppliers.SelectedItem, SMSWebSupplier), Nothing)
+        End Using
+    End Function
 
     Public ReadOnly Property MinLogLevel As LogLevel Implements ILogListener.MinLogLevel
         Get
