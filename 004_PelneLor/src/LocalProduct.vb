@@ -592,18 +592,18 @@ Partial Public Class LocalProduct
         Me._ProductFixWeight = ppProduct.IxrorioProduct.ProductFixWeight.GetValueOrDefault
         Me._ProductMaxWeight = ppProduct.IxrorioProduct.ProductMaxWeight.GetValueOrDefault
         Me._ProductEANBarcode = ppProduct.IxrorioProduct.ProductEANBarcode
-        Me._NutritionServes = ppProduct.IxrorioProduct.ProductNutritionServes
-        Me._NutritionSize = ppProduct.IxrorioProduct.ProductNutritionSize
-        Me._NutritionEnergy = ppProduct.IxrorioProduct.ProductNutritionEnergy
-        Me._NutritionProtein = ppProduct.IxrorioProduct.ProductNutritionProtein
-        Me._NutritionFat = ppProduct.IxrorioProduct.ProductNutritionFat
-        Me._NutritionCarbTotal = ppProduct.IxrorioProduct.ProductNutritionCarbTotal
-        Me._NutritionSugars = ppProduct.IxrorioProduct.ProductNutritionSugars
-        Me._NutritionSodium = ppProduct.IxrorioProduct.ProductNutritionCarbTotal
-        Me._NutritionPotassium = ppProduct.IxrorioProduct.ProductNutritionSodium
+        Me._NutritionServes = ppProduct.IxrorioProduct.ProductNutritionServes.GetValueOrDefault
+        Me._NutritionSize = ppProduct.IxrorioProduct.ProductNutritionSize.GetValueOrDefault
+        Me._NutritionEnergy = ppProduct.IxrorioProduct.ProductNutritionEnergy.GetValueOrDefault
+        Me._NutritionProtein = ppProduct.IxrorioProduct.ProductNutritionProtein.GetValueOrDefault
+        Me._NutritionFat = ppProduct.IxrorioProduct.ProductNutritionFat.GetValueOrDefault
+        Me._NutritionCarbTotal = ppProduct.IxrorioProduct.ProductNutritionCarbTotal.GetValueOrDefault
+        Me._NutritionSugars = ppProduct.IxrorioProduct.ProductNutritionSugars.GetValueOrDefault
+        Me._NutritionSodium = ppProduct.IxrorioProduct.ProductNutritionSodium.GetValueOrDefault
+        Me._NutritionPotassium = ppProduct.IxrorioProduct.ProductNutritionPotassium.GetValueOrDefault
         Me._NutritionIngredients = ppProduct.IxrorioProduct.ProductNutritionIngredients
         Me._NutritionAllergens = ppProduct.IxrorioProduct.ProductNutritionAllergens
-        Me._NutritionFatTotal = ppProduct.IxrorioProduct.ProductNutritionFatTotal
+        Me._NutritionFatTotal = ppProduct.IxrorioProduct.ProductNutritionFatTotal.GetValueOrDefault
         
         ' Country-of-origin fields stay Nothing when the product has no additional record. A
         ' record with no percentage gives "0". CStr formats using the current culture, so 12.5 may
@@ -627,7 +627,7 @@ Partial Public Class LocalProduct
         Me._ProductCustomText3 = SmsProduct.ProductCustomText3
         Me._ProductCustomText4 = SmsProduct.ProductCustomText4
         Me._ProductCustomText5 = SmsProduct.ProductCustomText5
-        Me._ProductWeight = SmsProduct.ProductWeight
+        Me._ProductWeight = SmsProduct.ProductWeight.GetValueOrDefault
         Me._IxrorioProductType = Lookup(pldLookups.IxrorioProductTypeLookup, ppProduct.IxrorioProduct.ProductTypeID)
         Me._IxrorioSpecies = Lookup(pldLookups.IxrorioSpeciesLookup, ppProduct.IxrorioProduct.SpecieCode)
         Me._IxrorioPackage = Lookup(pldLookups.IxrorioPackageLookup, ppProduct.IxrorioProduct.ProductPackage)
@@ -706,18 +706,18 @@ Partial Public Class LocalProduct
         Me._ProductFixWeight = ppProduct.IxrorioProduct.ProductFixWeight.GetValueOrDefault
         Me._ProductMaxWeight = ppProduct.IxrorioProduct.ProductMaxWeight.GetValueOrDefault
         Me._ProductEANBarcode = ppProduct.IxrorioProduct.ProductEANBarcode
-        Me._NutritionServes = ppProduct.IxrorioProduct.ProductNutritionServes
-        Me._NutritionSize = ppProduct.IxrorioProduct.ProductNutritionSize
-        Me._NutritionEnergy = ppProduct.IxrorioProduct.ProductNutritionEnergy
-        Me._NutritionProtein = ppProduct.IxrorioProduct.ProductNutritionProtein
-        Me._NutritionFat = ppProduct.IxrorioProduct.ProductNutritionFat
-        Me._NutritionCarbTotal = ppProduct.IxrorioProduct.ProductNutritionCarbTotal
-        Me._NutritionSugars = ppProduct.IxrorioProduct.ProductNutritionSugars
-        Me._NutritionSodium = ppProduct.IxrorioProduct.ProductNutritionCarbTotal
-        Me._NutritionPotassium = ppProduct.IxrorioProduct.ProductNutritionSodium
+        Me._NutritionServes = ppProduct.IxrorioProduct.ProductNutritionServes.GetValueOrDefault
+        Me._NutritionSize = ppProduct.IxrorioProduct.ProductNutritionSize.GetValueOrDefault
+        Me._NutritionEnergy = ppProduct.IxrorioProduct.ProductNutritionEnergy.GetValueOrDefault
+        Me._NutritionProtein = ppProduct.IxrorioProduct.ProductNutritionProtein.GetValueOrDefault
+        Me._NutritionFat = ppProduct.IxrorioProduct.ProductNutritionFat.GetValueOrDefault
+        Me._NutritionCarbTotal = ppProduct.IxrorioProduct.ProductNutritionCarbTotal.GetValueOrDefault
+        Me._NutritionSugars = ppProduct.IxrorioProduct.ProductNutritionSugars.GetValueOrDefault
+        Me._NutritionSodium = ppProduct.IxrorioProduct.ProductNutritionSodium.GetValueOrDefault
+        Me._NutritionPotassium = ppProduct.IxrorioProduct.ProductNutritionPotassium.GetValueOrDefault
         Me._NutritionIngredients = ppProduct.IxrorioProduct.ProductNutritionIngredients
         Me._NutritionAllergens = ppProduct.IxrorioProduct.ProductNutritionAllergens
-        Me._NutritionFatTotal = ppProduct.IxrorioProduct.ProductNutritionFatTotal
+        Me._NutritionFatTotal = ppProduct.IxrorioProduct.ProductNutritionFatTotal.GetValueOrDefault
         
         Dim ixrorioProductAdditional = Lookup(pldLookups.IxrorioProductAdditional, ppProduct.IxrorioProduct.ProductCode)
         If Not ixrorioProductAdditional Is Nothing Then
@@ -736,7 +736,7 @@ Partial Public Class LocalProduct
         Me._ProductCustomText3 = SmsProduct.ProductCustomText3
         Me._ProductCustomText4 = SmsProduct.ProductCustomText4
         Me._ProductCustomText5 = SmsProduct.ProductCustomText5
-        Me._ProductWeight = SmsProduct.ProductWeight
+        Me._ProductWeight = SmsProduct.ProductWeight.GetValueOrDefault
         Me._IxrorioProductType = Lookup(pldLookups.IxrorioProductTypeLookup, ppProduct.IxrorioProduct.ProductTypeID)
         Me._IxrorioSpecies = Lookup(pldLookups.IxrorioSpeciesLookup, ppProduct.IxrorioProduct.SpecieCode)
         Me._IxrorioPackage = Lookup(pldLookups.IxrorioPackageLookup, ppProduct.IxrorioProduct.ProductPackage)
