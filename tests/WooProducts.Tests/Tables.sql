@@ -265,3 +265,153 @@ CREATE TABLE [ProductPicture] (
   [fldProductCode] NVARCHAR(50) NULL,
   [fldProductPicture] NVARCHAR(400) NULL
 );
+-- @SmsCompanyCategory
+CREATE TABLE [CompanyCategory] (
+  [CompanyCategoryID] UNIQUEIDENTIFIER NOT NULL,
+  [CompanyID] DECIMAL(18,4) NULL,
+  [CategoryID] DECIMAL(18,4) NULL,
+  [CompanyCategoryActive] BIT NULL,
+  [CategoryDescription] NVARCHAR(100) NULL /*string*/,
+  PRIMARY KEY ([CompanyCategoryID])
+);
+-- @SmsCompanyLink
+CREATE TABLE [CompanyLink] (
+  [CompanyLinkID] UNIQUEIDENTIFIER NOT NULL,
+  [SourceCompanyID] INT NOT NULL,
+  [DestCompanyID] INT NOT NULL,
+  PRIMARY KEY ([CompanyLinkID])
+);
+-- @SmsCompanyProduct
+CREATE TABLE [CompanyProduct] (
+  [CompanyProductID] UNIQUEIDENTIFIER NOT NULL,
+  [CompanyID] BIGINT NOT NULL,
+  [ProductID] BIGINT NOT NULL,
+  [CompanyProductActive] BIT NOT NULL,
+  [CompanyProductModified] BIT NULL,
+  [CompanyProductRequired] BIT NULL,
+  PRIMARY KEY ([CompanyProductID])
+);
+-- @SmsCompanyProductNote
+CREATE TABLE [CompanyProductNote] (
+  [CompanyProductNoteID] UNIQUEIDENTIFIER NOT NULL,
+  [CompanyID] DECIMAL(18,4) NULL,
+  [ProductID] DECIMAL(18,4) NULL,
+  [Note] NVARCHAR(200) NULL /*string*/,
+  PRIMARY KEY ([CompanyProductNoteID])
+);
+-- @SmsOrderTemplates
+CREATE TABLE [OrderTemplates] (
+  [OrderTemplateID] INT IDENTITY(1,1) NOT NULL,
+  [OrderTemplateActive] BIT NOT NULL,
+  [OrderTemplateDescription] NVARCHAR(250) NULL /*string*/,
+  [CompanyID] INT NULL,
+  [OrderTemplateOrderNo] NVARCHAR(50) NULL /*string*/,
+  [OrderTemplateOrderInstructions] NVARCHAR(500) NULL /*string*/,
+  [OrderTemplateOrderNote] NVARCHAR(500) NULL /*string*/,
+  [OrderTemplateAll] BIT NULL,
+  [OrderTemplateMon] BIT NULL,
+  [OrderTemplateTue] BIT NULL,
+  [OrderTemplateWed] BIT NULL,
+  [OrderTemplateThu] BIT NULL,
+  [OrderTemplateFri] BIT NULL,
+  [OrderTemplateSat] BIT NULL,
+  [OrderTemplateSun] BIT NULL,
+  PRIMARY KEY ([OrderTemplateID])
+);
+-- @SmsOrderTemplatesDetails
+CREATE TABLE [OrderTemplatesDetails] (
+  [OrderTemplateID] INT NOT NULL,
+  [ProductID] INT NOT NULL,
+  [OrderTemplateQty] SMALLMONEY NOT NULL,
+  [OrderTemplatePrice] SMALLMONEY NOT NULL,
+  [OrderTemplateNote] NVARCHAR(MAX) NULL /*string*/,
+  [OrderTemplateItemType] NVARCHAR(50) NULL /*string*/,
+  [OrderTemplatesOrder] INT NULL,
+  PRIMARY KEY ([OrderTemplateID], [ProductID])
+);
+-- @SmsProductUnitOfMeasure
+CREATE TABLE [ProductUnitOfMeasure] (
+  [ProductUnitOfMeasureID] UNIQUEIDENTIFIER NOT NULL,
+  [ProductID] INT NOT NULL,
+  [UnitOfMeasureID] INT NOT NULL,
+  [ProductUnitOfMeasureMultiplier] DECIMAL(18,4) NOT NULL,
+  [ProductUomMin] DECIMAL(18,4) NULL,
+  [ProductUomMax] DECIMAL(18,4) NULL,
+  [ProductUomStep] DECIMAL(18,4) NULL,
+  PRIMARY KEY ([ProductUnitOfMeasureID])
+);
+-- @SmsSpecials
+CREATE TABLE [Specials] (
+  [SpecialID] INT IDENTITY(1,1) NOT NULL,
+  [SpecialDescription] NVARCHAR(250) NULL /*string*/,
+  [SpecialStartDate] DATETIME NOT NULL,
+  [SpecialEndDate] DATETIME NOT NULL,
+  [SpecialActive] BIT NOT NULL,
+  [SpecialAllLevels] BIT NOT NULL,
+  [SpecialWebOnly] BIT NULL,
+  PRIMARY KEY ([SpecialID])
+);
+-- @SmsSpecialsProducts
+CREATE TABLE [SpecialsProducts] (
+  [SpecialID] INT NOT NULL,
+  [ProductID] INT NOT NULL,
+  [SpecialPrice] SMALLMONEY NOT NULL,
+  PRIMARY KEY ([SpecialID], [ProductID])
+);
+-- @SmsUnitOfMeasure
+CREATE TABLE [UnitOfMeasure] (
+  [UnitOfMeasureID] INT IDENTITY(1,1) NOT NULL,
+  [UnitOfMeasureDescription] NVARCHAR(50) NULL /*string*/,
+  [UnitOfMeasureActive] BIT NOT NULL,
+  PRIMARY KEY ([UnitOfMeasureID])
+);
+-- @SmsCompany
+CREATE TABLE [Company] (
+  [CompanyID] INT NOT NULL,
+  [CompanyName] NVARCHAR(MAX) NULL,
+  [CompanyCode] NVARCHAR(MAX) NULL,
+  [CompanyAddress] NVARCHAR(MAX) NULL,
+  [CompanyPricingLevel] INT NOT NULL,
+  [CompanyRebate] DECIMAL(18,4) NULL,
+  [GroupID] INT NULL,
+  [StateID] INT NULL,
+  [SuburbID] INT NULL,
+  [CompanyInactive] BIT NOT NULL,
+  [CompanyEmailAddress] NVARCHAR(200) NULL,
+  [CompanyCreditDays] NVARCHAR(20) NULL,
+  [MinDeliveryDays] INT NULL,
+  [CompanyStatus] INT NULL,
+  PRIMARY KEY ([CompanyID])
+);
+-- @SmsConfig
+CREATE TABLE [Config] (
+  [fldConfigKey] NVARCHAR(100) NOT NULL,
+  [fldConfigValue] NVARCHAR(MAX) NULL,
+  PRIMARY KEY ([fldConfigKey])
+);
+-- @SmsProductException
+CREATE TABLE [ProductException] (
+  [CompanyID] INT NOT NULL,
+  [ProductID] INT NOT NULL,
+  [ExceptionPrice] MONEY NOT NULL,
+  [ExceptionDateRequired] BIT NOT NULL,
+  [ExceptionStartDate] DATETIME NULL,
+  [ExceptionEndDate] DATETIME NULL,
+  [ExceptionActive] BIT NOT NULL
+);
+-- @SmsSpecialsCompany
+CREATE TABLE [SpecialsCompany] (
+  [SpecialID] INT NOT NULL,
+  [CompanyID] INT NOT NULL
+);
+-- @SmsGroups
+CREATE TABLE [Groups] (
+  [GroupID] INT NOT NULL,
+  [GroupName] NVARCHAR(100) NULL,
+  [GroupActive] BIT NULL
+);
+-- @SmsxAbbreviatedType
+CREATE TABLE [xAbbreviatedType] (
+  [AbbreviatedString] NVARCHAR(50) NULL,
+  [FullString] NVARCHAR(200) NULL
+);
