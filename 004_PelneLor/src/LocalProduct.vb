@@ -890,7 +890,7 @@ Partial Public Class LocalProduct
 
             ' Only products with a positive ex-tax price are published to WooCommerce.
             If psPriceSet.PriceExTax > 0 Then
-                lstProductList.Add(New LocalProduct(ppProduct, pldLookup, strProductName, strProductCategory, strProductTypeOrder, ppProduct.GetWooGrouping(wcsSupplier.ProductVariantGroupingField, pldLookup), psPriceSet))
+                lstProductList.Add(New LocalProduct(ppProduct, pldLookup, strProductName, strProductCategory, strProductTypeOrder, If(wcsSupplier.ProductVariantGroupingEnable, ppProduct.GetWooGrouping(wcsSupplier.ProductVariantGroupingField, pldLookup), Nothing), psPriceSet))
             End If
         Next
 

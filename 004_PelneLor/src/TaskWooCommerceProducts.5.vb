@@ -239,12 +239,11 @@ Partial Public Class TaskWooCommerceProducts
             If wcsSupplier.EnableProductDelete Then
                 For Each lpWooProduct As WooCommerceProduct In listSiteProducts
                     ' Removes active simple products whose code is not local, and active variable
-                    ' products whose code is not a current grouping key. With grouping off,
-                    ' dicIxrorioProductVariants is empty, so every active variable product matches.
+                    ' products (weight variants aside) whose code is not a current grouping key.
                     If (lpWooProduct.Status = PRODUCT_STATUS_ACTIVE) AndAlso
                         (((Not dicLocalProducts.ContainsKey(lpWooProduct.Code)) AndAlso
                         (lpWooProduct.VariationIDs.Count.Equals(0))) OrElse
-                        ((lpWooProduct.VariationIDs.Count > 0) AndAlso
+                        ((lpWooProduct.VariationIDs.Count > 0) AndAlso (Not dicLocalProducts.ContainsKey(lpWooProduct.Code)) AndAlso
                         (Not dicIxrorioProductVariants.ContainsKey(lpWooProduct.Code)))) Then
                         ' Candidates are collected first so the total is known for progress
                         ' reporting.

@@ -115,6 +115,25 @@ Public Class WooProductsTests
     End Function
 
     <Fact>
+    Public Async Function WeightBasedProductGetsOneVariationPerWeight() As Task
+        m_wcsSupplier.ProductVariantGroupingEnable = False
+        m_wcsSupplier.ProductWeightVariantsEnable = True
+        m_wcsSupplier.ProductWeightVariantsWeights.Add(New WooProductVariantWeight With {.Text = "500g", .Weight = 0.5D})
+        m_wcsSupplier.ProductWeightVariantsWeights.Add(New WooProductVariantWeight With {.Text = "1kg", .Weight = 1D})
+        TestDb.Exec(m_scSms, "UPDATE [Product] SET [ProductWeightBased] = 1 WHERE [ProductPLUCode] = 'B200'")
+        Await SyncAsync()
+        Await SyncAsync()
+
+        Dim joChops = Product("B200")
+        Assert.Equal("variable", CStr(joChops("type")))
+        Assert.Equal({"500g", "1kg"}, joChops("attributes").Single(Function(a) CStr(a("name")) = "Size")("options").Select(Function(o) CStr(o)))
+        Dim lstVariations = m_wsStore.Items("variations").Where(Function(v) CInt(v("parent_id")) = CInt(joChops("id"))).OrderBy(Function(v) CDec(v("regular_price"))).ToList()
+        Assert.Equal({5.5D, 11D}, lstVariations.Select(Function(v) CDec(v("regular_price"))))
+        Assert.Equal({"0.5", "1"}, lstVariations.Select(Function(v) CStr(v("meta_data").Single(Function(m) CStr(m("key")) = "_valtatia_var_weight")("value"))))
+        Assert.Equal("simple", CStr(Product("A100")("type")))
+    End Function
+
+    <Fact>
     Public Async Function ImageIsUploadedOnceUntilItChanges() As Task
         IO.File.WriteAllBytes(m_strImage, {1, 2, 3})
         TestDb.Exec(m_scIxrorio, "INSERT INTO [ProductPicture] ([fldProductCode], [fldProductPicture]) VALUES ('B200', '" & m_strImage & "')")
