@@ -17,6 +17,7 @@ Partial Public Class DbIxrorioProduct
     ''' object is loading.
     ''' </summary>
     Public Sub New(ByVal drReader As SqlDataReader, ByVal oOrdinals As Ordinals)
+        m_blnIsNew = False
         ' Construct a new DbIxrorioProduct object
 
         If oOrdinals.FieldProductCode > -1 Then

@@ -10,6 +10,7 @@ Partial Public Class DbIxrorioProduct
     ''' Reads by position in the order of EscapedSelectFields, as CreateSelect returns them.
     ''' </summary>
     Protected Sub New(drReader As SqlDataReader)
+        m_blnIsNew = False
         m_strProductCode = CStr(drReader.Item(0))
         m_lngProductEANBarcode = CLng(drReader.Item(1))
         m_strProductGeneralStatement = CStr(drReader.Item(2))

@@ -18,6 +18,7 @@ Partial Public Class DbIxrorioSaleProduct
     ''' InvalidCastException.
     ''' </summary>
     Protected Sub New(drReader As SqlDataReader)
+        m_blnIsNew = False
 
 
         m_lngSaleID = CLng(drReader.Item(0))
@@ -102,6 +103,7 @@ Partial Public Class DbIxrorioSaleProduct
     ''' fixed-position constructor.
     ''' </summary>
     Public Sub New(drReader As SqlDataReader, oOrdinals As Ordinals)
+        m_blnIsNew = False
 
 
         ' Sale ID is held as Long, while the other IDs are Integer, so CLng also accepts a

@@ -7,7 +7,7 @@ Imports Xunit
 ''' </summary>
 Public Class DbRecordTests
 
-    Private Shared ReadOnly ConnectionString As String = If(Environment.GetEnvironmentVariable("DATA_TESTS_SQL"), "Data Source=127.0.0.1,14330;Initial Catalog=DataTests;User ID=sa;Password=DataTests1")
+    Private Shared ReadOnly ConnectionString As String = If(Environment.GetEnvironmentVariable("DATA_TESTS_SQL"), "Server=127.0.0.1,1433;Database=DataTests;User ID=sa;Password=standin;Encrypt=false")
 
     ''' <summary>
     ''' Opens a connection and creates the named tables of Tables.sql afresh.
@@ -16,7 +16,7 @@ Public Class DbRecordTests
         Dim scConnection As New SqlConnection(ConnectionString)
         scConnection.Open()
         Dim astrBlocks = IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Tables.sql")).Split({"-- @"}, StringSplitOptions.None)
-        For Each strTable In astrBlocks.Where(Function(b) astrTables.Contains(b.Substring(0, b.IndexOf(vbLf)).Trim))
+        For Each strTable In astrBlocks.Skip(1).Where(Function(b) astrTables.Contains(b.Substring(0, b.IndexOf(vbLf)).Trim))
             Dim strCreate = strTable.Substring(strTable.IndexOf("CREATE"))
             Try
                 Exec(scConnection, "DROP TABLE " & strCreate.Split(" "c)(2))
@@ -120,7 +120,7 @@ Public Class DbRecordTests
 
     <Fact>
     Public Sub Order_Finders()
-        Using sc = Open("Orders", "CaterCareProcessedFile")
+        Using sc = Open("Orders", "OrdersDetails", "CaterCareProcessedFile")
             Dim NewOrder = Function(strAccount As String, strCreditOf As String, blnInactive As Boolean, blnPrinted As Boolean, intCompany As Integer)
                                Dim dbOrder As New DbSmsOrder With {.CompanyID = intCompany, .OrderAccountID = strAccount, .CreditInvoiceNum = strCreditOf, .OrderInactive = blnInactive,
                                    .OrderPrinted = blnPrinted, .OrderUploaded = False, .OrderedDate = #2024-05-01 10:30#, .OrderCheckoutDate = #2024-05-02#, .OrderSource = "CaterCare"}
@@ -142,6 +142,17 @@ Public Class DbRecordTests
             dbInvoice.OrderUploaded = True
             dbInvoice.Save(sc)
             Assert.Empty(DbSmsOrder.LoadOrdersReadyForUpload(42, sc))
+
+            ' The import saves and deletes lines in bulk; Search hands orders back through ToSmsOrder.
+            Dim lstLines As New List(Of DbSmsOrderDetail) From {New DbSmsOrderDetail With {.OrderID = dbInvoice.OrderID, .ProductID = 1, .ItemUnitPrice = 2.5D, .ItemQuantity = 3},
+                                                                New DbSmsOrderDetail With {.OrderID = dbInvoice.OrderID, .ProductID = 2, .ItemUnitPrice = 1D, .ItemQuantity = 1}}
+            Assert.Equal(2, DbSmsOrderDetail.Save(lstLines, sc).Inserted)
+            Assert.True(lstLines(0).OrderDetailsID > 0 AndAlso lstLines(1).OrderDetailsID > lstLines(0).OrderDetailsID)
+            Dim soOrder = DbSmsOrder.Search(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, sc).Single(Function(o) o.OrderID = dbInvoice.OrderID).ToSmsOrder(DbSmsOrderDetail.LoadByOrderID(dbInvoice.OrderID, sc))
+            Assert.Equal("INV1", soOrder.InvoiceNumber)
+            Assert.Equal({1, 2}, soOrder.OrderItems.Select(Function(i) i.ProductID).OrderBy(Function(i) i))
+            Assert.Equal(1, DbSmsOrderDetail.Delete(lstLines.Take(1).ToList, sc))
+            Assert.Single(DbSmsOrderDetail.LoadAllByOrderID(dbInvoice.OrderID, sc))
         End Using
     End Sub
 

@@ -1,4 +1,4 @@
--- Tables the tests create, one per '-- @Name' block; IxrorioProduct and SmsProduct are both [Product] in their own database.
+-- Tables the tests create, each after a line naming it; IxrorioProduct and SmsProduct are both [Product] in their own database.
 -- @IxrorioProduct
 CREATE TABLE [Product] (
   [fldProductCode] NVARCHAR(50),
@@ -237,9 +237,9 @@ CREATE TABLE [OrdersDetails] (
   [ProductID] INT NOT NULL,
   [OrderItemType] NVARCHAR(MAX) NULL,
   [ItemUnitPrice] MONEY NOT NULL,
-  [ItemQuantity] DECIMAL(29,9) NULL,
-  [OrderItemWeight] DECIMAL(29,9) NULL,
-  [OrderItemQuantity] DECIMAL(29,9) NULL,
+  [ItemQuantity] DECIMAL(18,4) NULL,
+  [OrderItemWeight] DECIMAL(18,4) NULL,
+  [OrderItemQuantity] DECIMAL(18,4) NULL,
   [ProductPick] BIT NOT NULL,
   [PriceChangeReason] NVARCHAR(MAX) NULL,
   [OrderItemWeightBased] BIT NOT NULL,
@@ -273,7 +273,7 @@ CREATE TABLE [Product] (
   [ProductCost] MONEY NULL,
   [ProductTax] BIT NULL,
   [ProductWeightBased] BIT NOT NULL,
-  [ProductWeight] DECIMAL(29,9) NULL,
+  [ProductWeight] DECIMAL(18,4) NULL,
   [ProductTypeOrder] INT NULL,
   [ProductCategoryID] UNIQUEIDENTIFIER NULL,
   [ProductGroupID] INT NULL,
