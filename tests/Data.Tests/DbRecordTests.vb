@@ -2,12 +2,13 @@ Imports System.Data.SqlClient
 Imports Xunit
 
 ''' <summary>
-''' Round trips of the record classes against the SQL Server stand-in (DATA_TESTS_SQL holds its
-''' connection string). The tests share tables, so they run one after another in this class.
+''' Round trips of the record classes against the SQL Server stand-in, listening on 127.0.0.1 at
+''' port SQLSERVER_STANDIN_PORT (default 1433). The tests share tables, so they run one after
+''' another in this class.
 ''' </summary>
 Public Class DbRecordTests
 
-    Private Shared ReadOnly ConnectionString As String = If(Environment.GetEnvironmentVariable("DATA_TESTS_SQL"), "Server=127.0.0.1,1433;Database=DataTests;User ID=sa;Password=standin;Encrypt=false")
+    Private Shared ReadOnly ConnectionString As String = "Server=127.0.0.1," & If(Environment.GetEnvironmentVariable("SQLSERVER_STANDIN_PORT"), "1433") & ";Database=DataTests;User ID=sa;Password=standin;Encrypt=false"
 
     ''' <summary>
     ''' Opens a connection and creates the named tables of Tables.sql afresh.
