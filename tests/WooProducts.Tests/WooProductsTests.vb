@@ -134,6 +134,23 @@ Public Class WooProductsTests
     End Function
 
     <Fact>
+    Public Async Function DescriptionIsTheStylesheetsHtmlBody() As Task
+        Dim strXslt = m_strImage & ".xslt"
+        IO.File.WriteAllText(strXslt, "<xsl:stylesheet version=""1.0"" xmlns:xsl=""http://www.w3.org/1999/XSL/Transform""><xsl:template match=""/Product"">" &
+                             "<html><body><p><xsl:value-of select=""SmsProduct/ProductDescription""/></p><p><xsl:value-of select=""SmsProduct/ProductTypeID_Data/ProductType""/></p></body></html>" &
+                             "</xsl:template></xsl:stylesheet>")
+        m_wcsSupplier.ProductHtmlBodyXsltPath = strXslt
+        m_wcsSupplier.EnableProductCreateHtml = True
+        m_wcsSupplier.EnableProductUpdateHtml = True
+        Await SyncAsync()
+        Assert.Equal("<p>Lamb Chops</p><p>Meat</p>", CStr(Product("B200")("description")))
+
+        TestDb.Exec(m_scSms, "UPDATE [Product] SET [ProductDescription] = 'Lamb Loin Chops' WHERE [ProductPLUCode] = 'B200'")
+        Await SyncAsync()
+        Assert.Equal("<p>Lamb Loin Chops</p><p>Meat</p>", CStr(Product("B200")("description")))
+    End Function
+
+    <Fact>
     Public Async Function ImageIsUploadedOnceUntilItChanges() As Task
         IO.File.WriteAllBytes(m_strImage, {1, 2, 3})
         TestDb.Exec(m_scIxrorio, "INSERT INTO [ProductPicture] ([fldProductCode], [fldProductPicture]) VALUES ('B200', '" & m_strImage & "')")
