@@ -36,7 +36,7 @@ Partial Public Class TaskWooCommerceProducts
     ''' product filters.
     ''' </summary>
     Private Function FilterProducts(wcsSupplier As WooCommerceSupplier, dbSite As DbSmsWebOrderSite, lstProducts As List(Of ProductPair), lstSiteProducts As List(Of DbSmsWebOrderSiteProduct)) As List(Of ProductPair)
-        Dim hsSiteProductIDs As New HashSet(Of Integer)(lstSiteProducts.Where(Function(p) p.WebOrderSiteID = dbSite.WebOrderSiteID).Select(Function(p) p.ProductID))
+        Dim hsSiteProductIDs As New HashSet(Of Integer)(lstSiteProducts.Select(Function(p) p.ProductID))
         Return lstProducts.Where(Function(p) hsSiteProductIDs.Contains(p.SmsProduct.ProductID) AndAlso ProductFilter.FilterProducts(wcsSupplier.ProductFilters, p)).ToList()
     End Function
 
@@ -66,7 +66,7 @@ Partial Public Class TaskWooCommerceProducts
 
         Dim strBefore = JsonConvert.SerializeObject(wcpRemoteProduct)
         Dim lstRemoteProductVariations As New List(Of WooCommerceProductVariation)
-        If wcpRemoteProduct.VariationIDs.Count > 0 Then lstRemoteProductVariations.AddRange(Await wcaApi.DownloadProductVariationsAsync(wcpRemoteProduct.ID, Nothing))
+        If wcsSupplier.ProductWeightVariantsEnable AndAlso wcpRemoteProduct.VariationIDs.Count > 0 Then lstRemoteProductVariations.AddRange(Await wcaApi.DownloadProductVariationsAsync(wcpRemoteProduct.ID, Nothing))
         Dim strVariationsBefore = JsonConvert.SerializeObject(lstRemoteProductVariations)
 
         If wcpRemoteProduct.Name <> lpLocalProduct.ProductName Then wcpRemoteProduct.Name = lpLocalProduct.ProductName
