@@ -222,8 +222,9 @@ Public Class DatabaseUpgrade
    Private Shared Function GetDatabaseVersion(scConnection As SqlConnection) As Version
       Dim vVersion As New Version()
 
-      ' Only parse errors from a bad stored value are swallowed here. A SqlException, such as a
-      ' missing Config table, reaches the caller and that database is logged as failed.
+      ' Parse errors from a bad stored value and a missing Config table (error 208, a new empty
+      ' database) give 0.0. Any other SqlException reaches the caller and that database is logged
+      ' as failed.
       Try
          Const Query As String =
 "SELECT [fldConfigValue]
@@ -242,6 +243,7 @@ WHERE [fldConfigKey] = 'OnlineOrderSyncVersion'"
             End Using
          End Using
 
+      Catch ex As SqlException When ex.Number = 208
       Catch ex As FormatException
       Catch ex As ArgumentException
       Catch ex As OverflowException
