@@ -7,6 +7,8 @@ Imports PelneLor
 ''' </summary>
 Public Module TestDatabase
 
+    Private ReadOnly m_oLock As New Object
+
     Public Function ConnectionString(strDatabase As String) As String
         Return "Server=127.0.0.1," & If(Environment.GetEnvironmentVariable("SQLSERVER_STANDIN_PORT"), "1433") &
             ";Database=" & strDatabase & ";User ID=sa;Password=standin;Encrypt=false"
@@ -14,15 +16,18 @@ Public Module TestDatabase
 
     ''' <summary>
     ''' Sets Settings to name two new databases (as an SMS order import entry, which DatabaseUpgrade
-    ''' reads), runs CheckDatabase and returns that entry with both connection strings.
+    ''' reads), runs CheckDatabase and returns that entry with both connection strings. Test classes
+    ''' that run in parallel take turns here, as Settings is shared.
     ''' </summary>
     Public Function Create() As SMSOrderImportSupplier
         Dim strSuffix = Guid.NewGuid.ToString("N")
         Dim oisSupplier As New SMSOrderImportSupplier With {.SMSConnectionString = ConnectionString("Sms" & strSuffix),
                                                             .IXRORIOConnectionString = ConnectionString("Ixrorio" & strSuffix)}
-        Settings = New clsSettings
-        Settings.SMSOrderImports.Add(oisSupplier)
-        DatabaseUpgrade.CheckDatabase()
+        SyncLock m_oLock
+            Settings = New clsSettings
+            Settings.SMSOrderImports.Add(oisSupplier)
+            DatabaseUpgrade.CheckDatabase()
+        End SyncLock
         Return oisSupplier
     End Function
 
