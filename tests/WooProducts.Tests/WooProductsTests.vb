@@ -8,7 +8,7 @@ Imports Xunit
 ''' <summary>
 ''' Runs the registered "WooCommerce / Upload Products" task against the WooCommerce store stand-in
 ''' (stubs/WooCommerce, in process) and the SQL Server stand-in on 127.0.0.1:SQLSERVER_STANDIN_PORT
-''' (default 1433), with fresh tables in WooProductsSms and WooProductsIxrorio for each test.
+''' (default 1433), with fresh SMS and IXRORIO databases (tests/Shared/TestDatabase) for each test.
 ''' SMS holds products A100 "Beef Mince" and A101 "Pork Mince" (group "Mince", type "Meat") and B200
 ''' "Lamb Chops" (type "Meat"), each 10.00 ex tax, taxable, all listed for the site "Shop".
 ''' </summary>
@@ -16,10 +16,9 @@ Public Class WooProductsTests
     Implements IDisposable
 
     Private ReadOnly m_wsStore As WooStore
-    Private ReadOnly m_scSms As SqlConnection = TestDb.Open("WooProductsSms", "SmsProduct", "SmsProductType", "SmsProductPackaging", "SmsCompanyType", "SmsProductLocation", "SmsSpecies",
-                                                            "SmsProductArea", "SmsProductGroup", "SmsPackSize", "SmsProductCategory", "SmsWebOrderSites", "SmsWebOrderSiteProducts", "SmsWooProductImage")
-    Private ReadOnly m_scIxrorio As SqlConnection = TestDb.Open("WooProductsIxrorio", "IxrorioProduct", "IxrorioProductType", "IxrorioSpecies", "IxrorioPackage", "IxrorioProductLocation",
-                                                                "IxrorioProductCategory", "IxrorioProductAdditional", "IxrorioProductPicture")
+    Private ReadOnly m_oisDatabases As SMSOrderImportSupplier = TestDatabase.Create()
+    Private ReadOnly m_scSms As SqlConnection = TestDb.Open(m_oisDatabases.SMSConnectionString)
+    Private ReadOnly m_scIxrorio As SqlConnection = TestDb.Open(m_oisDatabases.IXRORIOConnectionString)
     Private ReadOnly m_wcsSupplier As WooCommerceSupplier
     Private ReadOnly m_strImage As String = IO.Path.Combine(IO.Path.GetTempPath(), "wooproducts-" & Guid.NewGuid().ToString("N") & ".png")
 
@@ -32,7 +31,7 @@ Public Class WooProductsTests
         m_wsStore.Start()
 
         m_wcsSupplier = New WooCommerceSupplier With {.Name = "Shop", .SiteUrl = m_wsStore.Prefix, .ApiKey = "ck_1", .ApiSecret = "cs_1", .ApiWpUser = "wpuser", .ApiWpPass = "wppass",
-            .SMSConnectionString = TestDb.ConnectionString("WooProductsSms"), .IXRORIOConnectionString = TestDb.ConnectionString("WooProductsIxrorio"),
+            .SMSConnectionString = m_oisDatabases.SMSConnectionString, .IXRORIOConnectionString = m_oisDatabases.IXRORIOConnectionString,
             .EnableProductCreate = True, .EnableProductUpdate = True, .EnableProductDelete = True, .EnableProductImageCreate = True, .ProductVariantGroupingEnable = True}
         modDeclarations.Settings = New clsSettings()
         modDeclarations.Settings.WooCommerceStores.Add(m_wcsSupplier)
@@ -41,9 +40,9 @@ Public Class WooProductsTests
         TestDb.Exec(m_scSms, "INSERT INTO [WebOrderSites] ([WebOrderSiteID], [WebOrderSiteName], [WebOrderSiteType]) VALUES ('" & gSite.ToString() & "', 'Shop', 'Woo')")
         TestDb.Exec(m_scSms, "INSERT INTO [ProductType] ([ProductTypeID], [ProductType]) VALUES (1, 'Meat')")
         TestDb.Exec(m_scSms, "INSERT INTO [ProductGroup] ([ProductGroupID], [ProductGroupDescription]) VALUES (5, 'Mince')")
-        For Each aobjProduct In {({"A100", "Beef Mince", "5"}), ({"A101", "Pork Mince", "5"}), ({"B200", "Lamb Chops", "NULL"})}
-            TestDb.Exec(m_scSms, "INSERT INTO [Product] ([ProductPLUCode], [ProductDescription], [ProductInactive], [ProductPrice], [ProductTax], [ProductWeightBased], [ProductTypeID], [ProductGroupID]) VALUES ('" &
-                        aobjProduct(0) & "', '" & aobjProduct(1) & "', 0, 10, 1, 0, 1, " & aobjProduct(2) & ")")
+        For Each aobjProduct In {({"A100", "Beef Mince", "5", "1"}), ({"A101", "Pork Mince", "5", "2"}), ({"B200", "Lamb Chops", "NULL", "3"})}
+            TestDb.Exec(m_scSms, "INSERT INTO [Product] ([ProductID], [ProductPLUCode], [ProductDescription], [ProductInactive], [ProductPrice], [ProductTax], [ProductWeightBased], [ProductTypeID], [ProductGroupID]) VALUES (" &
+                        aobjProduct(3) & ", '" & aobjProduct(0) & "', '" & aobjProduct(1) & "', 0, 10, 1, 0, 1, " & aobjProduct(2) & ")")
             TestDb.Exec(m_scIxrorio, "INSERT INTO [Product] ([fldProductCode], [fldProductActive], [fldProductEANBarcode], [fldProductGeneralStatement], [fldProductDescription], [fldMSAGrillGradeID], [fldMSACornGradeID], [fldMSARoastGradeID], [fldMSAStirFryGradeID], [fldMSASlowCookGradeID], [fldMSAThinSliceGradeID], [fldProductEnterPieces], [fldProductUseExpiry], [fldMSAShabuShabuGradeID], [fldMSAYakinikuGradeID], [PosAllowDiscount]) VALUES ('" &
                         aobjProduct(0) & "', 1, 0, '', '', 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0)")
         Next
