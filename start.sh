@@ -5,7 +5,6 @@
 # Run `bash .ci/run` once first: it installs the packages and builds everything.
 set -u
 cd "$(dirname "$0")"
-export MONO_IOMAP=all
 bin=004_PelneLor/src/bin/Debug/net48
 mkdir -p run
 

@@ -134,7 +134,7 @@ Public Class TdsWriter
                 If isNull Then B(0) : Return
                 Dim d = Math.Round(Convert.ToDecimal(v), c.Scale)
                 Dim bits = Decimal.GetBits(d), sc = (bits(3) >> 16) And &HFF
-                Dim mag = (New BigInteger(CUInt(bits(2))) << 64) + (New BigInteger(CUInt(bits(1))) << 32) + New BigInteger(CUInt(bits(0)))
+                Dim mag = (New BigInteger(CUInt(bits(2) And &HFFFFFFFFL)) << 64) + (New BigInteger(CUInt(bits(1) And &HFFFFFFFFL)) << 32) + New BigInteger(CUInt(bits(0) And &HFFFFFFFFL))
                 mag *= BigInteger.Pow(10, c.Scale - sc)
                 Dim mb = mag.ToByteArray()
                 B(17) : B(If(bits(3) < 0, 0, 1))
