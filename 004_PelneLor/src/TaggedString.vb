@@ -147,6 +147,22 @@ Public Class TaggedString
     End Sub
 
     ''' <summary>
+    ''' Sets the data under a tag, as SetData does.
+    ''' </summary>
+    Default Public WriteOnly Property Item(tag As String) As Object
+        Set(value As Object)
+            SetData(tag, value)
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' Resolves the specified tagged string; an empty or missing template gives empty text.
+    ''' </summary>
+    Public Function ResolveTags(taggedString As String) As String
+        Return If(String.IsNullOrEmpty(taggedString), String.Empty, Resolve(taggedString))
+    End Function
+
+    ''' <summary>
     ''' Clears the data.
     ''' </summary>
     Public Sub ClearData()

@@ -117,9 +117,10 @@ Public Class clsSMSOrderImport
                     sw.WriteLine(vbTab & "Order Note: " & exPex.Order.OrderNote)
                     sw.WriteLine(vbTab & "Order Number: " & exPex.Order.OrderNumber)
                 End If
-                If (exPex.OrderItems IsNot Nothing AndAlso exPex.OrderItems.Count > 0) Then
+                Dim lstItems = If(exPex.OrderItems, exPex.FailedItems?.ConvertAll(Function(fi) fi.OrderLine))
+                If (lstItems IsNot Nothing AndAlso lstItems.Count > 0) Then
                     Dim lstProductCodes As New List(Of String)
-                    For Each item As Data.SMSOrderItem In exPex.OrderItems
+                    For Each item As Data.SMSOrderItem In lstItems
                         If Not String.IsNullOrEmpty(item.ProductCode) Then
                             lstProductCodes.Add(item.ProductCode)
                         Else

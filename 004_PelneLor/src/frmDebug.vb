@@ -11,6 +11,49 @@ Public Class frmDebug
         InitializeComponent()
         lbTasks.DataSource = clsTaskBase.CreateTasks()
         Log.AddListener(Me)
+        AddScreen("Woo order test", AddressOf OpenWooOrderTest)
+        AddScreen("Woo product resolve test", AddressOf OpenWooProductResolveTest)
+    End Sub
+
+    Private Sub AddScreen(strText As String, actOpen As Action)
+        Dim btnScreen As New Button With {.Text = strText, .AutoSize = True}
+        AddHandler btnScreen.Click, Sub() actOpen()
+        flpScreens.Controls.Add(btnScreen)
+    End Sub
+
+    ''' <summary>
+    ''' The first WooCommerce store of the settings, or Nothing with a message when there is none.
+    ''' </summary>
+    Private Function FirstWooStore() As WooCommerceSupplier
+        Dim wcsSupplier = modDeclarations.Settings.WooCommerceStores.FirstOrDefault()
+        If wcsSupplier Is Nothing Then MessageBox.Show(Me, "No WooCommerce store is set up.", Text)
+        Return wcsSupplier
+    End Function
+
+    Private Async Sub OpenWooOrderTest()
+        Dim wcsSupplier = FirstWooStore()
+        If wcsSupplier Is Nothing Then Return
+        Dim intOrderID As Integer
+        If Not Integer.TryParse(InputBox("WooCommerce order ID:", Text), intOrderID) Then Return
+        Try
+            Dim soOrder = Await New TaskWooCommerceDownload().TestOrderDownloadAsync(wcsSupplier, intOrderID)
+            Dim frmViewer As New frmSmsOrderViewer With {.SMSOrder = soOrder}
+            frmViewer.Show(Me)
+        Catch ex As Exception
+            MessageBox.Show(Me, ex.Message, Text)
+        End Try
+    End Sub
+
+    Private Async Sub OpenWooProductResolveTest()
+        Dim wcsSupplier = FirstWooStore()
+        If wcsSupplier Is Nothing Then Return
+        Try
+            Dim lstErrors = Await New TaskWooCommerceDownload().TestWooProducts(wcsSupplier)
+            Dim frmResolve As New frmWooProductResolveTest With {.ResolveErrors = lstErrors}
+            frmResolve.Show(Me)
+        Catch ex As Exception
+            MessageBox.Show(Me, ex.Message, Text)
+        End Try
     End Sub
 
     Public ReadOnly Property MinLogLevel As LogLevel Implements ILogListener.MinLogLevel
