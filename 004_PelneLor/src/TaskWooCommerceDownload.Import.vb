@@ -95,20 +95,21 @@ Partial Public Class TaskWooCommerceDownload
         Dim billing = If(order.BillingAddress, New WooCommerceOrderBillingAddress)
         Dim delivery As New SMSOrderDelivery With {
             .OnlineOrderID = order.ID,
-            .Email = billing.Email,
-            .Phone = billing.Phone,
+            .Email = If(billing.Email, ""),
+            .Phone = If(billing.Phone, ""),
             .Paid = supplier.OrderMode = WooCommerceOrderMode.PaidInFull,
             .PaymentAmount = order.TotalInc}
+        ' The delivery columns of SMS take no nulls, so a missing part is stored as empty text.
         If order.ShippingAddress IsNot Nothing AndAlso Not String.IsNullOrEmpty(order.ShippingAddress.Address1) Then
             With order.ShippingAddress
-                delivery.CompanyName = .Company : delivery.FirstName = .FirstName : delivery.LastName = .LastName
-                delivery.Address1 = .Address1 : delivery.Address2 = .Address2 : delivery.City = .City
-                delivery.State = .State : delivery.Postcode = .Postcode : delivery.Country = .Country
+                delivery.CompanyName = If(.Company, "") : delivery.FirstName = If(.FirstName, "") : delivery.LastName = If(.LastName, "")
+                delivery.Address1 = .Address1 : delivery.Address2 = If(.Address2, "") : delivery.City = If(.City, "")
+                delivery.State = If(.State, "") : delivery.Postcode = If(.Postcode, "") : delivery.Country = If(.Country, "")
             End With
         Else
-            delivery.CompanyName = billing.Company : delivery.FirstName = billing.FirstName : delivery.LastName = billing.LastName
-            delivery.Address1 = billing.Address1 : delivery.Address2 = billing.Address2 : delivery.City = billing.City
-            delivery.State = billing.State : delivery.Postcode = billing.Postcode : delivery.Country = billing.Country
+            delivery.CompanyName = If(billing.Company, "") : delivery.FirstName = If(billing.FirstName, "") : delivery.LastName = If(billing.LastName, "")
+            delivery.Address1 = If(billing.Address1, "") : delivery.Address2 = If(billing.Address2, "") : delivery.City = If(billing.City, "")
+            delivery.State = If(billing.State, "") : delivery.Postcode = If(billing.Postcode, "") : delivery.Country = If(billing.Country, "")
         End If
         If supplier.AppendPhoneToCustomerName AndAlso Not String.IsNullOrEmpty(billing.Phone) Then
             delivery.LastName = $"{delivery.LastName} {billing.Phone}".Trim()
