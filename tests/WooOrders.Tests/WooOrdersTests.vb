@@ -9,30 +9,32 @@ Imports Xunit
 ''' <summary>
 ''' The WooCommerce order download and completion and the CSV order import, through the store stand-in
 ''' (stubs/WooCommerce, in process), the SQL Server stand-in on 127.0.0.1:SQLSERVER_STANDIN_PORT (default
-''' 1433) and an SMTP server (python3-aiosmtpd). Every test starts from fresh tables in WooOrdersSms and
-''' WooOrdersIxrorio. SMS holds company 10 "Shop Co", products 1 "A100" (taxed) and 2 "B200", and the web
+''' 1433) and an SMTP server (python3-aiosmtpd). Every test starts from new SMS and IXRORIO databases made
+''' by tests/Shared/TestDatabase. SMS holds company 10 "Shop Co", products 1 "A100" (taxed) and 2 "B200", and the web
 ''' order site "Shop"; the store holds products 100 (A100) and 101 (ZZZ, unknown to SMS).
 ''' </summary>
 Public Class WooOrdersTests
     Implements IDisposable
 
-    Private Shared ReadOnly Server As String = "Server=127.0.0.1," & If(Environment.GetEnvironmentVariable("SQLSERVER_STANDIN_PORT"), "1433") & ";User ID=sa;Password=standin;Encrypt=false;Database="
     Private Shared ReadOnly SiteID As Guid = Guid.NewGuid()
-    Private ReadOnly m_scSms As SqlConnection = Open("WooOrdersSms", "Orders", "OrdersDetails", "OrdersDelivery", "SmsProduct", "Config", "Employee", "ProductLocation", "ProductException", "Company", "WebOrderSites", "WebOrderDownloaded")
-    Private ReadOnly m_scIxrorio As SqlConnection = Open("WooOrdersIxrorio", "IxrorioProduct", "ProductRetail", "ProductRetailSpecial")
+    Private ReadOnly m_oisDatabases As SMSOrderImportSupplier = TestDatabase.Create()
+    Private ReadOnly m_scSms As New SqlConnection(m_oisDatabases.SMSConnectionString)
+    Private ReadOnly m_scIxrorio As New SqlConnection(m_oisDatabases.IXRORIOConnectionString)
     Private ReadOnly m_wsStore As WooStore
     Private ReadOnly m_strMaildir As String = Path.Combine(Servers.TempFolder(), "maildir")
     Private ReadOnly m_pSmtp As Process
     Private ReadOnly m_wcsSupplier As WooCommerceSupplier
 
     Public Sub New()
+        m_scSms.Open()
+        m_scIxrorio.Open()
         Exec(m_scSms, "INSERT INTO [Config] ([fldConfigKey], [fldConfigValue]) VALUES ('InvoiceNoPrefix', 'INV')")
         Exec(m_scSms, "INSERT INTO [Employee] ([EmployeeID]) VALUES (3)")
         Exec(m_scSms, "INSERT INTO [ProductLocation] ([ProductLocationDescription], [ProductLocationActive]) VALUES ('Store', 1)")
         Exec(m_scSms, "INSERT INTO [Company] ([CompanyID], [CompanyName], [CompanyPricingLevel], [CompanyInactive]) VALUES (10, 'Shop Co', 0, 0)")
         Exec(m_scSms, $"INSERT INTO [WebOrderSites] ([WebOrderSiteID], [WebOrderSiteName], [WebOrderSiteType]) VALUES ('{SiteID}', 'Shop', 'Woo')")
         For Each strCode In {"A100", "B200"}
-            Exec(m_scSms, $"INSERT INTO [Product] ([ProductPLUCode], [ProductInactive], [ProductPrice], [ProductCost], [ProductTax], [ProductWeightBased], [ProductTypeOrder]) VALUES ('{strCode}', 0, 10, 4, {If(strCode = "A100", 1, 0)}, 0, 1)")
+            Exec(m_scSms, $"INSERT INTO [Product] ([ProductID], [ProductPLUCode], [ProductInactive], [ProductPrice], [ProductCost], [ProductTax], [ProductWeightBased], [ProductTypeOrder]) VALUES ({If(strCode = "A100", 1, 2)}, '{strCode}', 0, 10, 4, {If(strCode = "A100", 1, 0)}, 0, 1)")
             Exec(m_scIxrorio, "INSERT INTO [Product] ([fldProductCode], [fldProductActive], [fldProductEANBarcode], [fldProductGeneralStatement], [fldProductDescription], [fldMSAGrillGradeID], [fldMSACornGradeID], [fldMSARoastGradeID], [fldMSAStirFryGradeID], [fldMSASlowCookGradeID], [fldMSAThinSliceGradeID], [fldProductEnterPieces], [fldProductUseExpiry], [fldMSAShabuShabuGradeID], [fldMSAYakinikuGradeID], [PosAllowDiscount]) VALUES ('" & strCode & "', 1, 0, '', '', 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0)")
         Next
 
@@ -49,7 +51,7 @@ Public Class WooOrdersTests
         Settings = New clsSettings With {.EmailServer = "127.0.0.1", .EmailPort = intSmtpPort, .EmailEncryption = Valtatia.OAuth2.Smtp.EncryptionMethod.None,
             .EmailAuthMethod = Valtatia.OAuth2.Smtp.SmtpAuthMethod.NoAuth, .EmailSender = "service@example.test"}
         m_wcsSupplier = New WooCommerceSupplier With {.Name = "Shop", .SiteUrl = m_wsStore.Prefix, .ApiKey = "ck_1", .ApiSecret = "cs_1",
-            .SMSConnectionString = Server & "WooOrdersSms", .IXRORIOConnectionString = Server & "WooOrdersIxrorio", .CompanyID = 10, .EmployeeID = 3,
+            .SMSConnectionString = m_oisDatabases.SMSConnectionString, .IXRORIOConnectionString = m_oisDatabases.IXRORIOConnectionString, .CompanyID = 10, .EmployeeID = 3,
             .EnableOrderDownload = True, .EnableOrderCompletion = True, .EmailAddressesOrderImportSuccess = "ops@example.test", .EmailAddressesOrderImportFailure = "ops@example.test"}
         Settings.WooCommerceStores.Add(m_wcsSupplier)
     End Sub
@@ -60,21 +62,6 @@ Public Class WooOrdersTests
         m_scSms.Dispose()
         m_scIxrorio.Dispose()
     End Sub
-
-    Private Shared Function Open(strDatabase As String, ParamArray astrTables() As String) As SqlConnection
-        Dim scConnection As New SqlConnection(Server & strDatabase)
-        scConnection.Open()
-        For Each strFile In {"Tables.sql", "WooTables.sql"}
-            For Each strBlock In File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, strFile)).Split({"-- @"}, StringSplitOptions.None).Skip(1)
-                If astrTables.Contains(strBlock.Substring(0, strBlock.IndexOf(vbLf)).Trim) Then
-                    Dim strCreate = strBlock.Substring(strBlock.IndexOf("CREATE"))
-                    Exec(scConnection, "DROP TABLE IF EXISTS " & strCreate.Split(" "c)(2))
-                    Exec(scConnection, strCreate)
-                End If
-            Next
-        Next
-        Return scConnection
-    End Function
 
     Private Shared Sub Exec(scConnection As SqlConnection, strSql As String)
         Using scCommand As New SqlCommand(strSql, scConnection)
@@ -191,7 +178,7 @@ Public Class WooOrdersTests
                           "10,PO-7,""Leave at door, rear"",2026-01-05,A100,EA,2,""Cut """"thin"""", please""" & vbCrLf &
                           "10,PO-7,,2026-01-05,B200,EA,3," & vbCrLf)
 
-        Call New clsSMSOrderImport().DoTask(New SMSOrderImportSupplier With {.SMSConnectionString = Server & "WooOrdersSms", .IXRORIOConnectionString = Server & "WooOrdersIxrorio",
+        Call New clsSMSOrderImport().DoTask(New SMSOrderImportSupplier With {.SMSConnectionString = m_oisDatabases.SMSConnectionString, .IXRORIOConnectionString = m_oisDatabases.IXRORIOConnectionString,
             .MonitorFolder = strMonitor, .CompleteFolder = strComplete, .Enable = True})
 
         Dim aoOrder = Rows("SELECT [OrderID], [OrderNo], [OrderNote] FROM [Orders]").Single()
@@ -208,7 +195,7 @@ Public Class WooOrdersTests
         Dim strMonitor = Servers.TempFolder(), strComplete = Servers.TempFolder()
         File.WriteAllText(Path.Combine(strMonitor, "bad.csv"), "CustomerID,OrderNumber,OrderNote,DespatchDate,ProductCode,ItemType,Qty,ItemNotes" & vbCrLf & "10,PO-8,,2026-01-05,ZZZ,EA,1," & vbCrLf)
 
-        Call New clsSMSOrderImport().DoTask(New SMSOrderImportSupplier With {.SMSConnectionString = Server & "WooOrdersSms", .IXRORIOConnectionString = Server & "WooOrdersIxrorio",
+        Call New clsSMSOrderImport().DoTask(New SMSOrderImportSupplier With {.SMSConnectionString = m_oisDatabases.SMSConnectionString, .IXRORIOConnectionString = m_oisDatabases.IXRORIOConnectionString,
             .MonitorFolder = strMonitor, .CompleteFolder = strComplete, .Enable = True})
 
         Assert.Empty(Rows("SELECT [OrderID] FROM [Orders]"))
