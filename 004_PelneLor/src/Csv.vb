@@ -8,8 +8,8 @@ Imports System.Text
 Public Module Csv
 
     ''' <summary>
-    ''' Every column is text. With blnHeader the first record names the columns, otherwise they are
-    ''' Column1, Column2 and so on.
+    ''' Every column is text; a record shorter than the widest gets empty text in its missing fields.
+    ''' With blnHeader the first record names the columns, otherwise they are Column1, Column2 and so on.
     ''' </summary>
     Public Function Load(strFile As String, blnHeader As Boolean) As DataTable
         Dim dtTable As New DataTable
@@ -20,7 +20,7 @@ Public Module Csv
             dtTable.Columns.Add(If(blnHeader AndAlso i < lstRecords(0).Count, lstRecords(0)(i), "Column" & (i + 1)), GetType(String))
         Next
         For i = intFirst To lstRecords.Count - 1
-            dtTable.Rows.Add(lstRecords(i).Cast(Of Object).ToArray())
+            dtTable.Rows.Add(lstRecords(i).Concat(Enumerable.Repeat("", dtTable.Columns.Count - lstRecords(i).Count)).Cast(Of Object).ToArray())
         Next
         Return dtTable
     End Function
