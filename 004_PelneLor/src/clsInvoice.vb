@@ -350,7 +350,7 @@ Public Class clsInvoice
 
         ' A certificate file is ignored for plain http endpoints and when no path is given.
         If uEndpoint.Scheme.ToLower = "https" AndAlso Not String.IsNullOrEmpty(strClientCertificateFile) Then
-            Dim cert = Security.Cryptography.X509Certificates.X509Certificate.CreateFromCertFile(strClientCertificateFile)
+            Dim cert = System.Security.Cryptography.X509Certificates.X509Certificate.CreateFromCertFile(strClientCertificateFile)
             wrRequest.ClientCertificates.Add(cert)
             Log.LogDebug("  Using client certificate: " & strClientCertificateFile)
             Log.LogDebug("  Cert: Hash=" & cert.GetCertHashString)

@@ -24,7 +24,15 @@ Public MustInherit Class clsTaskBase
     ''' One instance of every task that the service runs.
     ''' </summary>
     Public Shared Function CreateTasks() As List(Of clsTaskBase)
-        Return New List(Of clsTaskBase)
+        Return New List(Of clsTaskBase) From {
+            New clsCaterCareDownloadCreditRequest(),
+            New clsCaterCareDownloadPurchaseOrders(),
+            New clsCaterCareUploadCatalogue(),
+            New clsCaterCareUploadCreditNote(),
+            New clsCaterCareUploadInvoice(),
+            New clsSpotlessReportOrders(),
+            New clsSpotlessUploadInvoice()
+        }
     End Function
 
     Public ReadOnly Property Group As String
