@@ -1,22 +1,7 @@
 ''' <summary>
-''' Fresh tables on the SQL Server stand-in (stubs/SqlServer, 127.0.0.1:SQLSERVER_STANDIN_PORT, default
-''' 1433), made from the "-- @Name" CREATE blocks of the .sql files beside the test assembly.
+''' Statements and reads on the test databases that TestDatabase (tests/Shared) creates.
 ''' </summary>
 Friend Module TestDb
-
-    Friend Function Fresh(strDatabase As String, ParamArray astrTables() As String) As String
-        Dim strConnection = "Server=127.0.0.1," & If(Environment.GetEnvironmentVariable("SQLSERVER_STANDIN_PORT"), "1433") & ";User ID=sa;Password=standin;Encrypt=false;Database=" & strDatabase
-        For Each strFile In Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory, "*.sql")
-            For Each strBlock In File.ReadAllText(strFile).Split({"-- @"}, StringSplitOptions.None).Skip(1)
-                If astrTables.Contains(strBlock.Substring(0, strBlock.IndexOf(vbLf)).Trim) Then
-                    Dim strCreate = strBlock.Substring(strBlock.IndexOf("CREATE"))
-                    Exec(strConnection, "DROP TABLE IF EXISTS " & strCreate.Split(" "c)(2))
-                    Exec(strConnection, strCreate)
-                End If
-            Next
-        Next
-        Return strConnection
-    End Function
 
     Friend Sub Exec(strConnection As String, strSql As String)
         Using scConnection As New SqlConnection(strConnection), scCommand As New SqlCommand(strSql, scConnection)
