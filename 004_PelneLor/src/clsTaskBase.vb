@@ -25,9 +25,19 @@ Public MustInherit Class clsTaskBase
     ''' </summary>
     Public Shared Function CreateTasks() As List(Of clsTaskBase)
         Return New List(Of clsTaskBase) From {
+<<<<<<< HEAD
             New clsSMSOrderImport(),
             New TaskWooCommerceComplete(),
             New TaskWooCommerceDownload()
+=======
+            New clsCaterCareDownloadCreditRequest(),
+            New clsCaterCareDownloadPurchaseOrders(),
+            New clsCaterCareUploadCatalogue(),
+            New clsCaterCareUploadCreditNote(),
+            New clsCaterCareUploadInvoice(),
+            New clsSpotlessReportOrders(),
+            New clsSpotlessUploadInvoice()
+>>>>>>> catercare
         }
     End Function
 
