@@ -25,19 +25,16 @@ Public MustInherit Class clsTaskBase
     ''' </summary>
     Public Shared Function CreateTasks() As List(Of clsTaskBase)
         Return New List(Of clsTaskBase) From {
-<<<<<<< HEAD
-            New clsSMSOrderImport(),
-            New TaskWooCommerceComplete(),
-            New TaskWooCommerceDownload()
-=======
             New clsCaterCareDownloadCreditRequest(),
             New clsCaterCareDownloadPurchaseOrders(),
             New clsCaterCareUploadCatalogue(),
             New clsCaterCareUploadCreditNote(),
             New clsCaterCareUploadInvoice(),
+            New clsSMSOrderImport(),
             New clsSpotlessReportOrders(),
-            New clsSpotlessUploadInvoice()
->>>>>>> catercare
+            New clsSpotlessUploadInvoice(),
+            New TaskWooCommerceComplete(),
+            New TaskWooCommerceDownload()
         }
     End Function
 
