@@ -22,7 +22,7 @@ Public Class DbSmsProduct
         m_blnProductTax = If(drReader.IsDBNull(6), Nothing, New Boolean?(CBool(drReader(6))))
         m_blnProductWeightBased = CBool(drReader(7))
         m_decProductWeight = If(drReader.IsDBNull(8), Nothing, New Decimal?(CDec(drReader(8))))
-        m_intProductTypeOrder = If(drReader.IsDBNull(9), Nothing, New Integer?(CInt(drReader(9))))
+        m_strProductTypeOrder = If(drReader.IsDBNull(9), Nothing, CStr(drReader(9)))
         m_gProductCategoryID = If(drReader.IsDBNull(10), Nothing, New Guid?(DirectCast(drReader(10), Guid)))
         m_intProductGroupID = If(drReader.IsDBNull(11), Nothing, New Integer?(CInt(drReader(11))))
         m_intProductLocationID = If(drReader.IsDBNull(12), Nothing, New Integer?(CInt(drReader(12))))
@@ -69,7 +69,7 @@ Public Class DbSmsProduct
     Private m_blnProductTax As Boolean?
     Private m_blnProductWeightBased As Boolean
     Private m_decProductWeight As Decimal?
-    Private m_intProductTypeOrder As Integer?
+    Private m_strProductTypeOrder As String
     Private m_gProductCategoryID As Guid?
     Private m_intProductGroupID As Integer?
     Private m_intProductLocationID As Integer?
@@ -216,13 +216,13 @@ Public Class DbSmsProduct
         End Set
     End Property
 
-    Public Property ProductTypeOrder As Integer?
+    Public Property ProductTypeOrder As String
         Get
-            Return m_intProductTypeOrder
+            Return m_strProductTypeOrder
         End Get
-        Set(value As Integer?)
-            If Not Object.Equals(m_intProductTypeOrder, value) Then
-                m_intProductTypeOrder = value
+        Set(value As String)
+            If Not Object.Equals(m_strProductTypeOrder, value) Then
+                m_strProductTypeOrder = value
                 m_blnIsDirty = True
                 RaisePropertyChanged("ProductTypeOrder")
             End If

@@ -209,7 +209,7 @@ CREATE TABLE [Product] (
   [ProductTax] BIT NULL,
   [ProductWeightBased] BIT NOT NULL,
   [ProductWeight] DECIMAL(29,9) NULL,
-  [ProductTypeOrder] INT NULL,
+  [ProductTypeOrder] NVARCHAR(50) NULL,
   [ProductCategoryID] UNIQUEIDENTIFIER NULL,
   [ProductGroupID] INT NULL,
   [ProductLocationID] INT NULL,

@@ -34,7 +34,7 @@ Public Class WooOrdersTests
         Exec(m_scSms, "INSERT INTO [Company] ([CompanyID], [CompanyName], [CompanyPricingLevel], [CompanyInactive]) VALUES (10, 'Shop Co', 0, 0)")
         Exec(m_scSms, $"INSERT INTO [WebOrderSites] ([WebOrderSiteID], [WebOrderSiteName], [WebOrderSiteType]) VALUES ('{SiteID}', 'Shop', 'Woo')")
         For Each strCode In {"A100", "B200"}
-            Exec(m_scSms, $"INSERT INTO [Product] ([ProductID], [ProductPLUCode], [ProductInactive], [ProductPrice], [ProductCost], [ProductTax], [ProductWeightBased], [ProductTypeOrder]) VALUES ({If(strCode = "A100", 1, 2)}, '{strCode}', 0, 10, 4, {If(strCode = "A100", 1, 0)}, 0, 1)")
+            Exec(m_scSms, $"INSERT INTO [Product] ([ProductID], [ProductPLUCode], [ProductInactive], [ProductPrice], [ProductCost], [ProductTax], [ProductWeightBased], [ProductTypeOrder]) VALUES ({If(strCode = "A100", 1, 2)}, '{strCode}', 0, 10, 4, {If(strCode = "A100", 1, 0)}, 0, 'EA')")
             Exec(m_scIxrorio, "INSERT INTO [Product] ([fldProductCode], [fldProductActive], [fldProductEANBarcode], [fldProductGeneralStatement], [fldProductDescription], [fldMSAGrillGradeID], [fldMSACornGradeID], [fldMSARoastGradeID], [fldMSAStirFryGradeID], [fldMSASlowCookGradeID], [fldMSAThinSliceGradeID], [fldProductEnterPieces], [fldProductUseExpiry], [fldMSAShabuShabuGradeID], [fldMSAYakinikuGradeID], [PosAllowDiscount]) VALUES ('" & strCode & "', 1, 0, '', '', 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0)")
         Next
 
