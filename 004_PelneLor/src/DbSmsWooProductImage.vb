@@ -13,7 +13,7 @@ Public Class DbSmsWooProductImage
     Protected Sub New(drReader As SqlDataReader)
         m_strProductPLUCode = CStr(If(drReader.IsDBNull(0), Nothing, drReader(0)))
         m_strWooProductImageFileName = CStr(If(drReader.IsDBNull(1), Nothing, drReader(1)))
-        m_strWooProductImageMD5 = CStr(If(drReader.IsDBNull(2), Nothing, drReader(2)))
+        m_bytWooProductImageMD5 = If(drReader.IsDBNull(2), Nothing, CType(drReader(2), Byte()))
         m_intWooProductImageMediaID = CInt(drReader(3))
     End Sub
 
@@ -27,7 +27,7 @@ Public Class DbSmsWooProductImage
 
     Private m_strProductPLUCode As String
     Private m_strWooProductImageFileName As String
-    Private m_strWooProductImageMD5 As String
+    Private m_bytWooProductImageMD5 As Byte()
     Private m_intWooProductImageMediaID As Integer
     Private m_blnIsNew As Boolean
     Private m_blnIsDirty As Boolean
@@ -57,13 +57,13 @@ Public Class DbSmsWooProductImage
         End Set
     End Property
 
-    Public Property WooProductImageMD5 As String
+    Public Property WooProductImageMD5 As Byte()
         Get
-            Return m_strWooProductImageMD5
+            Return m_bytWooProductImageMD5
         End Get
-        Set(value As String)
-            If Not Object.Equals(m_strWooProductImageMD5, value) Then
-                m_strWooProductImageMD5 = value
+        Set(value As Byte())
+            If Not Object.Equals(m_bytWooProductImageMD5, value) Then
+                m_bytWooProductImageMD5 = value
                 m_blnIsDirty = True
                 RaisePropertyChanged("WooProductImageMD5")
             End If
@@ -119,14 +119,14 @@ Public Class DbSmsWooProductImage
     Protected Sub SetParamsInsert(scCommand As SqlCommand)
         scCommand.Parameters(0).Value = If(m_strProductPLUCode, DBNull.Value)
         scCommand.Parameters(1).Value = If(m_strWooProductImageFileName, DBNull.Value)
-        scCommand.Parameters(2).Value = If(m_strWooProductImageMD5, DBNull.Value)
+        scCommand.Parameters(2).Value = If(m_bytWooProductImageMD5, DBNull.Value)
         scCommand.Parameters(3).Value = m_intWooProductImageMediaID
     End Sub
 
     Protected Sub SetParamsUpdate(scCommand As SqlCommand)
         scCommand.Parameters(0).Value = If(m_strProductPLUCode, DBNull.Value)
         scCommand.Parameters(1).Value = If(m_strWooProductImageFileName, DBNull.Value)
-        scCommand.Parameters(2).Value = If(m_strWooProductImageMD5, DBNull.Value)
+        scCommand.Parameters(2).Value = If(m_bytWooProductImageMD5, DBNull.Value)
         scCommand.Parameters(3).Value = m_intWooProductImageMediaID
     End Sub
 
@@ -165,7 +165,7 @@ Public Class DbSmsWooProductImage
         Dim scCommand As New SqlCommand(sql, scConnection, stTransaction) With {.CommandTimeout = SQLTIMEOUT}
         scCommand.Parameters.Add("@ProductPLUCode", SqlDbType.NVarChar)
         scCommand.Parameters.Add("@WooProductImageFileName", SqlDbType.NVarChar)
-        scCommand.Parameters.Add("@WooProductImageMD5", SqlDbType.NVarChar)
+        scCommand.Parameters.Add("@WooProductImageMD5", SqlDbType.VarBinary, 16)
         scCommand.Parameters.Add("@WooProductImageMediaID", SqlDbType.Int)
         Return scCommand
     End Function
@@ -177,7 +177,7 @@ Public Class DbSmsWooProductImage
         Dim scCommand As New SqlCommand(sql, scConnection, stTransaction) With {.CommandTimeout = SQLTIMEOUT}
         scCommand.Parameters.Add("@ProductPLUCode", SqlDbType.NVarChar)
         scCommand.Parameters.Add("@WooProductImageFileName", SqlDbType.NVarChar)
-        scCommand.Parameters.Add("@WooProductImageMD5", SqlDbType.NVarChar)
+        scCommand.Parameters.Add("@WooProductImageMD5", SqlDbType.VarBinary, 16)
         scCommand.Parameters.Add("@WooProductImageMediaID", SqlDbType.Int)
         Return scCommand
     End Function

@@ -50,6 +50,7 @@ Public Class DbSmsProduct
         m_decPriceLvl8 = If(drReader.IsDBNull(34), Nothing, New Decimal?(CDec(drReader(34))))
         m_decPriceLvl9 = If(drReader.IsDBNull(35), Nothing, New Decimal?(CDec(drReader(35))))
         m_decPriceLvl10 = If(drReader.IsDBNull(36), Nothing, New Decimal?(CDec(drReader(36))))
+        m_decProductMinPrice = If(drReader.IsDBNull(37), Nothing, New Decimal?(CDec(drReader(37))))
     End Sub
 
     Public Event PropertyChanged As System.ComponentModel.PropertyChangedEventHandler Implements System.ComponentModel.INotifyPropertyChanged.PropertyChanged
@@ -97,6 +98,7 @@ Public Class DbSmsProduct
     Private m_decPriceLvl8 As Decimal?
     Private m_decPriceLvl9 As Decimal?
     Private m_decPriceLvl10 As Decimal?
+    Private m_decProductMinPrice As Decimal?
     Private m_blnIsNew As Boolean
     Private m_blnIsDirty As Boolean
 
@@ -580,6 +582,19 @@ Public Class DbSmsProduct
         End Set
     End Property
 
+    Public Property ProductMinPrice As Decimal?
+        Get
+            Return m_decProductMinPrice
+        End Get
+        Set(value As Decimal?)
+            If Not Object.Equals(m_decProductMinPrice, value) Then
+                m_decProductMinPrice = value
+                m_blnIsDirty = True
+                RaisePropertyChanged("ProductMinPrice")
+            End If
+        End Set
+    End Property
+
     Public Shared Function LoadAll(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Generic.List(Of DbSmsProduct)
         Using scCommand As SqlCommand = CreateSelect(Nothing, Nothing, Nothing, scConnection, stTransaction)
             Return LoadFromCommandList(scCommand)
@@ -657,7 +672,7 @@ Public Class DbSmsProduct
     End Function
 
     Protected Shared Function CreateSelect(astrWhere() As String, aspParams() As SqlParameter, astrSort() As String, scConnection As SqlConnection, stTransaction As SqlTransaction) As SqlCommand
-        Dim sql As String = "SELECT [ProductID], [ProductPLUCode], [ProductDescription], [ProductInactive], [ProductPrice], [ProductCost], [ProductTax], [ProductWeightBased], [ProductWeight], [ProductTypeOrder], [ProductCategoryID], [ProductGroupID], [ProductLocationID], [ProductAreaID], [SpecieCode], [ProductTypeID], [ProductPackagingID], [PackSizeID], [CompanyTypeID], [UnitOfMeasureID], [ProductBrandName], [ProductCustomText1], [ProductCustomText2], [ProductCustomText3], [ProductCustomText4], [ProductCustomText5], [CyhperType], [PriceLvl1], [PriceLvl2], [PriceLvl3], [PriceLvl4], [PriceLvl5], [PriceLvl6], [PriceLvl7], [PriceLvl8], [PriceLvl9], [PriceLvl10]" & vbNewLine & "FROM [Product]"
+        Dim sql As String = "SELECT [ProductID], [ProductPLUCode], [ProductDescription], [ProductInactive], [ProductPrice], [ProductCost], [ProductTax], [ProductWeightBased], [ProductWeight], [ProductTypeOrder], [ProductCategoryID], [ProductGroupID], [ProductLocationID], [ProductAreaID], [SpecieCode], [ProductTypeID], [ProductPackagingID], [PackSizeID], [CompanyTypeID], [UnitOfMeasureID], [ProductBrandName], [ProductCustomText1], [ProductCustomText2], [ProductCustomText3], [ProductCustomText4], [ProductCustomText5], [CyhperType], [PriceLvl1], [PriceLvl2], [PriceLvl3], [PriceLvl4], [PriceLvl5], [PriceLvl6], [PriceLvl7], [PriceLvl8], [PriceLvl9], [PriceLvl10], [ProductMinPrice]" & vbNewLine & "FROM [Product]"
         If astrWhere IsNot Nothing AndAlso astrWhere.Length > 0 Then
             sql &= vbNewLine & "WHERE (" & String.Join(")" & vbNewLine & "AND (", astrWhere) & ")"
         End If

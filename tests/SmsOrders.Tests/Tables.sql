@@ -237,6 +237,7 @@ CREATE TABLE [Product] (
   [PriceLvl8] MONEY NULL,
   [PriceLvl9] MONEY NULL,
   [PriceLvl10] MONEY NULL,
+  [ProductMinPrice] MONEY NULL,
   PRIMARY KEY ([ProductID])
 );
 -- @ProductRetail
