@@ -22,7 +22,7 @@ Public Class DbSmsProduct
         m_blnProductTax = If(drReader.IsDBNull(6), Nothing, New Boolean?(CBool(drReader(6))))
         m_blnProductWeightBased = CBool(drReader(7))
         m_decProductWeight = If(drReader.IsDBNull(8), Nothing, New Decimal?(CDec(drReader(8))))
-        m_intProductTypeOrder = If(drReader.IsDBNull(9), Nothing, New Integer?(CInt(drReader(9))))
+        m_strProductTypeOrder = If(drReader.IsDBNull(9), Nothing, CStr(drReader(9)))
         m_gProductCategoryID = If(drReader.IsDBNull(10), Nothing, New Guid?(DirectCast(drReader(10), Guid)))
         m_intProductGroupID = If(drReader.IsDBNull(11), Nothing, New Integer?(CInt(drReader(11))))
         m_intProductLocationID = If(drReader.IsDBNull(12), Nothing, New Integer?(CInt(drReader(12))))
@@ -50,6 +50,7 @@ Public Class DbSmsProduct
         m_decPriceLvl8 = If(drReader.IsDBNull(34), Nothing, New Decimal?(CDec(drReader(34))))
         m_decPriceLvl9 = If(drReader.IsDBNull(35), Nothing, New Decimal?(CDec(drReader(35))))
         m_decPriceLvl10 = If(drReader.IsDBNull(36), Nothing, New Decimal?(CDec(drReader(36))))
+        m_decProductMinPrice = If(drReader.IsDBNull(37), Nothing, New Decimal?(CDec(drReader(37))))
     End Sub
 
     Public Event PropertyChanged As System.ComponentModel.PropertyChangedEventHandler Implements System.ComponentModel.INotifyPropertyChanged.PropertyChanged
@@ -69,7 +70,7 @@ Public Class DbSmsProduct
     Private m_blnProductTax As Boolean?
     Private m_blnProductWeightBased As Boolean
     Private m_decProductWeight As Decimal?
-    Private m_intProductTypeOrder As Integer?
+    Private m_strProductTypeOrder As String
     Private m_gProductCategoryID As Guid?
     Private m_intProductGroupID As Integer?
     Private m_intProductLocationID As Integer?
@@ -97,6 +98,7 @@ Public Class DbSmsProduct
     Private m_decPriceLvl8 As Decimal?
     Private m_decPriceLvl9 As Decimal?
     Private m_decPriceLvl10 As Decimal?
+    Private m_decProductMinPrice As Decimal?
     Private m_blnIsNew As Boolean
     Private m_blnIsDirty As Boolean
 
@@ -216,13 +218,13 @@ Public Class DbSmsProduct
         End Set
     End Property
 
-    Public Property ProductTypeOrder As Integer?
+    Public Property ProductTypeOrder As String
         Get
-            Return m_intProductTypeOrder
+            Return m_strProductTypeOrder
         End Get
-        Set(value As Integer?)
-            If Not Object.Equals(m_intProductTypeOrder, value) Then
-                m_intProductTypeOrder = value
+        Set(value As String)
+            If Not Object.Equals(m_strProductTypeOrder, value) Then
+                m_strProductTypeOrder = value
                 m_blnIsDirty = True
                 RaisePropertyChanged("ProductTypeOrder")
             End If
@@ -580,6 +582,19 @@ Public Class DbSmsProduct
         End Set
     End Property
 
+    Public Property ProductMinPrice As Decimal?
+        Get
+            Return m_decProductMinPrice
+        End Get
+        Set(value As Decimal?)
+            If Not Object.Equals(m_decProductMinPrice, value) Then
+                m_decProductMinPrice = value
+                m_blnIsDirty = True
+                RaisePropertyChanged("ProductMinPrice")
+            End If
+        End Set
+    End Property
+
     Public Shared Function LoadAll(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Generic.List(Of DbSmsProduct)
         Using scCommand As SqlCommand = CreateSelect(Nothing, Nothing, Nothing, scConnection, stTransaction)
             Return LoadFromCommandList(scCommand)
@@ -657,7 +672,7 @@ Public Class DbSmsProduct
     End Function
 
     Protected Shared Function CreateSelect(astrWhere() As String, aspParams() As SqlParameter, astrSort() As String, scConnection As SqlConnection, stTransaction As SqlTransaction) As SqlCommand
-        Dim sql As String = "SELECT [ProductID], [ProductPLUCode], [ProductDescription], [ProductInactive], [ProductPrice], [ProductCost], [ProductTax], [ProductWeightBased], [ProductWeight], [ProductTypeOrder], [ProductCategoryID], [ProductGroupID], [ProductLocationID], [ProductAreaID], [SpecieCode], [ProductTypeID], [ProductPackagingID], [PackSizeID], [CompanyTypeID], [UnitOfMeasureID], [ProductBrandName], [ProductCustomText1], [ProductCustomText2], [ProductCustomText3], [ProductCustomText4], [ProductCustomText5], [CyhperType], [PriceLvl1], [PriceLvl2], [PriceLvl3], [PriceLvl4], [PriceLvl5], [PriceLvl6], [PriceLvl7], [PriceLvl8], [PriceLvl9], [PriceLvl10]" & vbNewLine & "FROM [Product]"
+        Dim sql As String = "SELECT [ProductID], [ProductPLUCode], [ProductDescription], [ProductInactive], [ProductPrice], [ProductCost], [ProductTax], [ProductWeightBased], [ProductWeight], [ProductTypeOrder], [ProductCategoryID], [ProductGroupID], [ProductLocationID], [ProductAreaID], [SpecieCode], [ProductTypeID], [ProductPackagingID], [PackSizeID], [CompanyTypeID], [UnitOfMeasureID], [ProductBrandName], [ProductCustomText1], [ProductCustomText2], [ProductCustomText3], [ProductCustomText4], [ProductCustomText5], [CyhperType], [PriceLvl1], [PriceLvl2], [PriceLvl3], [PriceLvl4], [PriceLvl5], [PriceLvl6], [PriceLvl7], [PriceLvl8], [PriceLvl9], [PriceLvl10], [ProductMinPrice]" & vbNewLine & "FROM [Product]"
         If astrWhere IsNot Nothing AndAlso astrWhere.Length > 0 Then
             sql &= vbNewLine & "WHERE (" & String.Join(")" & vbNewLine & "AND (", astrWhere) & ")"
         End If

@@ -274,7 +274,7 @@ CREATE TABLE [Product] (
   [ProductTax] BIT NULL,
   [ProductWeightBased] BIT NOT NULL,
   [ProductWeight] DECIMAL(18,4) NULL,
-  [ProductTypeOrder] INT NULL,
+  [ProductTypeOrder] NVARCHAR(50) NULL,
   [ProductCategoryID] UNIQUEIDENTIFIER NULL,
   [ProductGroupID] INT NULL,
   [ProductLocationID] INT NULL,
@@ -302,5 +302,6 @@ CREATE TABLE [Product] (
   [PriceLvl8] MONEY NULL,
   [PriceLvl9] MONEY NULL,
   [PriceLvl10] MONEY NULL,
+  [ProductMinPrice] MONEY NULL,
   PRIMARY KEY ([ProductID])
 );

@@ -209,7 +209,7 @@ CREATE TABLE [Product] (
   [ProductTax] BIT NULL,
   [ProductWeightBased] BIT NOT NULL,
   [ProductWeight] DECIMAL(29,9) NULL,
-  [ProductTypeOrder] INT NULL,
+  [ProductTypeOrder] NVARCHAR(50) NULL,
   [ProductCategoryID] UNIQUEIDENTIFIER NULL,
   [ProductGroupID] INT NULL,
   [ProductLocationID] INT NULL,
@@ -237,6 +237,7 @@ CREATE TABLE [Product] (
   [PriceLvl8] MONEY NULL,
   [PriceLvl9] MONEY NULL,
   [PriceLvl10] MONEY NULL,
+  [ProductMinPrice] MONEY NULL,
   PRIMARY KEY ([ProductID])
 );
 -- @ProductRetail
