@@ -243,7 +243,7 @@ Public Class TaskShopifyPickingComplete
                     If solLine IsNot Nothing Then
                         ' The IXRORIO quantity is rounded up to whole units and capped at the
                         ' ordered quantity, so 1.5 picked against 3 ordered ships 2.
-                        Dim intAmount As Integer = Math.Min(solLine?.Quantity, Math.Ceiling(dblAvailableQuantity))
+                        Dim intAmount As Integer = Math.Min(solLine.Quantity, Math.Ceiling(dblAvailableQuantity))
 
                         ifFulfillmentLine.Quantity = intAmount
                         dblAvailableQuantity -= intAmount

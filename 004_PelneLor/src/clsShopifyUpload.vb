@@ -465,7 +465,7 @@ Public Class clsShopifyUpload
             Return FindProductImage(supplier, pLocalProduct.Code, pLocalProduct.Category, "default")
 
          Case ShopifyImageSourceEnum.UseIxrorioProductImage
-            Return pldLookup.ProductImageLookup.ContainsKey(pLocalProduct.Code)
+            Return If(pldLookup.ProductImageLookup.ContainsKey(pLocalProduct.Code), pldLookup.ProductImageLookup(pLocalProduct.Code), Nothing)
 
          Case Else
             Return Nothing
@@ -489,7 +489,7 @@ Public Class clsShopifyUpload
          strLoopFilename = sb.ToString
 
          '' Iterate by filename
-         For Each strExtension As String In supplier.ImageSourceExtensionList.Split("|", StringSplitOptions.RemoveEmptyEntries)
+         For Each strExtension As String In supplier.ImageSourceExtensionList.Split({"|"c}, StringSplitOptions.RemoveEmptyEntries)
             strLoopFile = IO.Path.Combine(supplier.ImageSourceFolder, strLoopFilename & "." & strExtension)
             If IO.File.Exists(strLoopFile) Then Return strLoopFile
          Next

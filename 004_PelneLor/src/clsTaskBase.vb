@@ -24,7 +24,11 @@ Public MustInherit Class clsTaskBase
     ''' One instance of every task that the service runs.
     ''' </summary>
     Public Shared Function CreateTasks() As List(Of clsTaskBase)
-        Return New List(Of clsTaskBase)
+        Return New List(Of clsTaskBase) From {
+            New clsShopifyComplete(),
+            New TaskShopifyPickingComplete(),
+            New TaskShopifyPickingDownload()
+        }
     End Function
 
     Public ReadOnly Property Group As String

@@ -11,6 +11,13 @@ Public Class frmDebug
         InitializeComponent()
         lbTasks.DataSource = clsTaskBase.CreateTasks()
         Log.AddListener(Me)
+        AddScreen("Shopify API log", Sub() Call New frmShopifyApiLog().Show())
+    End Sub
+
+    Private Sub AddScreen(strText As String, actOpen As Action)
+        Dim btnScreen As New Button With {.Text = strText, .AutoSize = True}
+        AddHandler btnScreen.Click, Sub() actOpen()
+        flpScreens.Controls.Add(btnScreen)
     End Sub
 
     Public ReadOnly Property MinLogLevel As LogLevel Implements ILogListener.MinLogLevel
