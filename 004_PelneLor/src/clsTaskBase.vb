@@ -26,8 +26,10 @@ Public MustInherit Class clsTaskBase
     Public Shared Function CreateTasks() As List(Of clsTaskBase)
         Return New List(Of clsTaskBase) From {
             New clsShopifyComplete(),
+            New clsShopifyUpload(),
             New TaskShopifyPickingComplete(),
-            New TaskShopifyPickingDownload()
+            New TaskShopifyPickingDownload(),
+            New TaskWooCommerceProducts()
         }
     End Function
 
