@@ -25,6 +25,7 @@ Public MustInherit Class clsTaskBase
     ''' </summary>
     Public Shared Function CreateTasks() As List(Of clsTaskBase)
         Return New List(Of clsTaskBase) From {
+<<<<<<< HEAD
             New clsCaterCareDownloadCreditRequest(),
             New clsCaterCareDownloadPurchaseOrders(),
             New clsCaterCareUploadCatalogue(),
@@ -35,6 +36,12 @@ Public MustInherit Class clsTaskBase
             New clsSpotlessUploadInvoice(),
             New TaskWooCommerceComplete(),
             New TaskWooCommerceDownload(),
+=======
+            New clsShopifyComplete(),
+            New clsShopifyUpload(),
+            New TaskShopifyPickingComplete(),
+            New TaskShopifyPickingDownload(),
+>>>>>>> shopifytasks
             New TaskWooCommerceProducts()
         }
     End Function

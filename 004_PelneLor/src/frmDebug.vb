@@ -14,6 +14,7 @@ Public Class frmDebug
         AddScreen("Woo order test", AddressOf OpenWooOrderTest)
         AddScreen("Woo product resolve test", AddressOf OpenWooProductResolveTest)
         AddScreen("SMS web data", AddressOf OpenSmsWebDataView)
+        AddScreen("Shopify API log", Sub() Call New frmShopifyApiLog().Show())
     End Sub
 
     Private Sub AddScreen(strText As String, actOpen As Action)
