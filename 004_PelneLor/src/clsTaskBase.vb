@@ -25,23 +25,20 @@ Public MustInherit Class clsTaskBase
     ''' </summary>
     Public Shared Function CreateTasks() As List(Of clsTaskBase)
         Return New List(Of clsTaskBase) From {
-<<<<<<< HEAD
             New clsCaterCareDownloadCreditRequest(),
             New clsCaterCareDownloadPurchaseOrders(),
             New clsCaterCareUploadCatalogue(),
             New clsCaterCareUploadCreditNote(),
             New clsCaterCareUploadInvoice(),
+            New clsShopifyComplete(),
+            New clsShopifyUpload(),
             New clsSMSOrderImport(),
             New clsSpotlessReportOrders(),
             New clsSpotlessUploadInvoice(),
-            New TaskWooCommerceComplete(),
-            New TaskWooCommerceDownload(),
-=======
-            New clsShopifyComplete(),
-            New clsShopifyUpload(),
             New TaskShopifyPickingComplete(),
             New TaskShopifyPickingDownload(),
->>>>>>> shopifytasks
+            New TaskWooCommerceComplete(),
+            New TaskWooCommerceDownload(),
             New TaskWooCommerceProducts()
         }
     End Function
