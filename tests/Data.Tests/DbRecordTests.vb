@@ -3,36 +3,15 @@ Imports Xunit
 
 ''' <summary>
 ''' Round trips of the record classes against the SQL Server stand-in, listening on 127.0.0.1 at
-''' port SQLSERVER_STANDIN_PORT (default 1433). The tests share tables, so they run one after
-''' another in this class.
+''' port SQLSERVER_STANDIN_PORT (default 1433), each test on new databases made by TestDatabase.
 ''' </summary>
 Public Class DbRecordTests
 
-    Private Shared ReadOnly ConnectionString As String = "Server=127.0.0.1," & If(Environment.GetEnvironmentVariable("SQLSERVER_STANDIN_PORT"), "1433") & ";Database=DataTests;User ID=sa;Password=standin;Encrypt=false"
-
-    ''' <summary>
-    ''' Opens a connection and creates the named tables of Tables.sql afresh.
-    ''' </summary>
-    Private Shared Function Open(ParamArray astrTables() As String) As SqlConnection
-        Dim scConnection As New SqlConnection(ConnectionString)
-        scConnection.Open()
-        Dim astrBlocks = IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Tables.sql")).Split({"-- @"}, StringSplitOptions.None)
-        For Each strTable In astrBlocks.Skip(1).Where(Function(b) astrTables.Contains(b.Substring(0, b.IndexOf(vbLf)).Trim))
-            Dim strCreate = strTable.Substring(strTable.IndexOf("CREATE"))
-            Try
-                Exec(scConnection, "DROP TABLE " & strCreate.Split(" "c)(2))
-            Catch ex As SqlException
-            End Try
-            Exec(scConnection, strCreate)
-        Next
-        Return scConnection
+    ''' <summary>Opens a connection to a new SMS database, or with blnIxrorio to a new IXRORIO one.</summary>
+    Private Shared Function Open(Optional blnIxrorio As Boolean = False) As SqlConnection
+        Dim oisDatabases = TestDatabase.Create()
+        Return TestDb.Open(If(blnIxrorio, oisDatabases.IXRORIOConnectionString, oisDatabases.SMSConnectionString))
     End Function
-
-    Private Shared Sub Exec(scConnection As SqlConnection, strSql As String)
-        Using scCommand As New SqlCommand(strSql, scConnection)
-            scCommand.ExecuteNonQuery()
-        End Using
-    End Sub
 
     Private Shared Function Counts(oChanges As Object) As Integer()
         Return {oChanges.Inserted, oChanges.Updated, oChanges.Deleted}
@@ -71,7 +50,7 @@ Public Class DbRecordTests
 
     <Fact>
     Public Sub IntIdentity_UnitOfMeasure()
-        Using sc = Open("UnitOfMeasure")
+        Using sc = Open()
             RoundTrip(Function(i) New DbSmsUnitOfMeasure With {.UnitOfMeasureDescription = CStr(i), .UnitOfMeasureActive = True},
                       Function(r) r.UnitOfMeasureDescription, Sub(r, v) r.UnitOfMeasureDescription = CStr(v), Function(r) r.UnitOfMeasureID,
                       Function(r) DbSmsUnitOfMeasure.LoadByID(r.UnitOfMeasureID, sc), Function(l) DbSmsUnitOfMeasure.Save(l, sc),
@@ -81,7 +60,7 @@ Public Class DbRecordTests
 
     <Fact>
     Public Sub BigIntIdentity_Sale()
-        Using sc = Open("Sales")
+        Using sc = Open(blnIxrorio:=True)
             RoundTrip(Function(i) New DbIxrorioSale With {.SaleDateTime = #2024-05-01#, .SaleInvoiceNumber = CStr(i)},
                       Function(r) r.SaleInvoiceNumber, Sub(r, v) r.SaleInvoiceNumber = CStr(v), Function(r) r.SaleID,
                       Function(r) DbIxrorioSale.LoadByID(r.SaleID, sc), Function(l) DbIxrorioSale.Save(l, sc),
@@ -91,7 +70,7 @@ Public Class DbRecordTests
 
     <Fact>
     Public Sub ClientGuid_Country()
-        Using sc = Open("Country")
+        Using sc = Open()
             RoundTrip(Function(i) New DbSmsCountry With {.CountryName = CStr(i), .CountryIsActive = True},
                       Function(r) r.CountryName, Sub(r, v) r.CountryName = CStr(v), Function(r) r.CountryID,
                       Function(r) DbSmsCountry.LoadByID(r.CountryID, sc), Function(l) DbSmsCountry.Save(l, sc),
@@ -101,7 +80,7 @@ Public Class DbRecordTests
 
     <Fact>
     Public Sub CompositeKey_SpecialProduct()
-        Using sc = Open("SpecialsProducts")
+        Using sc = Open()
             RoundTrip(Function(i) New DbSmsSpecialProduct With {.SpecialID = 7, .ProductID = i, .SpecialPrice = i},
                       Function(r) r.SpecialPrice, Sub(r, v) r.SpecialPrice = CDec(v), Function(r) r.ProductID,
                       Function(r) DbSmsSpecialProduct.LoadByID(r.SpecialID, r.ProductID, sc), Function(l) DbSmsSpecialProduct.Save(l, sc),
@@ -111,7 +90,7 @@ Public Class DbRecordTests
 
     <Fact>
     Public Sub NVarCharKey_IxrorioProduct()
-        Using sc = Open("IxrorioProduct")
+        Using sc = Open(blnIxrorio:=True)
             RoundTrip(Function(i) New DbIxrorioProduct With {.ProductCode = "P" & i, .ProductDescription = CStr(i), .ProductGeneralStatement = ""},
                       Function(r) r.ProductDescription, Sub(r, v) r.ProductDescription = CStr(v), Function(r) r.ProductCode,
                       Function(r) DbIxrorioProduct.LoadByID(r.ProductCode, sc), Function(l) DbIxrorioProduct.Save(l, sc),
@@ -121,7 +100,7 @@ Public Class DbRecordTests
 
     <Fact>
     Public Sub Order_Finders()
-        Using sc = Open("Orders", "OrdersDetails", "CaterCareProcessedFile")
+        Using sc = Open()
             Dim NewOrder = Function(strAccount As String, strCreditOf As String, blnInactive As Boolean, blnPrinted As Boolean, intCompany As Integer)
                                Dim dbOrder As New DbSmsOrder With {.CompanyID = intCompany, .OrderAccountID = strAccount, .CreditInvoiceNum = strCreditOf, .OrderInactive = blnInactive,
                                    .OrderPrinted = blnPrinted, .OrderUploaded = False, .OrderedDate = #2024-05-01 10:30#, .OrderCheckoutDate = #2024-05-02#, .OrderSource = "CaterCare"}
@@ -159,8 +138,8 @@ Public Class DbRecordTests
 
     <Fact>
     Public Sub Product_PriceLevels()
-        Using sc = Open("SmsProduct")
-            Exec(sc, "INSERT INTO [Product] ([ProductPLUCode], [ProductInactive], [ProductPrice], [ProductWeightBased], [PriceLvl3]) VALUES ('A', 0, 5, 0, 4.5), ('B', 1, 6, 0, NULL)")
+        Using sc = Open()
+            Exec(sc, "INSERT INTO [Product] ([ProductID], [ProductPLUCode], [ProductInactive], [ProductPrice], [ProductWeightBased], [PriceLvl3]) VALUES (1, 'A', 0, 5, 0, 4.5), (2, 'B', 1, 6, 0, NULL)")
             Dim dbActive = DbSmsProduct.LoadAllActive(sc).Single
             Assert.Equal("A", dbActive.ProductPLUCode)
             Assert.True(dbActive.PriceLevelExists(3))

@@ -47,7 +47,7 @@ Public Class EmailProcessorTests
                     Await EmailProcessor.SendAsync(msg, config, Nothing)
                 End Using
 
-                Dim received = File.ReadAllText(Directory.GetFiles(Path.Combine(maildir, "new")).Single())
+                Dim received = Servers.Mail(maildir)
                 Assert.Contains("Subject: Report 7", received)
                 Assert.Contains("Content-Type: text/csv; name=report.csv", received)
                 Assert.Contains(Convert.ToBase64String(Text.Encoding.ASCII.GetBytes("col1,col2")), received)

@@ -1,7 +1,4 @@
-Imports System.Diagnostics
-Imports System.IO
 Imports System.Net
-Imports System.Net.Sockets
 Imports Newtonsoft.Json.Linq
 
 ''' <summary>
@@ -17,13 +14,8 @@ Public NotInheritable Class ShopifyStandIn
     Public ReadOnly ApiUrl As String
 
     Public Sub New()
-        Dim tlPort As New TcpListener(IPAddress.Loopback, 0)
-        tlPort.Start()
-        Dim intPort = CType(tlPort.LocalEndpoint, IPEndPoint).Port
-        tlPort.Stop()
-        Dim strExe = Path.Combine(Path.GetDirectoryName(New Uri(GetType(ShopifyStandIn).Assembly.CodeBase).LocalPath), "Shopify.exe")
-        m_pProcess = Process.Start(New ProcessStartInfo("mono", $"""{strExe}"" {intPort} {ApiKey} {ApiPassword}") With {.UseShellExecute = False, .RedirectStandardOutput = True})
-        If m_pProcess.StandardOutput.ReadLine() Is Nothing Then Throw New InvalidOperationException("The Shopify stand-in did not start.")
+        Dim intPort = Servers.FreePort()
+        m_pProcess = Servers.StartStandIn("Shopify.exe", intPort, $"{ApiKey} {ApiPassword}")
         m_strBase = $"http://127.0.0.1:{intPort}/"
         ApiUrl = m_strBase & "admin/api/"
     End Sub

@@ -2,30 +2,28 @@ Imports Xunit
 
 ''' <summary>
 ''' Imports, updates, splits and uploads orders through the SQL Server stand-in (stubs/SqlServer), which must
-''' listen on 127.0.0.1:SQLSERVER_STANDIN_PORT (default 1433). Every test starts from fresh tables in the
-''' databases SmsOrdersSms and SmsOrdersIxrorio, so the tests of this class run one after another.
+''' listen on 127.0.0.1:SQLSERVER_STANDIN_PORT (default 1433). Every test starts from new SMS and
+''' IXRORIO databases made by tests/Shared/TestDatabase.
 ''' SMS holds company 10 (price level 2) and 20, products 1 "A100" (level-2 price 8.00), 2 "B200" (exception
 ''' 7.50 for company 10) and 3 "C300" (IXRORIO special 6.25 for company 10), each 10.00 at base price.
 ''' </summary>
 Public Class SmsOrdersTests
     Implements IDisposable
 
-    Private Shared ReadOnly Server As String = "Server=127.0.0.1," & If(Environment.GetEnvironmentVariable("SQLSERVER_STANDIN_PORT"), "1433") & ";User ID=sa;Password=standin;Encrypt=false;Database="
-    Private ReadOnly m_scSms As SqlConnection = Open("SmsOrdersSms", "Orders", "OrdersDetails", "OrdersDelivery", "SmsProduct", "Config", "Employee", "ProductLocation", "ProductException", "Company",
-                                                      "SpotlessProcessedOrders", "SpotlessProcessedOrdersItems", "SpotlessUnitOfMeasure", "CompanyOrderGroups", "CompanyOrderGroupFilters")
-    Private ReadOnly m_scIxrorio As SqlConnection = Open("SmsOrdersIxrorio", "IxrorioProduct", "ProductRetail", "ProductRetailSpecial")
+    Private ReadOnly m_oisDatabases As PelneLor.SMSOrderImportSupplier = TestDatabase.Create()
+    Private ReadOnly m_scSms As SqlConnection = Open(m_oisDatabases.SMSConnectionString)
+    Private ReadOnly m_scIxrorio As SqlConnection = Open(m_oisDatabases.IXRORIOConnectionString)
 
     Public Sub New()
         Exec(m_scSms, "INSERT INTO [Config] ([fldConfigKey], [fldConfigValue]) VALUES ('InvoiceNoPrefix', 'INV')")
         Exec(m_scSms, "INSERT INTO [Employee] ([EmployeeID]) VALUES (3)")
         Exec(m_scSms, "INSERT INTO [ProductLocation] ([ProductLocationDescription], [ProductLocationActive]) VALUES ('Store', 1)")
         Exec(m_scSms, "INSERT INTO [Company] ([CompanyID], [CompanyPricingLevel], [CompanyInactive]) VALUES (10, 2, 0), (20, 0, 0)")
-        For Each strCode In {"A100", "B200", "C300"}
-            Exec(m_scSms, "INSERT INTO [Product] ([ProductPLUCode], [ProductInactive], [ProductPrice], [ProductCost], [ProductWeightBased], [PriceLvl2], [ProductGroupID]) VALUES ('" & strCode & "', 0, 10, 4, 0, " & If(strCode = "A100", "8", "NULL") & ", " & If(strCode = "A100", "5", "NULL") & ")")
-            Exec(m_scIxrorio, "INSERT INTO [Product] ([fldProductCode], [fldProductActive], [fldProductEANBarcode], [fldProductGeneralStatement], [fldProductDescription], [fldMSAGrillGradeID], [fldMSACornGradeID], [fldMSARoastGradeID], [fldMSAStirFryGradeID], [fldMSASlowCookGradeID], [fldMSAThinSliceGradeID], [fldProductEnterPieces], [fldProductUseExpiry], [fldMSAShabuShabuGradeID], [fldMSAYakinikuGradeID], [PosAllowDiscount]) VALUES ('" & strCode & "', 1, 0, '', '', 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0)")
-        Next
+        Exec(m_scSms, "INSERT INTO [Product] ([ProductID], [ProductPLUCode], [ProductInactive], [ProductPrice], [ProductCost], [ProductWeightBased], [PriceLvl2], [ProductGroupID]) VALUES " &
+                      "(1, 'A100', 0, 10, 4, 0, 8, 5), (2, 'B200', 0, 10, 4, 0, NULL, NULL), (3, 'C300', 0, 10, 4, 0, NULL, NULL)")
+        Exec(m_scIxrorio, IxrorioProducts("A100", "B200", "C300"))
         Exec(m_scSms, "INSERT INTO [ProductException] ([CompanyID], [ProductID], [ExceptionPrice], [ExceptionDateRequired], [ExceptionActive]) VALUES (10, 2, 7.5, 0, 1)")
-        Exec(m_scIxrorio, "INSERT INTO [ProductRetailSpecial] ([fldProductCode], [fldProductRetailSpecialCompanyID], [fldProductRetailSpecialPrice], [fldProductRetailSpecialDateDependent], [fldProductRetailSpecialActive]) VALUES ('C300', 10, 6.25, 0, 1)")
+        Exec(m_scIxrorio, "INSERT INTO [ProductRetailSpecial] ([fldProductRetailSpecialID], [fldProductCode], [fldProductRetailSpecialCompanyID], [fldProductRetailSpecialPrice], [fldProductRetailSpecialDateDependent], [fldProductRetailSpecialActive]) VALUES (1, 'C300', 10, 6.25, 0, 1)")
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -33,39 +31,8 @@ Public Class SmsOrdersTests
         m_scIxrorio.Dispose()
     End Sub
 
-    Private Shared Function Open(strDatabase As String, ParamArray astrTables() As String) As SqlConnection
-        Dim scConnection As New SqlConnection(Server & strDatabase)
-        scConnection.Open()
-        For Each strBlock In IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Tables.sql")).Split({"-- @"}, StringSplitOptions.None).Skip(1)
-            If astrTables.Contains(strBlock.Substring(0, strBlock.IndexOf(vbLf)).Trim) Then
-                Dim strCreate = strBlock.Substring(strBlock.IndexOf("CREATE"))
-                Exec(scConnection, "DROP TABLE IF EXISTS " & strCreate.Split(" "c)(2))
-                Exec(scConnection, strCreate)
-            End If
-        Next
-        Return scConnection
-    End Function
-
-    Private Shared Sub Exec(scConnection As SqlConnection, strSql As String)
-        Using scCommand As New SqlCommand(strSql, scConnection)
-            scCommand.ExecuteNonQuery()
-        End Using
-    End Sub
-
-    Private Function Rows(strSql As String) As List(Of Object())
-        Dim lstRows As New List(Of Object())
-        Using scCommand As New SqlCommand(strSql, m_scSms), drReader = scCommand.ExecuteReader()
-            While drReader.Read()
-                Dim aoRow(drReader.FieldCount - 1) As Object
-                drReader.GetValues(aoRow)
-                lstRows.Add(aoRow)
-            End While
-        End Using
-        Return lstRows
-    End Function
-
     Private Function Prices(intOrderID As Integer) As Dictionary(Of Integer, Decimal)
-        Return Rows("SELECT [ProductID], [ItemUnitPrice] FROM [OrdersDetails] WHERE [OrderID] = " & intOrderID).ToDictionary(Function(r) CInt(r(0)), Function(r) CDec(r(1)))
+        Return Rows(m_scSms, "SELECT [ProductID], [ItemUnitPrice] FROM [OrdersDetails] WHERE [OrderID] = " & intOrderID).ToDictionary(Function(r) CInt(r(0)), Function(r) CDec(r(1)))
     End Function
 
     Private Shared Function NewOrder(intCustomerID As Integer, ParamArray astrCodes() As String) As SMSOrder
@@ -84,9 +51,9 @@ Public Class SmsOrdersTests
 
         Assert.Equal(intOrderID, soOrder.OrderID)
         Assert.Equal(New Dictionary(Of Integer, Decimal) From {{1, 8D}, {2, 7.5D}, {3, 6.25D}}, Prices(intOrderID))
-        Dim aoOrder = Rows("SELECT [OrderAccountID], [EmployeeID], [CompanyID], [OrdersLocationID] FROM [Orders]").Single()
+        Dim aoOrder = Rows(m_scSms, "SELECT [OrderAccountID], [EmployeeID], [CompanyID], [OrdersLocationID] FROM [Orders]").Single()
         Assert.Equal({"INV" & intOrderID, 3, 10, 1}, aoOrder)
-        Assert.Equal("Perth", Rows("SELECT [OrderDeliveryCity] FROM [OrdersDelivery] WHERE [OrderID] = " & intOrderID).Single()(0))
+        Assert.Equal("Perth", Rows(m_scSms, "SELECT [OrderDeliveryCity] FROM [OrdersDelivery] WHERE [OrderID] = " & intOrderID).Single()(0))
     End Sub
 
     <Fact>
@@ -101,7 +68,7 @@ Public Class SmsOrdersTests
     Public Sub MissingProductFailsTheImportUnlessIgnored()
         Dim ex = Assert.Throws(Of SMSImportProductsNotFoundException)(Function() SMSImport.Import(m_scSms, m_scIxrorio, NewOrder(10, "A100", "ZZZ")))
         Assert.Equal("ZZZ", ex.FailedItems.Single().OrderLine.ProductCode)
-        Assert.Empty(Rows("SELECT [OrderID] FROM [Orders]"))
+        Assert.Empty(Rows(m_scSms, "SELECT [OrderID] FROM [Orders]"))
 
         Dim irResult = SMSImport.ImportIgnoreMissing(m_scSms, m_scIxrorio, NewOrder(10, "A100", "ZZZ"))
         Assert.Equal("ZZZ", irResult.FailedItems.Single().ProductCode)
@@ -111,7 +78,7 @@ Public Class SmsOrdersTests
     <Fact>
     Public Sub UnknownCustomerFailsTheImport()
         Assert.Throws(Of SMSImportCustomerNotFoundException)(Function() SMSImport.Import(m_scSms, m_scIxrorio, NewOrder(99, "A100")))
-        Assert.Empty(Rows("SELECT [OrderID] FROM [Orders]"))
+        Assert.Empty(Rows(m_scSms, "SELECT [OrderID] FROM [Orders]"))
     End Sub
 
     <Fact>
@@ -119,10 +86,10 @@ Public Class SmsOrdersTests
         Exec(m_scSms, "INSERT INTO [SpotlessUnitOfMeasure] ([SpotlessUom], [SmsUom]) VALUES ('EA', 'Each')")
         Dim intOrderID = SMSImport.ImportSpotless(m_scSms, m_scIxrorio, NewOrder(10, "A100"), "PAY-1", "BR", "AX")
 
-        Assert.Equal("Each", Rows("SELECT [OrderItemType] FROM [OrdersDetails]").Single()(0))
-        Assert.Equal({"PAY-1", intOrderID, "PO-1"}, Rows("SELECT [PayloadID], [OrderID], [BuyerOrderID] FROM [SpotlessProcessedOrders]").Single())
+        Assert.Equal("Each", Rows(m_scSms, "SELECT [OrderItemType] FROM [OrdersDetails]").Single()(0))
+        Assert.Equal({"PAY-1", intOrderID, "PO-1"}, Rows(m_scSms, "SELECT [PayloadID], [OrderID], [BuyerOrderID] FROM [SpotlessProcessedOrders]").Single())
         Assert.Throws(Of SMSImportPayloadAlreadyProcessedException)(Function() SMSImport.ImportSpotless(m_scSms, m_scIxrorio, NewOrder(10, "B200"), "PAY-1", "BR", "AX"))
-        Assert.Single(Rows("SELECT [OrderID] FROM [Orders]"))
+        Assert.Single(Rows(m_scSms, "SELECT [OrderID] FROM [Orders]"))
     End Sub
 
     <Fact>
@@ -137,10 +104,10 @@ Public Class SmsOrdersTests
 
         SMSImport.Update(m_scSms, m_scIxrorio, soOrder)
 
-        Assert.Equal({New Object() {1, 5D}, New Object() {3, 1D}}, Rows("SELECT [ProductID], [ItemQuantity] FROM [OrdersDetails] ORDER BY [ProductID]").Select(Function(r) New Object() {CInt(r(0)), CDec(r(1))}))
+        Assert.Equal({New Object() {1, 5D}, New Object() {3, 1D}}, Rows(m_scSms, "SELECT [ProductID], [ItemQuantity] FROM [OrdersDetails] ORDER BY [ProductID]").Select(Function(r) New Object() {CInt(r(0)), CDec(r(1))}))
         Assert.Equal(6.25D, Prices(intOrderID)(3))
-        Assert.Equal({"changed", "INV" & intOrderID}, Rows("SELECT [OrderNote], [OrderAccountID] FROM [Orders]").Single())
-        Assert.Equal("Albany", Rows("SELECT [OrderDeliveryCity] FROM [OrdersDelivery]").Single()(0))
+        Assert.Equal({"changed", "INV" & intOrderID}, Rows(m_scSms, "SELECT [OrderNote], [OrderAccountID] FROM [Orders]").Single())
+        Assert.Equal("Albany", Rows(m_scSms, "SELECT [OrderDeliveryCity] FROM [OrdersDelivery]").Single()(0))
     End Sub
 
     <Fact>
@@ -174,19 +141,20 @@ Public Class SmsOrdersTests
 
     <Fact>
     Public Sub ImportRemoteUploadsThroughTheReceiver()
-        Using New OrderReceiver.OrderReceiver(18377, "secret", Server & "SmsOrdersSms", Server & "SmsOrdersIxrorio")
-            Dim intOrderID = SMSImport.ImportRemote("http://127.0.0.1:18377/ReceiveSoap", "secret", NewOrder(10, "A100", "C300"))
+        Dim intPort = Servers.FreePort()
+        Using New OrderReceiver.OrderReceiver(intPort, "secret", m_oisDatabases.SMSConnectionString, m_oisDatabases.IXRORIOConnectionString)
+            Dim intOrderID = SMSImport.ImportRemote($"http://127.0.0.1:{intPort}/ReceiveSoap", "secret", NewOrder(10, "A100", "C300"))
             Assert.Equal(New Dictionary(Of Integer, Decimal) From {{1, 8D}, {3, 6.25D}}, Prices(intOrderID))
 
             Dim soMissing = NewOrder(10, "A100", "ZZZ")
-            Dim ex = Assert.Throws(Of SMSImportProductsNotFoundException)(Function() SMSImport.ImportRemote("http://127.0.0.1:18377/ReceiveSoap", "secret", soMissing))
+            Dim ex = Assert.Throws(Of SMSImportProductsNotFoundException)(Function() SMSImport.ImportRemote($"http://127.0.0.1:{intPort}/ReceiveSoap", "secret", soMissing))
             Assert.Same(soMissing.OrderItems(1), ex.OrderItems.Single())
-            Assert.Throws(Of SMSImportException)(Function() SMSImport.ImportRemote("http://127.0.0.1:18377/ReceiveSoap", "wrong", NewOrder(10, "A100")))
+            Assert.Throws(Of SMSImportException)(Function() SMSImport.ImportRemote($"http://127.0.0.1:{intPort}/ReceiveSoap", "wrong", NewOrder(10, "A100")))
 
-            Dim intSpotlessID = SMSImport.ImportSpotlessRemote("http://127.0.0.1:18377/ElriRex", "secret", NewOrder(10, "B200"), "PAY-9", "BR", "AX")
-            Assert.Equal(intSpotlessID, Rows("SELECT [OrderID] FROM [SpotlessProcessedOrders] WHERE [PayloadID] = 'PAY-9'").Single()(0))
-            Assert.Throws(Of SMSImportException)(Function() SMSImport.ImportSpotlessRemote("http://127.0.0.1:18377/ElriRex", "secret", NewOrder(10, "B200"), "PAY-9", "BR", "AX"))
-            Assert.Equal(2, Rows("SELECT [OrderID] FROM [Orders]").Count)
+            Dim intSpotlessID = SMSImport.ImportSpotlessRemote($"http://127.0.0.1:{intPort}/ElriRex", "secret", NewOrder(10, "B200"), "PAY-9", "BR", "AX")
+            Assert.Equal(intSpotlessID, Rows(m_scSms, "SELECT [OrderID] FROM [SpotlessProcessedOrders] WHERE [PayloadID] = 'PAY-9'").Single()(0))
+            Assert.Throws(Of SMSImportException)(Function() SMSImport.ImportSpotlessRemote($"http://127.0.0.1:{intPort}/ElriRex", "secret", NewOrder(10, "B200"), "PAY-9", "BR", "AX"))
+            Assert.Equal(2, Rows(m_scSms, "SELECT [OrderID] FROM [Orders]").Count)
         End Using
     End Sub
 

@@ -1,5 +1,3 @@
-Imports System.Net
-Imports System.Net.Sockets
 Imports Newtonsoft.Json.Linq
 Imports Valtatia.WooCommerce
 Imports WooCommerceStub
@@ -11,11 +9,7 @@ Public Class WooCommerceApiTests
     Private ReadOnly _store As WooStore
 
     Public Sub New()
-        Dim probe As New TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port = CType(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
-        _store = New WooStore(port, "ck_1", "cs_1", "wpuser", "wppass")
+        _store = New WooStore(Servers.FreePort(), "ck_1", "cs_1", "wpuser", "wppass")
         _store.Start()
     End Sub
 

@@ -1,6 +1,4 @@
 Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
 Imports Newtonsoft.Json.Linq
 Imports PelneLor
 Imports WooCommerceStub
@@ -35,14 +33,10 @@ Public Class WooOrdersTests
         Exec(m_scSms, $"INSERT INTO [WebOrderSites] ([WebOrderSiteID], [WebOrderSiteName], [WebOrderSiteType]) VALUES ('{SiteID}', 'Shop', 'Woo')")
         For Each strCode In {"A100", "B200"}
             Exec(m_scSms, $"INSERT INTO [Product] ([ProductID], [ProductPLUCode], [ProductInactive], [ProductPrice], [ProductCost], [ProductTax], [ProductWeightBased], [ProductTypeOrder]) VALUES ({If(strCode = "A100", 1, 2)}, '{strCode}', 0, 10, 4, {If(strCode = "A100", 1, 0)}, 0, 'EA')")
-            Exec(m_scIxrorio, "INSERT INTO [Product] ([fldProductCode], [fldProductActive], [fldProductEANBarcode], [fldProductGeneralStatement], [fldProductDescription], [fldMSAGrillGradeID], [fldMSACornGradeID], [fldMSARoastGradeID], [fldMSAStirFryGradeID], [fldMSASlowCookGradeID], [fldMSAThinSliceGradeID], [fldProductEnterPieces], [fldProductUseExpiry], [fldMSAShabuShabuGradeID], [fldMSAYakinikuGradeID], [PosAllowDiscount]) VALUES ('" & strCode & "', 1, 0, '', '', 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0)")
         Next
+        Exec(m_scIxrorio, IxrorioProducts("A100", "B200"))
 
-        Dim probe As New TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Dim intPort = CType(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
-        m_wsStore = New WooStore(intPort, "ck_1", "cs_1", "wpuser", "wppass")
+        m_wsStore = New WooStore(Servers.FreePort(), "ck_1", "cs_1", "wpuser", "wppass")
         m_wsStore.Start()
         m_wsStore.Seed("{""products"":[{""id"":100,""type"":""simple"",""sku"":""A100"",""name"":""Apple"",""price"":""10.00""},{""id"":101,""type"":""simple"",""sku"":""ZZZ"",""name"":""Mystery"",""price"":""5.00""}]}")
 
@@ -63,40 +57,12 @@ Public Class WooOrdersTests
         m_scIxrorio.Dispose()
     End Sub
 
-    Private Shared Sub Exec(scConnection As SqlConnection, strSql As String)
-        Using scCommand As New SqlCommand(strSql, scConnection)
-            scCommand.ExecuteNonQuery()
-        End Using
-    End Sub
-
-    Private Function Rows(strSql As String) As List(Of Object())
-        Dim lstRows As New List(Of Object())
-        Using scCommand As New SqlCommand(strSql, m_scSms), drReader = scCommand.ExecuteReader()
-            While drReader.Read()
-                Dim aoRow(drReader.FieldCount - 1) As Object
-                drReader.GetValues(aoRow)
-                lstRows.Add(aoRow)
-            End While
-        End Using
-        Return lstRows
-    End Function
-
     Private Function Held(intOrderID As Integer) As JObject
         Return m_wsStore.Items("orders").Single(Function(o) CInt(o("id")) = intOrderID)
     End Function
 
     Private Shared Function Meta(joOrder As JObject, strKey As String) As String
         Return joOrder("meta_data")?.FirstOrDefault(Function(m) CStr(m("key")) = strKey)?("value")?.ToString()
-    End Function
-
-    ''' <summary>The messages the SMTP server has received, once the expected number is there.</summary>
-    Private Function Mails(intCount As Integer) As String()
-        Dim strNew = Path.Combine(m_strMaildir, "new")
-        For i = 1 To 50
-            If Directory.Exists(strNew) AndAlso Directory.GetFiles(strNew).Length >= intCount Then Exit For
-            Threading.Thread.Sleep(100)
-        Next
-        Return If(Directory.Exists(strNew), Directory.GetFiles(strNew).Select(Function(f) File.ReadAllText(f)).ToArray(), {})
     End Function
 
     Private Sub SeedOrder(intID As Integer, strLineItems As String)
@@ -112,14 +78,14 @@ Public Class WooOrdersTests
 
         Await New TaskWooCommerceDownload().DoTaskAsync(m_wcsSupplier)
 
-        Dim aoOrder = Rows("SELECT [OrderID], [CompanyID], [OrderNo], [OrderCreatedSource], [OrderInstructions] FROM [Orders]").Single()
+        Dim aoOrder = Rows(m_scSms, "SELECT [OrderID], [CompanyID], [OrderNo], [OrderCreatedSource], [OrderInstructions] FROM [Orders]").Single()
         Assert.Equal({10, "#501", "WooCommerce", "Woo Order #501"}, aoOrder.Skip(1))
-        Assert.Equal({1, 2D, 10D}, Rows("SELECT [ProductID], CAST([ItemQuantity] AS MONEY), [ItemUnitPrice] FROM [OrdersDetails] WHERE [OrderID] = " & aoOrder(0)).Single().Select(Function(o) CDec(o)))
-        Assert.Equal({501L, "Perth", "1 Hay St"}, Rows("SELECT [OnlineOrderID], [OrderDeliveryCity], [OrderDeliveryAddress1] FROM [OrdersDelivery]").Single())
-        Assert.Equal("501", Rows("SELECT [WebOrderDownloadedOrderIdentifier] FROM [WebOrderDownloaded]").Single()(0))
+        Assert.Equal({1, 2D, 10D}, Rows(m_scSms, "SELECT [ProductID], CAST([ItemQuantity] AS MONEY), [ItemUnitPrice] FROM [OrdersDetails] WHERE [OrderID] = " & aoOrder(0)).Single().Select(Function(o) CDec(o)))
+        Assert.Equal({501L, "Perth", "1 Hay St"}, Rows(m_scSms, "SELECT [OnlineOrderID], [OrderDeliveryCity], [OrderDeliveryAddress1] FROM [OrdersDelivery]").Single())
+        Assert.Equal("501", Rows(m_scSms, "SELECT [WebOrderDownloadedOrderIdentifier] FROM [WebOrderDownloaded]").Single()(0))
         Assert.Equal("yes", Meta(Held(501), "_sms_downloaded"))
         Assert.Equal(501, m_wcsSupplier.LastOrderID)
-        Dim strMail = Mails(1).Single()
+        Dim strMail = Servers.Mail(m_strMaildir)
         Assert.Contains("To: ops@example.test", strMail)
         Assert.Contains("WooCommerce order 501 imported from Shop", strMail)
     End Function
@@ -130,11 +96,11 @@ Public Class WooOrdersTests
 
         Await New TaskWooCommerceDownload().DoTaskAsync(m_wcsSupplier)
 
-        Assert.Empty(Rows("SELECT [OrderID] FROM [Orders]"))
-        Assert.Empty(Rows("SELECT [WebOrderDownloadedID] FROM [WebOrderDownloaded]"))
+        Assert.Empty(Rows(m_scSms, "SELECT [OrderID] FROM [Orders]"))
+        Assert.Empty(Rows(m_scSms, "SELECT [WebOrderDownloadedID] FROM [WebOrderDownloaded]"))
         Assert.Equal("Product PLU code not found in SMS.", Meta(Held(502), "_sms_error"))
         Assert.Equal(0, m_wcsSupplier.LastOrderID)
-        Dim strMail = Mails(1).Single()
+        Dim strMail = Servers.Mail(m_strMaildir)
         Assert.Contains("To: ops@example.test", strMail)
         Assert.Contains("ZZZ", strMail)
     End Function
@@ -146,7 +112,7 @@ Public Class WooOrdersTests
 
         Await New TaskWooCommerceDownload().DoTaskAsync(m_wcsSupplier)
 
-        Assert.Empty(Rows("SELECT [OrderID] FROM [Orders]"))
+        Assert.Empty(Rows(m_scSms, "SELECT [OrderID] FROM [Orders]"))
         Assert.Equal("yes", Meta(Held(503), "_sms_downloaded"))
     End Function
 
@@ -168,7 +134,7 @@ Public Class WooOrdersTests
         Assert.Equal("completed", CStr(joOrder("status")))
         Assert.Equal({1D, 8D}, {CDec(joOrder("line_items")(0)("quantity")), CDec(joOrder("line_items")(0)("total"))})
         Assert.Empty(joOrder("fee_lines"))
-        Assert.Equal(True, Rows("SELECT [OrderDeliveryCompleted] FROM [OrdersDelivery]").Single()(0))
+        Assert.Equal(True, Rows(m_scSms, "SELECT [OrderDeliveryCompleted] FROM [OrdersDelivery]").Single()(0))
     End Sub
 
     <Fact>
@@ -181,9 +147,9 @@ Public Class WooOrdersTests
         Call New clsSMSOrderImport().DoTask(New SMSOrderImportSupplier With {.SMSConnectionString = m_oisDatabases.SMSConnectionString, .IXRORIOConnectionString = m_oisDatabases.IXRORIOConnectionString,
             .MonitorFolder = strMonitor, .CompleteFolder = strComplete, .Enable = True})
 
-        Dim aoOrder = Rows("SELECT [OrderID], [OrderNo], [OrderNote] FROM [Orders]").Single()
+        Dim aoOrder = Rows(m_scSms, "SELECT [OrderID], [OrderNo], [OrderNote] FROM [Orders]").Single()
         Assert.Equal({"PO-7", "Leave at door, rear"}, aoOrder.Skip(1))
-        Assert.Equal({"1|2|Cut ""thin"", please", "2|3|"}, Rows("SELECT [ProductID], CAST([ItemQuantity] AS MONEY), [OrderItemNote] FROM [OrdersDetails] ORDER BY [ProductID]").Select(Function(r) $"{r(0)}|{CDec(r(1)):0.##}|{r(2)}"))
+        Assert.Equal({"1|2|Cut ""thin"", please", "2|3|"}, Rows(m_scSms, "SELECT [ProductID], CAST([ItemQuantity] AS MONEY), [OrderItemNote] FROM [OrdersDetails] ORDER BY [ProductID]").Select(Function(r) $"{r(0)}|{CDec(r(1)):0.##}|{r(2)}"))
         Assert.Empty(Directory.GetFiles(strMonitor))
         Dim strMoved = Directory.GetFiles(strComplete).Single()
         Assert.EndsWith("_order.csv", strMoved)
@@ -198,7 +164,7 @@ Public Class WooOrdersTests
         Call New clsSMSOrderImport().DoTask(New SMSOrderImportSupplier With {.SMSConnectionString = m_oisDatabases.SMSConnectionString, .IXRORIOConnectionString = m_oisDatabases.IXRORIOConnectionString,
             .MonitorFolder = strMonitor, .CompleteFolder = strComplete, .Enable = True})
 
-        Assert.Empty(Rows("SELECT [OrderID] FROM [Orders]"))
+        Assert.Empty(Rows(m_scSms, "SELECT [OrderID] FROM [Orders]"))
         Dim strResult = File.ReadAllText(Directory.GetFiles(strComplete).Single())
         Assert.Contains("Product(s) not found:", strResult)
         Assert.Contains(vbTab & "Product(s): ZZZ", strResult)

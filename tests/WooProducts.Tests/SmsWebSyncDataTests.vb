@@ -16,10 +16,7 @@ Public Class SmsWebSyncDataTests
         TestDb.Exec(m_scSms, "INSERT INTO [UnitOfMeasure] ([UnitOfMeasureDescription], [UnitOfMeasureActive]) VALUES ('Each', 1), ('Kilo', 1)")
         TestDb.Exec(m_scSms, "INSERT INTO [Company] ([CompanyID], [CompanyName], [CompanyPricingLevel], [CompanyInactive]) VALUES (10, 'Cafe One', 2, 0), (20, 'Deli Two', 0, 0)")
         TestDb.Exec(m_scSms, "INSERT INTO [Product] ([ProductID], [ProductPLUCode], [ProductDescription], [ProductInactive], [ProductPrice], [ProductTax], [ProductWeightBased], [PriceLvl2]) VALUES (1, 'A100', 'Beef Mince', 0, 10, 1, 0, 8), (2, 'B200', 'Lamb Chops', 0, 5, 0, 1, NULL)")
-        For Each strCode In {"A100", "B200"}
-            TestDb.Exec(m_scIxrorio, "INSERT INTO [Product] ([fldProductCode], [fldProductActive], [fldProductEANBarcode], [fldProductGeneralStatement], [fldProductDescription], [fldMSAGrillGradeID], [fldMSACornGradeID], [fldMSARoastGradeID], [fldMSAStirFryGradeID], [fldMSASlowCookGradeID], [fldMSAThinSliceGradeID], [fldProductEnterPieces], [fldProductUseExpiry], [fldMSAShabuShabuGradeID], [fldMSAYakinikuGradeID], [PosAllowDiscount]) VALUES ('" &
-                        strCode & "', 1, 0, '', '', 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0)")
-        Next
+        TestDb.Exec(m_scIxrorio, IxrorioProducts("A100", "B200"))
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -1,9 +1,9 @@
-Imports System.Net
-Imports System.Net.Sockets
 Imports Newtonsoft.Json.Linq
 Imports Valtatia.WooCommerce
 Imports WooCommerceStub
 Imports Xunit
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
 ''' Runs the registered "WooCommerce / Upload Products" task against the WooCommerce store stand-in
@@ -23,11 +23,7 @@ Public Class WooProductsTests
     Private ReadOnly m_strImage As String = IO.Path.Combine(IO.Path.GetTempPath(), "wooproducts-" & Guid.NewGuid().ToString("N") & ".png")
 
     Public Sub New()
-        Dim tlProbe As New TcpListener(IPAddress.Loopback, 0)
-        tlProbe.Start()
-        Dim intPort = CType(tlProbe.LocalEndpoint, IPEndPoint).Port
-        tlProbe.Stop()
-        m_wsStore = New WooStore(intPort, "ck_1", "cs_1", "wpuser", "wppass")
+        m_wsStore = New WooStore(Servers.FreePort(), "ck_1", "cs_1", "wpuser", "wppass")
         m_wsStore.Start()
 
         m_wcsSupplier = New WooCommerceSupplier With {.Name = "Shop", .SiteUrl = m_wsStore.Prefix, .ApiKey = "ck_1", .ApiSecret = "cs_1", .ApiWpUser = "wpuser", .ApiWpPass = "wppass",
@@ -43,9 +39,8 @@ Public Class WooProductsTests
         For Each aobjProduct In {({"A100", "Beef Mince", "5", "1"}), ({"A101", "Pork Mince", "5", "2"}), ({"B200", "Lamb Chops", "NULL", "3"})}
             TestDb.Exec(m_scSms, "INSERT INTO [Product] ([ProductID], [ProductPLUCode], [ProductDescription], [ProductInactive], [ProductPrice], [ProductTax], [ProductWeightBased], [ProductTypeID], [ProductGroupID]) VALUES (" &
                         aobjProduct(3) & ", '" & aobjProduct(0) & "', '" & aobjProduct(1) & "', 0, 10, 1, 0, 1, " & aobjProduct(2) & ")")
-            TestDb.Exec(m_scIxrorio, "INSERT INTO [Product] ([fldProductCode], [fldProductActive], [fldProductEANBarcode], [fldProductGeneralStatement], [fldProductDescription], [fldMSAGrillGradeID], [fldMSACornGradeID], [fldMSARoastGradeID], [fldMSAStirFryGradeID], [fldMSASlowCookGradeID], [fldMSAThinSliceGradeID], [fldProductEnterPieces], [fldProductUseExpiry], [fldMSAShabuShabuGradeID], [fldMSAYakinikuGradeID], [PosAllowDiscount]) VALUES ('" &
-                        aobjProduct(0) & "', 1, 0, '', '', 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0)")
         Next
+        TestDb.Exec(m_scIxrorio, IxrorioProducts("A100", "A101", "B200"))
         TestDb.Exec(m_scSms, "INSERT INTO [WebOrderSiteProducts] ([WebOrderSiteProductID], [WebOrderSiteID], [ProductID]) SELECT NEWID(), '" & gSite.ToString() & "', [ProductID] FROM [Product]")
     End Sub
 

@@ -4,7 +4,7 @@ Imports System.Net.Sockets
 
 ''' <summary>
 ''' Starts the outside servers the tests talk to: the SMTP server (Debian's python3-aiosmtpd,
-''' keeping messages in a maildir) and the OAuth2 sign-in stand-in.
+''' keeping messages in a maildir) and the stand-in programs. Test projects link this file.
 ''' </summary>
 Friend Class Servers
 
@@ -54,9 +54,23 @@ Friend Class Servers
         Return Start("/usr/bin/python3", $"-m aiosmtpd -n -l 127.0.0.1:{port} -c aiosmtpd.handlers.Mailbox ""{maildir}""", port)
     End Function
 
+    ''' <summary>The one message the SMTP server has kept in maildir, waiting up to 5 s for it.</summary>
+    Friend Shared Function Mail(maildir As String) As String
+        Dim folder = Path.Combine(maildir, "new")
+        For i = 1 To 50
+            If Directory.Exists(folder) AndAlso Directory.GetFiles(folder).Length > 0 Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+        Return File.ReadAllText(Directory.GetFiles(folder).Single())
+    End Function
+
     Friend Shared Function StartSignIn(port As Integer, account As String, mailFolder As String) As Process
-        Dim exe = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "OAuth2StandIn.exe")
-        Return Start("mono", $"""{exe}"" {port} {account} ""{mailFolder}""", port)
+        Return StartStandIn("OAuth2StandIn.exe", port, $"{account} ""{mailFolder}""")
+    End Function
+
+    ''' <summary>Starts a stand-in program built next to the tests under mono, its port the first argument.</summary>
+    Friend Shared Function StartStandIn(exe As String, port As Integer, args As String) As Process
+        Return Start("mono", $"""{Path.Combine(AppDomain.CurrentDomain.BaseDirectory, exe)}"" {port} {args}", port)
     End Function
 
 End Class
