@@ -1,5 +1,6 @@
 Imports System.Threading
 Imports PelneLor
+Imports Valtatia.Logging
 Imports Xunit
 
 Public Class ServiceTests
@@ -77,6 +78,45 @@ Public Class ServiceTests
 
         Assert.True(intRuns >= 4)
         Assert.Equal(intRuns, tTask.Runs.Count)
+    End Sub
+
+    Private Class StartedListener
+        Implements ILogListener
+
+        Public ReadOnly Started As New ManualResetEventSlim
+
+        Public ReadOnly Property MinLogLevel As LogLevel Implements ILogListener.MinLogLevel
+            Get
+                Return LogLevel.DEBUG
+            End Get
+        End Property
+
+        Public Sub WriteLog(leEntry As LogEntry) Implements ILogListener.WriteLog
+            If leEntry.Text = "Daemon started" Then Started.Set()
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' A start that fails (here a report time that does not parse, so the tasks cannot be made) is
+    ''' retried each minute until it succeeds.
+    ''' </summary>
+    <Fact>
+    Public Sub DaemonRetriesAFailedStartEachMinute()
+        Dim slStarted As New StartedListener
+        Log.AddListener(slStarted)
+        Settings = New clsSettings
+        Settings.SpotlessOrdersReportTimes.Add("not a time")
+
+        Dim osdDaemon As New OrderSyncDaemon
+        Try
+            osdDaemon.OnStart()
+            Assert.False(slStarted.Started.IsSet)
+
+            Settings.SpotlessOrdersReportTimes(0) = "06:00"
+            Assert.True(slStarted.Started.Wait(TimeSpan.FromSeconds(75)))
+        Finally
+            osdDaemon.OnStop()
+        End Try
     End Sub
 
 End Class
