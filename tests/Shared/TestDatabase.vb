@@ -11,7 +11,7 @@ Public Module TestDatabase
 
     Public Function ConnectionString(strDatabase As String) As String
         Return "Server=127.0.0.1," & If(Environment.GetEnvironmentVariable("SQLSERVER_STANDIN_PORT"), "1433") &
-            ";Database=" & strDatabase & ";User ID=sa;Password=standin;Encrypt=false"
+            ";Database=" & strDatabase & ";User ID=sa;Password=standin;Encrypt=false;Connect Timeout=120"
     End Function
 
     ''' <summary>
