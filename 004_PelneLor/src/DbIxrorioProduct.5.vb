@@ -370,9 +370,7 @@ Partial Public Class DbIxrorioProduct
             m_decProductMinPrice = If(drReader.IsDBNull(oOrdinals.FieldProductMinPrice), Nothing, New Decimal?(CDec(drReader.Item(oOrdinals.FieldProductMinPrice))))
         End If
         If oOrdinals.FieldPosAllowDiscount > -1 Then
-            ' The allow-discount flag has no NULL check, unlike the nullable POS fields around
-            ' it, so a NULL value throws InvalidCastException.
-            m_blnPosAllowDiscount = CBool(drReader.Item(oOrdinals.FieldPosAllowDiscount))
+            m_blnPosAllowDiscount = If(drReader.IsDBNull(oOrdinals.FieldPosAllowDiscount), False, CBool(drReader.Item(oOrdinals.FieldPosAllowDiscount)))
         End If
         If oOrdinals.FieldIgnoreVariableMeasure > -1 Then
             m_blnIgnoreVariableMeasure = If(drReader.IsDBNull(oOrdinals.FieldIgnoreVariableMeasure), Nothing, New Boolean?(CBool(drReader.Item(oOrdinals.FieldIgnoreVariableMeasure))))

@@ -110,7 +110,7 @@ Partial Public Class DbIxrorioProduct
         m_strProductPosBackColor = CStr(If(drReader.IsDBNull(96), Nothing, drReader.Item(96)))
         m_intProductPosSortOrder = If(drReader.IsDBNull(97), Nothing, New Integer?(CInt(drReader.Item(97))))
         m_decProductMinPrice = If(drReader.IsDBNull(98), Nothing, New Decimal?(CDec(drReader.Item(98))))
-        m_blnPosAllowDiscount = CBool(drReader.Item(99))
+        m_blnPosAllowDiscount = If(drReader.IsDBNull(99), False, CBool(drReader.Item(99)))
         m_blnIgnoreVariableMeasure = If(drReader.IsDBNull(100), Nothing, New Boolean?(CBool(drReader.Item(100))))
         m_strProductGLCode = CStr(If(drReader.IsDBNull(101), Nothing, drReader.Item(101)))
         m_intfldMSARoastCombiOvenGradeID = If(drReader.IsDBNull(102), Nothing, New Integer?(CInt(drReader.Item(102))))

@@ -1304,4 +1304,8 @@ Partial Public Class LocalProduct
     End Function
 
 #End Region
+
+    Public Overrides Function ToString() As String
+        Return String.Format("{0}: {1}", ProductID, ProductName)
+    End Function
 End Class

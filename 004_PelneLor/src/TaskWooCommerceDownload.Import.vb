@@ -124,6 +124,7 @@ Partial Public Class TaskWooCommerceDownload
             End If
             smsOrder.OrderItems.Add(New SMSOrderItem With {
                 .ProductCode = line.ProductCode,
+                .ProductDescription = order.LineItems.FirstOrDefault(Function(l) l.ID = line.WooLineID)?.Name,
                 .ItemType = line.UnitOfMeasure,
                 .Qty = line.Quantity,
                 .Price = line.UnitPriceEx,

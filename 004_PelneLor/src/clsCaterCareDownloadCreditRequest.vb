@@ -236,7 +236,7 @@ Public Class clsCaterCareDownloadCreditRequest
 
                   Else
                     'Calculate line values
-                    Dim decProductPriceExVat As Decimal = (Convert.ToDouble(ccrItem.Price_incTax) / (1 + (ccsSupplier.CaterCareTaxPercentage / 100)))
+                    Dim decProductPriceExVat As Decimal = ccrItem.Price_incTax
                     If prodItem.ProductTax Then
                       decProductPriceExVat = Convert.ToDouble(decProductPriceExVat) / (1 + (ccsSupplier.CaterCareTaxPercentage / 100))
                     End If

@@ -54,8 +54,8 @@ Public Class clsCaterCareDownloadPurchaseOrders
    End Function
    ''' <summary>
    ''' Returns the CompanyID for the first ShipTo row's customer account, or -1 when no company
-   ''' matches. Codes are compared lowercased, and an active map entry may redirect the account to
-   ''' another company code.
+   ''' matches. Codes are compared without regard to case, and an active map entry may redirect the
+   ''' account to another company code.
    ''' </summary>
    Private Function GetCompany(dsPurchaseOrder As dsPurchaseOrder, lstCompanies As List(Of DbSmsCompany), lstCaterCareCompanyMap As List(Of DbSmsCaterCareCompanyMap)) As Integer
       Dim strCustomerAccount As String = dsPurchaseOrder.ShipTo(0).CustomerAccount.ToLower
@@ -67,7 +67,7 @@ Public Class clsCaterCareDownloadPurchaseOrders
          strCustomerAccount = If(ccCompanyMap.MappedCompanyCode, strCustomerAccount)
       End If
 
-      Dim comCompany As DbSmsCompany = lstCompanies.Where(Function(sc) sc.CompanyCode.ToLower = strCustomerAccount).FirstOrDefault
+      Dim comCompany As DbSmsCompany = lstCompanies.Where(Function(sc) sc.CompanyCode.Equals(strCustomerAccount, StringComparison.OrdinalIgnoreCase)).FirstOrDefault
 
       If comCompany Is Nothing Then
       Else

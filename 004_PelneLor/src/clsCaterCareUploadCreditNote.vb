@@ -56,7 +56,7 @@ Public Class clsCaterCareUploadCreditNote : Inherits clsTaskBase
     Private Function MapLocalCompanyCodeToCaterCare(strLocalCompanyCode As String, lstCaterCareCompanyMap As List(Of DbSmsCaterCareCompanyMap)) As String
         ' The first active mapping wins. With no mapping, the local code is returned
         ' unchanged.
-        Dim dsccmMap = lstCaterCareCompanyMap.Where(Function(scccm) scccm.MappedCompanyCode.ToLower = strLocalCompanyCode).FirstOrDefault()
+        Dim dsccmMap = lstCaterCareCompanyMap.Where(Function(scccm) scccm.MappedCompanyCode.Equals(strLocalCompanyCode, StringComparison.OrdinalIgnoreCase)).FirstOrDefault()
 
         If dsccmMap IsNot Nothing Then Return dsccmMap.CaterCareCompanyCode.ToLower
         Return strLocalCompanyCode

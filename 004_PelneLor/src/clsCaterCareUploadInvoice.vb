@@ -33,9 +33,9 @@ Public Class clsCaterCareUploadInvoice : Inherits clsTaskBase
     End Function
 
     Private Function MapLocalCompanyCodeToCaterCare(strLocalCompanyCode As String, lstCaterCareCompanyMap As List(Of DbSmsCaterCareCompanyMap)) As String
-        ' The first active map entry wins, and its code is returned lowercased. Only the map side
-        ' is lowercased before comparing. With no match, the local code is returned as it stands.
-        Return If(lstCaterCareCompanyMap.Where(Function(scccm As DbSmsCaterCareCompanyMap) scccm.MappedCompanyCode.ToLower() = strLocalCompanyCode).FirstOrDefault?.CaterCareCompanyCode.ToLower(), strLocalCompanyCode)
+        ' The first active map entry wins, and its code is returned lowercased. With no match, the
+        ' local code is returned as it stands.
+        Return If(lstCaterCareCompanyMap.Where(Function(scccm As DbSmsCaterCareCompanyMap) scccm.MappedCompanyCode.Equals(strLocalCompanyCode, StringComparison.OrdinalIgnoreCase)).FirstOrDefault?.CaterCareCompanyCode.ToLower(), strLocalCompanyCode)
     End Function
 
     ''' <summary>

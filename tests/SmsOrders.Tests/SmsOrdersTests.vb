@@ -46,6 +46,8 @@ Public Class SmsOrdersTests
 
     <Fact>
     Public Sub ImportPricesEachLineAndNumbersTheInvoice()
+        ' As on a database whose upgrade has added the nullable column again.
+        Exec(m_scIxrorio, "UPDATE [Product] SET [PosAllowDiscount] = NULL")
         Dim soOrder = NewOrder(10, "A100", "B200", "C300")
         Dim intOrderID = SMSImport.Import(m_scSms, m_scIxrorio, soOrder)
 

@@ -74,7 +74,7 @@ Public Class WooOrdersTests
 
     <Fact>
     Public Async Function DownloadImportsOrderWithLinesCompanyAndDelivery() As Task
-        SeedOrder(501, "{""id"":1,""product_id"":100,""sku"":""A100"",""quantity"":2,""subtotal"":""20.00"",""total"":""20.00"",""total_tax"":""2.00""}")
+        SeedOrder(501, "{""id"":1,""product_id"":100,""sku"":""A100"",""name"":""Apples 1kg bag"",""quantity"":2,""subtotal"":""20.00"",""total"":""20.00"",""total_tax"":""2.00""}")
 
         Await New TaskWooCommerceDownload().DoTaskAsync(m_wcsSupplier)
 
@@ -88,6 +88,7 @@ Public Class WooOrdersTests
         Dim strMail = Servers.Mail(m_strMaildir)
         Assert.Contains("To: ops@example.test", strMail)
         Assert.Contains("WooCommerce order 501 imported from Shop", strMail)
+        Assert.Contains("Apples 1kg bag", strMail)
     End Function
 
     <Fact>
