@@ -93,7 +93,7 @@ Public MustInherit Class Sql
 
         ' A non-nullable column with no default and no identity is still added as NULL. Existing
         ' rows would have no value to take for a NOT NULL column.
-        If cColumn.IsNullable Then
+        If cColumn.IsNullable AndAlso Not cColumn.IsIdentity Then
             strSql = strSql & " NULL"
         ElseIf cColumn.DefaultValue Is Nothing AndAlso Not cColumn.IsIdentity Then
             strSql = strSql & " NULL"
