@@ -253,11 +253,11 @@ End Class
 Public Class View
 
     ''' <summary>
-    ''' Matches from CREATE VIEW up to the first following "AS", in any case and across line
+    ''' Matches from CREATE VIEW up to the first following whole word "AS", in any case and across line
     ''' breaks. Singleline lets the dot match newlines, and the lazy quantifier stops at the
     ''' earliest AS.
     ''' </summary>
-    Private Shared s_rHeaderRegex As New System.Text.RegularExpressions.Regex("CREATE\s+VIEW\s+.+?AS", System.Text.RegularExpressions.RegexOptions.Singleline Or System.Text.RegularExpressions.RegexOptions.Compiled Or System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+    Private Shared s_rHeaderRegex As New System.Text.RegularExpressions.Regex("CREATE\s+VIEW\s+.+?\bAS\b", System.Text.RegularExpressions.RegexOptions.Singleline Or System.Text.RegularExpressions.RegexOptions.Compiled Or System.Text.RegularExpressions.RegexOptions.IgnoreCase)
     ''' <summary>
     ''' Leading and trailing spaces, tabs, line breaks and semicolons are stripped, so a
     ''' trailing statement terminator does not affect comparisons.
@@ -393,7 +393,11 @@ Public Class View
             cCommand.CommandTimeout = 15
             Using cReader As System.Data.SqlClient.SqlDataReader = cCommand.ExecuteReader()
                 While cReader.Read()
-                    alViews.Add(BuildView(cReader.GetString(0), cReader.GetString(1)))
+                    If cReader.IsDBNull(1) Then
+                        alViews.Add(New View() With {.ViewName = cReader.GetString(0)})
+                    Else
+                        alViews.Add(BuildView(cReader.GetString(0), cReader.GetString(1)))
+                    End If
                 End While
             End Using
         End Using
