@@ -489,6 +489,7 @@ Public Class Upgrader
         '   foreign key constraints on other tables that reference the current table.
         For Each fkExisting As ForeignKey In tLocal.ForeignKeys
             lstResults.Add(Sql.GenerateDropForeignKey(tLocal, fkExisting))
+            fkmForeignKeys.RecordKeyDropped(tLocal, fkExisting)
         Next
         ' Keys on other tables that point here must go before this table can be dropped. Recording
         ' them as dropped lets the key pass after all tables recreate them.
