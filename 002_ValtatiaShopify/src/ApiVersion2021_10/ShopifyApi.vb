@@ -257,9 +257,9 @@ Public Class ShopifyApi
         ' With no lngLastOrderID this is 0, so the scan starts from the first order.
         Dim lngMaxOrderID As Long = lngLastOrderID.GetValueOrDefault
         Dim lstWithoutTagIDs = New Queue(Of Long)
-        ' Pages by since_id: each request asks for up to 250 orders with an ID above the highest
-        ' one seen so far. An empty page ends the scan.
-        Dim lstOrderIDs = m_rRequestor.ProcessGet(Of OrdersTagsModel)("orders.json?since_id=" & lngMaxOrderID & "&limit=250&fields=id,tags").Orders
+        ' Pages by since_id: each request asks for up to OrderDownloadBatchSize orders with an ID
+        ' above the highest one seen so far. An empty page ends the scan.
+        Dim lstOrderIDs = m_rRequestor.ProcessGet(Of OrdersTagsModel)("orders.json?since_id=" & lngMaxOrderID & "&limit=" & m_intOrderDownloadBatchSize & "&fields=id,tags").Orders
         Do While lstOrderIDs.Count <> 0
             For Each ordInfo As OrderTagsOrderModel In lstOrderIDs
                 Dim tagFound As Boolean = False
@@ -287,7 +287,7 @@ Public Class ShopifyApi
             For Each oiOrderInfo In lstOrderIDs
                 If oiOrderInfo.ID > lngMaxOrderID Then lngMaxOrderID = oiOrderInfo.ID
             Next
-            lstOrderIDs = m_rRequestor.ProcessGet(Of OrdersTagsModel)("orders.json?since_id=" & lngMaxOrderID & "&limit=250&fields=id,tags").Orders
+            lstOrderIDs = m_rRequestor.ProcessGet(Of OrdersTagsModel)("orders.json?since_id=" & lngMaxOrderID & "&limit=" & m_intOrderDownloadBatchSize & "&fields=id,tags").Orders
         Loop
 
         Do While lstWithoutTagIDs.Count <> 0
@@ -315,9 +315,9 @@ Public Class ShopifyApi
         Dim t_lstDownloadedOrders = New List(Of ShopifyOrder)
 
         Dim lngMaxOrderID As Long
-        ' The first page is requested without since_id, with lngMaxOrderID still 0. Later pages
+        ' The first page is requested with since_id 0, lngMaxOrderID still being 0. Later pages
         ' ask only for IDs above the highest ID collected so far.
-        Dim lstOrders = m_rRequestor.ProcessGet(Of DownloadOrdersModel)("orders.json?limit=250").Orders
+        Dim lstOrders = m_rRequestor.ProcessGet(Of DownloadOrdersModel)("orders.json?since_id=" & lngMaxOrderID & "&limit=" & m_intOrderDownloadBatchSize).Orders
         Do While lstOrders.Count <> 0
             Dim t_lstDownloadedOrdersPortion = lstOrders
             t_lstDownloadedOrders.AddRange(t_lstDownloadedOrdersPortion)
@@ -328,7 +328,7 @@ Public Class ShopifyApi
 
             ' Ends when a request returns no orders, so a full download always costs one extra,
             ' empty request.
-            lstOrders = m_rRequestor.ProcessGet(Of DownloadOrdersModel)("orders.json?since_id=" & lngMaxOrderID & "&limit=250").Orders
+            lstOrders = m_rRequestor.ProcessGet(Of DownloadOrdersModel)("orders.json?since_id=" & lngMaxOrderID & "&limit=" & m_intOrderDownloadBatchSize).Orders
         Loop
 
         Return t_lstDownloadedOrders
@@ -346,7 +346,7 @@ Public Class ShopifyApi
         ' excludes lngLastOrderID itself. The parameter is ByVal, so advancing it here is not seen
         ' by the caller.
         Do
-            lstOrders = m_rRequestor.ProcessGet(Of DownloadOrdersModel)("orders.json?since_id=" & lngLastOrderID & "&limit=250").Orders
+            lstOrders = m_rRequestor.ProcessGet(Of DownloadOrdersModel)("orders.json?since_id=" & lngLastOrderID & "&limit=" & m_intOrderDownloadBatchSize).Orders
             t_lstDownloadedOrders.AddRange(lstOrders)
 
             For Each oiOrderInfo In lstOrders
@@ -484,7 +484,7 @@ Public Class ShopifyApi
     Public Async Function DownloadOrdersAsync() As Threading.Tasks.Task(Of List(Of ShopifyOrder))
         Dim t_lstDownloadedOrders = New List(Of ShopifyOrder)
 
-        Dim tplsRet = Await m_rRequestor.ProcessGetAsync(Of DownloadOrdersModel)("orders.json?limit=250")
+        Dim tplsRet = Await m_rRequestor.ProcessGetAsync(Of DownloadOrdersModel)("orders.json?since_id=0&limit=" & m_intOrderDownloadBatchSize)
         Dim lstOrders = tplsRet.Orders
         Dim lngMaxOrderID As Long
         ' Same since_id paging as DownloadOrders. The highest ID is carried across awaits in a
@@ -497,7 +497,7 @@ Public Class ShopifyApi
                 If oiOrderInfo.ID > lngMaxOrderID Then lngMaxOrderID = oiOrderInfo.ID
             Next
 
-            tplsRet = Await m_rRequestor.ProcessGetAsync(Of DownloadOrdersModel)("orders.json?since_id=" & lngMaxOrderID & "&limit=250")
+            tplsRet = Await m_rRequestor.ProcessGetAsync(Of DownloadOrdersModel)("orders.json?since_id=" & lngMaxOrderID & "&limit=" & m_intOrderDownloadBatchSize)
             lstOrders = tplsRet.Orders
         Loop
 
@@ -510,7 +510,7 @@ Public Class ShopifyApi
         Dim lstOrders As List(Of ShopifyOrder)
         Do
             ' Same loop as DownloadNewOrders: at least one request, ending on an empty page.
-            Dim tplsRet = Await m_rRequestor.ProcessGetAsync(Of DownloadOrdersModel)("orders.json?since_id=" & lngLastOrderID & "&limit=250")
+            Dim tplsRet = Await m_rRequestor.ProcessGetAsync(Of DownloadOrdersModel)("orders.json?since_id=" & lngLastOrderID & "&limit=" & m_intOrderDownloadBatchSize)
             lstOrders = tplsRet.Orders
             t_lstDownloadedOrders.AddRange(lstOrders)
 
