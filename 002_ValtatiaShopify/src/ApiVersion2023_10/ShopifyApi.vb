@@ -405,7 +405,7 @@ Namespace ApiVersion2023_10
             ' It will download everything, even orders imported and
             ' placed in the archives.
             lstOrders = m_rRequestor.ProcessGet(Of OrdersTagsModel)(
-                "orders.json?since_id=" & lngNewLastOrderID & "&limit=250&fields=id,tags"
+                "orders.json?since_id=" & lngNewLastOrderID & "&limit=" & OrderDownloadBatchSize & "&fields=id,tags"
             ).Orders
 
             ' The scan stops only when a page comes back empty. Each page moves since_id forward,
@@ -455,7 +455,7 @@ Namespace ApiVersion2023_10
                 ' Then, for each GET call, we'll use the most current lngLastOrderID so it will
                 ' always give us an updated set of orders.
                 lstOrders = m_rRequestor.ProcessGet(Of OrdersTagsModel)(
-                    "orders.json?since_id=" & lngNewLastOrderID & "&limit=250&fields=id,tags"
+                    "orders.json?since_id=" & lngNewLastOrderID & "&limit=" & OrderDownloadBatchSize & "&fields=id,tags"
                 ).Orders
             End While
 
@@ -493,11 +493,11 @@ Namespace ApiVersion2023_10
             ' It will download everything, even orders imported and
             ' placed in the archives.
             Dim lstOrders = m_rRequestor.ProcessGet(Of DownloadOrdersModel)(
-                "orders.json?limit=250"
+                "orders.json?since_id=0&limit=" & OrderDownloadBatchSize
             ).Orders
 
-            ' This starts at 0. It is read only after the first page, which is requested without
-            ' since_id.
+            ' This starts at 0. It is read only after the first page, which is requested with
+            ' since_id 0.
             Dim lngLastOrderID As Long
             ' The loop ends on the first empty page. An empty store costs one request and returns
             ' an empty list.
@@ -515,7 +515,7 @@ Namespace ApiVersion2023_10
                 Next
 
                 lstOrders = m_rRequestor.ProcessGet(Of DownloadOrdersModel)(
-                    "orders.json?since_id=" & lngLastOrderID & "&limit=250"
+                    "orders.json?since_id=" & lngLastOrderID & "&limit=" & OrderDownloadBatchSize
                 ).Orders
             End While
 
@@ -543,7 +543,7 @@ Namespace ApiVersion2023_10
                 ' passing in lngLastOrderID so that it will get orders since_id 
                 ' this last order.
                 lstOrders = m_rRequestor.ProcessGet(Of DownloadOrdersModel)(
-                    "orders.json?since_id=" & lngLastOrderID & "&limit=250"
+                    "orders.json?since_id=" & lngLastOrderID & "&limit=" & OrderDownloadBatchSize
                 ).Orders
 
                 ' Add the downloaded orders on this iteration to the
@@ -720,7 +720,7 @@ Namespace ApiVersion2023_10
             ' It will download everything, even orders imported and
             ' placed in the archives.
             Dim lstOrders = (Await m_rRequestor.ProcessGetAsync(Of DownloadOrdersModel)(
-                "orders.json?limit=250"
+                "orders.json?since_id=0&limit=" & OrderDownloadBatchSize
             )).Orders
 
             ' Starts at 0, the same as in the blocking version, and is first used after the first
@@ -740,7 +740,7 @@ Namespace ApiVersion2023_10
                 ' The Await must be in parentheses so that .Orders is read from the awaited result
                 ' and not from the Task.
                 lstOrders = (Await m_rRequestor.ProcessGetAsync(Of DownloadOrdersModel)(
-                    "orders.json?since_id=" & lngLastOrderID & "&limit=250"
+                    "orders.json?since_id=" & lngLastOrderID & "&limit=" & OrderDownloadBatchSize
                 )).Orders
             End While
 
@@ -765,7 +765,7 @@ Namespace ApiVersion2023_10
                 ' passing in lngLastOrderID so that it will get orders since_id 
                 ' this last order.
                 Dim rResult = Await m_rRequestor.ProcessGetAsync(Of DownloadOrdersModel)(
-                    "orders.json?since_id=" & lngLastOrderID & "&limit=250"
+                    "orders.json?since_id=" & lngLastOrderID & "&limit=" & OrderDownloadBatchSize
                 )
                 ' Same stop rule as the blocking version: the loop ends on the first empty page.
                 lstOrders = rResult.Orders
