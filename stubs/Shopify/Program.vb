@@ -217,8 +217,6 @@ Module Program
     End Function
 
     Private Function AddProduct(joProduct As JObject) As JObject
-        ' The client sends the status under "Status".
-        If joProduct("Status") IsNot Nothing Then joProduct("status") = joProduct("Status") : joProduct.Remove("Status")
         Dim lngId = IdOf(joProduct)
         If joProduct("status") Is Nothing Then joProduct("status") = "active"
         If String.IsNullOrEmpty(joProduct.Value(Of String)("handle")) Then joProduct("handle") = Regex.Replace(If(joProduct.Value(Of String)("title"), "product-" & lngId).ToLowerInvariant(), "[^a-z0-9]+", "-").Trim("-"c)
@@ -231,7 +229,6 @@ Module Program
     End Function
 
     Private Function UpdateProduct(joProduct As JObject, joChange As JObject) As JObject
-        If joChange("Status") IsNot Nothing Then joChange("status") = joChange("Status") : joChange.Remove("Status")
         joChange("id") = joProduct("id")
         SetChildren(joChange, "variants", joProduct("variants"))
         SetChildren(joChange, "images", joProduct("images"))

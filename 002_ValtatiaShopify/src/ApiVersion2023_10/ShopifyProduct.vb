@@ -10,9 +10,10 @@ Public Class ShopifyProduct
     <JsonProperty("handle")>
     Public Property Handle As String
     ''' <summary>
-    ''' No JsonProperty, so the JSON key is the property name, Status. New products default to
+    ''' The JSON key is status. New products default to
     ''' Active.
     ''' </summary>
+    <JsonProperty("status")>
     <JsonConverter(GetType(EnumConverter))>
     Public Property Status As ShopifyProductStatusEnum = ShopifyProductStatusEnum.Active
     <JsonProperty("title")>
