@@ -426,8 +426,8 @@ Class Requestor
     End Function
 
     ''' <summary>
-    ''' Same result shape as the HttpWebResponse overload. Here each header value from TryGetValues
-    ''' is parsed as one link, without splitting on commas.
+    ''' Same result shape as the HttpWebResponse overload. The header values from TryGetValues
+    ''' are joined and split on commas, so each link is parsed on its own.
     ''' </summary>
     Private Function GetNavLinks(ByVal hrmResponse As System.Net.Http.HttpResponseMessage) As String()
         Dim arrResults As String() = New String(1) {}
@@ -436,7 +436,7 @@ Class Requestor
         If Not hrmResponse.Headers.TryGetValues("Link", lstLinks) Then
             Return arrResults
         End If
-        For Each strLink As String In lstLinks
+        For Each strLink As String In String.Join(",", lstLinks).Split(","c)
             Dim arrSplitLink As String() = strLink.Split(New Char() {";"c}, 2)
             If arrSplitLink.Length >= 2 Then
                 Select Case arrSplitLink(1).Trim
