@@ -50,6 +50,17 @@ Public Class ShopifyException
     ''' </summary>
     Protected Sub New(serializationInfo As SerializationInfo, streamingContext As StreamingContext)
         MyBase.New(serializationInfo, streamingContext)
+        m_intHttpCode = serializationInfo.GetInt32("HttpCode")
+        m_astrErrors = DirectCast(serializationInfo.GetValue("Errors", GetType(String())), String())
+    End Sub
+
+    ''' <summary>
+    ''' Writes the HTTP code and error list along with the base exception data.
+    ''' </summary>
+    Public Overrides Sub GetObjectData(info As SerializationInfo, context As StreamingContext)
+        MyBase.GetObjectData(info, context)
+        info.AddValue("HttpCode", m_intHttpCode)
+        info.AddValue("Errors", m_astrErrors, GetType(String()))
     End Sub
 
     ''' <summary>
