@@ -60,6 +60,14 @@ Public Class WooCommerceException
     ''' </summary>
     Protected Sub New(ByVal serializationInfo As SerializationInfo, ByVal streamingContext As StreamingContext)
         MyBase.New(serializationInfo, streamingContext)
+        Me._Code = serializationInfo.GetString("Code")
+        Me._StatusCode = serializationInfo.GetInt32("StatusCode")
+    End Sub
+
+    Public Overrides Sub GetObjectData(ByVal info As SerializationInfo, ByVal context As StreamingContext)
+        MyBase.GetObjectData(info, context)
+        info.AddValue("Code", Me._Code)
+        info.AddValue("StatusCode", Me._StatusCode)
     End Sub
 
 End Class
