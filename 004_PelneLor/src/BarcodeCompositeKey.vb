@@ -19,6 +19,6 @@ Public Class BarcodeCompositeKey
     End Function
 
     Public Overrides Function GetHashCode() As Integer
-        Return Me.ProductCode.GetHashCode() And Me.Barcode.GetHashCode()
+        Return If(Me.ProductCode, String.Empty).GetHashCode() And Me.Barcode.GetHashCode()
     End Function
 End Class
