@@ -162,7 +162,13 @@ Public Class DatabaseUpgrade
    End Function
 
    Private Shared Function GetDatabaseFullName(strConnectionString As String) As String
-      Dim builder As New SqlConnectionStringBuilder(strConnectionString)
+      Dim builder As SqlConnectionStringBuilder
+
+      Try
+         builder = New SqlConnectionStringBuilder(strConnectionString)
+      Catch ex As Exception
+         Return "(unparsable connection string)"
+      End Try
 
       ' For example, Data Source "SQL01" and Initial Catalog "Orders" give "SQL01\Orders". This
       ' text is only used in log messages.
