@@ -45,7 +45,7 @@ Public Class LocalUnitOfMeasure
             ' Each "|"-separated segment becomes one unit. For example, "Each|Box" gives two
             ' units, "Each" and "Box".
             Dim defaultSalesITemTypes As String() = defaultDefaultSalesITemType?.ConfigValue.Split("|")
-            For Each smsUnit In defaultSalesITemTypes
+            For Each smsUnit In If(defaultSalesITemTypes, New String() {})
                 newUnit = New DbSmsUnitOfMeasure
                 newUnit.UnitOfMeasureDescription = smsUnit
                 newUnit.UnitOfMeasureActive = True
@@ -80,7 +80,7 @@ Public Class LocalUnitOfMeasure
             ' populate defaults from config
             Dim defaultDefaultSalesITemType As DbSmsConfig = DbSmsConfig.LoadByID("DefaultSalesITemType", scSmsConnection, Nothing)
             Dim defaultSalesITemTypes As String() = defaultDefaultSalesITemType?.ConfigValue.Split("|")
-            For Each smsUnit In defaultSalesITemTypes
+            For Each smsUnit In If(defaultSalesITemTypes, New String() {})
                 newUnit = New DbSmsUnitOfMeasure
                 newUnit.UnitOfMeasureDescription = smsUnit
                 newUnit.UnitOfMeasureActive = True
