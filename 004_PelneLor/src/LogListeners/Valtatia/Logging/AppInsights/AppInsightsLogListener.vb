@@ -221,6 +221,9 @@ Namespace LogListeners.Valtatia.Logging.AppInsights
 
                     m_mreThreadExited.Dispose()
                     m_mreThreadExited = Nothing
+
+                    m_areEntryWaiting.Dispose()
+                    m_areEntryWaiting = Nothing
                 End If
 
             End If
