@@ -89,13 +89,15 @@ Public Class PelneLor
         'Import products
         WooCommerceAdmin.SyncProducts(_swCombined.Token)
 
-        'Import orders
-        WooCommerceAdmin.SyncToSms(_swCombined.Token)
-        WooCommerceAdmin.CreateSmsDeliveryNotes(_swCombined.Token)
-        WooCommerceAdmin.DoBackgroundWork()
+        SyncLock _csInvEvent
+            'Import orders
+            WooCommerceAdmin.SyncToSms(_swCombined.Token)
+            WooCommerceAdmin.CreateSmsDeliveryNotes(_swCombined.Token)
+            WooCommerceAdmin.DoBackgroundWork()
 
-        'Import payments
-        SmsAdmin.CreateInvoices(_swCombined.Token)
+            'Import payments
+            SmsAdmin.CreateInvoices(_swCombined.Token)
+        End SyncLock
 
         ' A cancelled run leaves the timer suspended, so no further import is scheduled.
         If _swCombined.IsCancellationRequested Then
