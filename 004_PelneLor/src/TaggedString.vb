@@ -336,9 +336,9 @@ Public Class TaggedString
         If source Is Nothing Then
             Return Nothing
         End If
-        ' Value types become their ToString() text here, which is formatted with the current
-        ' culture.
-        If source.[GetType]().IsValueType Then
+        ' Value types other than dates and time spans become their ToString() text here, which is
+        ' formatted with the current culture.
+        If source.[GetType]().IsValueType AndAlso Not TypeOf source Is DateTime AndAlso Not TypeOf source Is TimeSpan Then
             Return source.ToString()
         End If
 
@@ -351,7 +351,7 @@ Public Class TaggedString
         End If
 
         If TypeOf source Is TimeSpan Then
-            Return DirectCast(source, TimeSpan).ToString("d hh:mm:ss")
+            Return DirectCast(source, TimeSpan).ToString("d\ hh\:mm\:ss")
         End If
 
         Return source
