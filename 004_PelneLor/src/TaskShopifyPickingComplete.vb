@@ -150,8 +150,8 @@ Public Class TaskShopifyPickingComplete
         Next
 
         For Each stpTransaction As ShopifyOrderTransaction In lstTransactions
-            If stpTransaction.Kind = ShopifyOrderTransactionKindEnum.capture AndAlso dicAuth.ContainsKey(stpTransaction.ID.Value) Then
-                dicAuth.Remove(stpTransaction.ID.Value)
+            If stpTransaction.Kind = ShopifyOrderTransactionKindEnum.capture AndAlso dicAuth.ContainsKey(stpTransaction.ParentID) Then
+                dicAuth.Remove(stpTransaction.ParentID)
             End If
         Next
 
