@@ -147,9 +147,9 @@ Public Class TaskWooCommerceComplete
     Private Function GetProductCodes(ByVal scConnection As SqlConnection) As Dictionary(Of String, Integer)
         Dim dicResult As New Dictionary(Of String, Integer), qstrQuery As String
 
-        ' Rows are read in ascending ProductInactive order and later rows overwrite earlier ones.
+        ' Rows are read in descending ProductInactive order and later rows overwrite earlier ones.
         ' For a PLU shared by several products, the one read last supplies the ID.
-        qstrQuery = "SELECT [ProductPLUCode], [ProductID] FROM [Product] ORDER BY [ProductInactive] ASC"
+        qstrQuery = "SELECT [ProductPLUCode], [ProductID] FROM [Product] ORDER BY [ProductInactive] DESC"
 
         Using myCommand As New SqlCommand(qstrQuery, scConnection)
             Using drData As SqlDataReader = myCommand.ExecuteReader
@@ -221,7 +221,7 @@ AND o.[OrderInactive] = 1 AND od.[TotalEx] >= 0"
 
         Private Shared Function ColumnExists(scConnection As SqlConnection, strTable As String, strField As String) As Boolean
             Const QSTR_QUERY As String = _
-                "SELECT 1 FROM [INFORMATION_SCHEMA].[COLUMNS] WHERE LOWER([table_name]) = @Table AND LOWER([column_name]) = @Field"
+                "SELECT 1 FROM [INFORMATION_SCHEMA].[COLUMNS] WHERE LOWER([table_name]) = LOWER(@Table) AND LOWER([column_name]) = LOWER(@Field)"
 
             Using scCommand As New SqlCommand(QSTR_QUERY, scConnection)
                 scCommand.Parameters.Add("@Table", SqlDbType.NVarChar).Value = strTable
