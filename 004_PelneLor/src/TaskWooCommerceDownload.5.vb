@@ -160,13 +160,6 @@ Partial Public Class TaskWooCommerceDownload
                                         ' failures.
                                         If importedOrder IsNot Nothing Then
 
-                                            ' This also advances in a dry run, but the Finally
-                                            ' block only saves it when DryRun is off. Taking the
-                                            ' maximum keeps the value from going backwards.
-                                            If lastOrderID < wooOrder.ID Then
-                                                lastOrderID = wooOrder.ID
-                                            End If
-
                                             LogInfo($"Imported order. WebOrderSiteName='{dbWebOrderSiteAbstract.WebOrderSiteName}', WooCommerceOrderID={wooOrder.ID}, SmsOrderID={importedOrder.OrderID}")
 
                                             If supplier.DryRun Then
@@ -188,6 +181,13 @@ Partial Public Class TaskWooCommerceDownload
                                                 ' not undo the IXRORIO commit.
                                                 dbIxrorioTransaction.Commit()
                                                 dbSmsOrderTransaction.Commit()
+                                            End If
+
+                                            ' This also advances in a dry run, but the Finally
+                                            ' block only saves it when DryRun is off. Taking the
+                                            ' maximum keeps the value from going backwards.
+                                            If lastOrderID < wooOrder.ID Then
+                                                lastOrderID = wooOrder.ID
                                             End If
 
                                             ' Email runs after commit, and its failure is only
