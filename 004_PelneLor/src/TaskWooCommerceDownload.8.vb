@@ -262,6 +262,24 @@ Partial Public Class TaskWooCommerceDownload
                             wooProductResolveErrors.Add(New WooProductResolveError("PLU not set in WooCommerce product metadata", Nothing, wooProduct, Nothing, Nothing, Nothing))
                             Continue For
                         End If
+
+                        ' Find IXRORIO product
+                        Dim matchesIxrorioProduct As DbIxrorioProduct = dbIxrorioProductsByPlu(productPlu).FirstOrDefault
+                        Dim matchesSmsProduct As DbSmsProduct = dbSmsProductsByPlu(productPlu).FirstOrDefault
+
+                        ' Check product active
+                        If (matchesIxrorioProduct Is Nothing) Then
+                            wooProductResolveErrors.Add(New WooProductResolveError("Product PLU not found in IXRORIO database", productPlu, wooProduct, Nothing, Nothing, Nothing))
+                        ElseIf (Not matchesIxrorioProduct.ProductActive) Then
+                            wooProductResolveErrors.Add(New WooProductResolveError("Product in IXRORIO database is marked inactive", productPlu, wooProduct, Nothing, matchesIxrorioProduct, Nothing))
+                        End If
+
+                        ' Check SMS product
+                        If (matchesSmsProduct Is Nothing) Then
+                            wooProductResolveErrors.Add(New WooProductResolveError("Product PLU not found in SMS database", productPlu, wooProduct, Nothing, matchesIxrorioProduct, Nothing))
+                        ElseIf (matchesSmsProduct.ProductInactive) Then
+                            wooProductResolveErrors.Add(New WooProductResolveError("Product in SMS database is marked inactive", productPlu, wooProduct, Nothing, matchesIxrorioProduct, matchesSmsProduct))
+                        End If
                     End If
 
                 ' LineItemMetadataField has already returned above. Any other new enum value
