@@ -77,7 +77,12 @@ Partial Public Class TaskWooCommerceProducts
 
 		'Get remote Media Library images and index by media ID
 		LogDebug("Retrieving remote product image information")
-		dicRemoteWooProductImagesByMediaID = (Await wcaApi.ListImagesAsync()).ToDictionary(Of Integer)("MediaID")
+		Dim dicDownloadedImagesByMediaID = (Await wcaApi.ListImagesAsync()).ToDictionary(Of Integer)("MediaID")
+
+		dicRemoteWooProductImagesByMediaID.Clear()
+		For Each kvpImage In dicDownloadedImagesByMediaID
+			dicRemoteWooProductImagesByMediaID.Add(kvpImage.Key, kvpImage.Value)
+		Next
 
 		'Execute remaining tasks
 		LogDebug("Creating/updating categories")
