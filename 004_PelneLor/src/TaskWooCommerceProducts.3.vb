@@ -185,7 +185,7 @@ Partial Public Class TaskWooCommerceProducts
               dicLocalWooProductImagesByPLU.Add(lpVariantProduct.ProductPLUCode, wpimImage)
             End If
             wpimImage.ProductPLUCode = lpVariantProduct.ProductPLUCode
-            wpimImage.WooProductImageMediaID = dicRemoteProdVarsBySku(lpVariantProduct.ProductPLUCode).ID
+            wpimImage.WooProductImageMediaID = dicRemoteProdVarsBySku(lpVariantProduct.ProductPLUCode).Image.ID
             wpimImage.WooProductImageFileName = lpVariantProduct.ProductImagePath
             wpimImage.WooProductImageMD5 = lpVariantProduct.ProductImageMD5
             wpimImage.Save(scSmsConnection, Nothing)
@@ -214,9 +214,7 @@ Partial Public Class TaskWooCommerceProducts
 
       If wcsSupplier.ProductWeightVariantsEnable Then
         Await UploadProductVariationsAsync(wcaApi, wcpRemoteProduct, lstRemoteProductVariants)
-      End If
-
-      If wcsSupplier.ProductVariantGroupingEnable AndAlso
+      ElseIf wcsSupplier.ProductVariantGroupingEnable AndAlso
              Not String.IsNullOrEmpty(lpLocalProduct.WooGrouping) AndAlso lstLocalProductVariants.Count > 0 Then
         Dim prodAttrib =
             wcpRemoteProduct.Attributes.FirstOrDefault(Function(a) a.Name.Equals(lpLocalProduct.WooGroupingName, StringComparison.OrdinalIgnoreCase))
