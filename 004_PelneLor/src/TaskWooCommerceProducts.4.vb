@@ -86,10 +86,11 @@ Partial Public Class TaskWooCommerceProducts
 				dicLocalWooProductImagesByPLU.Add(lpLocalProduct.ProductPLUCode, _dbSmsWooProductImage)
 			End If
 
-			' A record created just above has no stored MD5, which forces an upload. With no local
+			' A record created just above has no stored MD5, which forces an upload unless image
+			' creation is disabled and the remote product has no images. With no local
 			' image path, only the product and its variations are updated, whatever images the
 			' remote side holds.
-			If (_dbSmsWooProductImage.WooProductImageMD5 IsNot Nothing AndAlso CompareByteArrays(_dbSmsWooProductImage.WooProductImageMD5, lpLocalProduct.ProductImageMD5)) OrElse String.IsNullOrEmpty(lpLocalProduct.ProductImagePath) Then
+			If (_dbSmsWooProductImage.WooProductImageMD5 IsNot Nothing AndAlso CompareByteArrays(_dbSmsWooProductImage.WooProductImageMD5, lpLocalProduct.ProductImageMD5)) OrElse String.IsNullOrEmpty(lpLocalProduct.ProductImagePath) OrElse (Not wcsSupplier.EnableProductImageCreate AndAlso wcpRemoteProduct.Images.Count = 0) Then
 				' the MD5 hashes match, so don't waste time uploading the image over this one again on each cycle if the image has changed, say from .jpg to .png, it will upload
 				' or there is no local image, so do not upload anything
 
