@@ -82,13 +82,13 @@ Partial Public Class TaskWooCommerceProducts
                 ' parent's variations being sent again.
                 lstProductVariationsToDelete.Clear()
                 Dim wcpSimpleProduct As WooCommerceProduct = dicRemoteProductsByPLU(kvpLocalProduct.Key)
-                ' ToDictionary throws if two variations share a Code or a Code is Nothing. This
-                ' call is outside any Try, so that exception ends the whole method.
-                Dim dicWooVariant As Dictionary(Of String, WooCommerceProductVariation) = (Await wcaApi.DownloadProductVariationsAsync(wcpSimpleProduct.ID, Nothing)).
-                        ToDictionary(Function(v) v.Code)
-                For Each kvpProductVariation In dicWooVariant
-                    If Not kvpLocalProduct.Value.Any(Function(product) product.ProductPLUCode = kvpProductVariation.Key) Then
-                        lstProductVariationsToDelete.Add(kvpProductVariation.Value)
+                ' Variations without a Code are left alone. Variations sharing a Code are each
+                ' checked against the local products.
+                Dim lstWooVariant As List(Of WooCommerceProductVariation) = (Await wcaApi.DownloadProductVariationsAsync(wcpSimpleProduct.ID, Nothing)).
+                        Where(Function(v) v.Code IsNot Nothing).ToList()
+                For Each wcpvProductVariation As WooCommerceProductVariation In lstWooVariant
+                    If Not kvpLocalProduct.Value.Any(Function(product) product.ProductPLUCode = wcpvProductVariation.Code) Then
+                        lstProductVariationsToDelete.Add(wcpvProductVariation)
                     End If
                 Next
                 If lstProductVariationsToDelete.Count > 0 Then
