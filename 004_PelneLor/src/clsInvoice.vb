@@ -287,13 +287,13 @@ Public Class clsInvoice
 
 
     ''' <summary>
-    ''' The offset is read from the local zone once, for the moment of the call, and appended to
-    ''' every date passed in. With an offset of 10 hours, 14:05:09 becomes "...T14:05:09+10"; a
+    ''' The offset is read from the local zone for each date passed in and appended to that date.
+    ''' With an offset of 10 hours, 14:05:09 becomes "...T14:05:09+10"; a
     ''' half-hour zone gives a fractional number such as "+9.5".
     ''' </summary>
     Private Function FormatDate(dtDateTime As DateTime) As String
         Dim strFormattedDate As String
-        Dim tsOffset As TimeSpan = System.TimeZone.CurrentTimeZone.GetUtcOffset(DateTime.Now)
+        Dim tsOffset As TimeSpan = System.TimeZone.CurrentTimeZone.GetUtcOffset(dtDateTime)
 
         ' Format date so that it has the format YYYY-MM-DDTHH:MM:SS followed by the signed UTC offset in hours
         strFormattedDate = dtDateTime.ToString("yyyy-MM-dd") & "T"
@@ -449,7 +449,7 @@ Public Class clsInvoice
             intRead = sStream.Read(byChunk, 0, intRemain)
 
             ' Grows the buffer only when the data read so far would not fit. A preallocated buffer
-            ' is therefore never resized.
+            ' is therefore never grown.
             If byDest.Length < intTotal + intRead Then
                 ReDim Preserve byDest(intTotal + intRead - 1)
             End If
@@ -458,6 +458,10 @@ Public Class clsInvoice
             intTotal += intRead
 
         Loop While intRemain <> 0 AndAlso intRead <> 0
+
+        If byDest.Length > intTotal Then
+            ReDim Preserve byDest(intTotal - 1)
+        End If
 
         Return byDest
     End Function
