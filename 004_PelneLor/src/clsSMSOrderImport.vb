@@ -40,9 +40,9 @@ Public Class clsSMSOrderImport
                         ' The file is moved before it is imported, so a file that fails is not
                         ' picked up again on the next run. Its result or error details are
                         ' appended to the moved copy.
-                        fiFile.MoveTo(strCompletedFile)
-
                         Try
+                            fiFile.MoveTo(strCompletedFile)
+
                             Dim intOrderID As Integer = ImportOrderCsv(scSMSConnection, scIXRORIOConnection, strCompletedFile)
                             LogInfo("Imported OrderID " & intOrderID)
                         Catch exIEx As SMSImportException
