@@ -233,7 +233,7 @@ Public Class clsSettings
         End If
 
         If settingsFileInfo.Exists Then
-            Using settingsStream As New IO.FileStream(settingsFileInfo.FullName, IO.FileMode.Open)
+            Using settingsStream As New IO.FileStream(settingsFileInfo.FullName, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
                 Dim ser As New XmlSerializer(GetType(clsSettings))
                 Dim settings As clsSettings = CType(ser.Deserialize(settingsStream), clsSettings)
                 settingsStream.Close()
