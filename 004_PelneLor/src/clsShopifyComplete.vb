@@ -111,7 +111,7 @@ Public Class clsShopifyComplete
 
     ' A code that appears more than once keeps the ProductID of the last row read, so this ORDER
     ' BY decides which product wins.
-    Const strSql = "SELECT [ProductPLUCode], [ProductID] FROM [Product] ORDER BY [ProductInactive] ASC"
+    Const strSql = "SELECT [ProductPLUCode], [ProductID] FROM [Product] ORDER BY [ProductInactive] DESC"
     Using cmCommand As New SqlCommand(strSql, scConnection)
       Using drReader As SqlDataReader = cmCommand.ExecuteReader()
         Try
@@ -172,14 +172,15 @@ Public Class clsShopifyComplete
     Next otTransaction
 
     For Each otCapture As ShopifyOrderTransaction In lstTransactions
-      If otCapture.Kind = ShopifyOrderTransactionKindEnum.Capture AndAlso dicPaymentTransactions.ContainsKey(otCapture.ID) Then
-        dicPaymentTransactions.Remove(otCapture.ID)
+      If otCapture.Kind = ShopifyOrderTransactionKindEnum.Capture AndAlso dicPaymentTransactions.ContainsKey(otCapture.ParentID) Then
+        dicPaymentTransactions.Remove(otCapture.ParentID)
       End If
     Next otCapture
 
     For Each otAuthorization As ShopifyOrderTransaction In dicPaymentTransactions.Values
-      ' Each uncaptured authorisation is captured up to what is still owed, and the full
-      ' authorisation amount is then deducted from the balance. For example, a balance of 30.00
+      If decAmount <= 0 Then Exit For
+      ' Each uncaptured authorisation is captured up to what is still owed, and the captured
+      ' amount is then deducted from the balance. For example, a balance of 30.00
       ' with authorisations of 20.00 and 15.00 gives captures of 20.00 and 10.00.
       Dim otCapture As New ShopifyOrderTransaction With {
           .ParentID = otAuthorization.ID,
@@ -187,7 +188,7 @@ Public Class clsShopifyComplete
           .Currency = otAuthorization.Currency,
           .Amount = Math.Min(decAmount, otAuthorization.Amount)
         }
-      decAmount -= otAuthorization.Amount
+      decAmount -= otCapture.Amount
 
       lstCaptureTransactions.Add(otCapture)
     Next
@@ -268,7 +269,7 @@ AND o.[OrderInactive] = 1 AND (o.[OrderExported] = 1 OR o.[OrderPrinted] = 1) AN
     End Function
 
     Private Shared Function ColumnExists(scConnection As SqlConnection, strTable As String, strField As String) As Boolean
-      Const INFORMATION_SCHEMA_QUERY As String = "SELECT 1 FROM [INFORMATION_SCHEMA].[COLUMNS] WHERE LOWER([table_name]) = @Table AND LOWER([column_name]) = @Field"
+      Const INFORMATION_SCHEMA_QUERY As String = "SELECT 1 FROM [INFORMATION_SCHEMA].[COLUMNS] WHERE LOWER([table_name]) = LOWER(@Table) AND LOWER([column_name]) = LOWER(@Field)"
       Using cmCommand As New SqlCommand(INFORMATION_SCHEMA_QUERY, scConnection)
         cmCommand.Parameters.Add("@Table", SqlDbType.NVarChar).Value = strTable
         cmCommand.Parameters.Add("@Field", SqlDbType.NVarChar).Value = strField
@@ -436,8 +437,8 @@ WHERE od.[OrderID] = @OrderID"
         _ID = soliLineItem.ID
         _Product = New ProductData(supplier, soliLineItem.Code)
         _OrderedQuantityPremultiplied = soliLineItem.Quantity
-        _LineTotalExTax = soliLineItem.UnitPriceEx * Product.QuantityMultiplier
-        _LineTotalIncTax = soliLineItem.UnitPriceInc
+        _LineTotalExTax = soliLineItem.UnitPriceEx * OrderedQuantityPremultiplied
+        _LineTotalIncTax = soliLineItem.UnitPriceInc * OrderedQuantityPremultiplied
         _Taxable = soliLineItem.Taxable
 
         Dim strProductCode As String = Product.Code
