@@ -92,7 +92,7 @@ Public Class clsShopifyUpload
             '' Step through the list of products
             For Each pLoopItem As Product In lstLocalProductsSMS
                '' Determine whether the product already exists on shopify
-               If lstShopifyProductCodes.Contains(pLoopItem.Code) Then
+               If lstShopifyProductCodes.Contains(pLoopItem.Code, StringComparer.OrdinalIgnoreCase) Then
                   Continue For
 
                Else
@@ -197,9 +197,8 @@ Public Class clsShopifyUpload
          '' Set up the variant with no weight info
          spVariant = New ShopifyProductVariant
          spVariant.Code = pLocalProduct.Code
-         ' The 1.1 literal is a Double, so the product is a Double. CDec brings it back to Decimal
-         ' before rounding. For example, 9.99 taxable gives 10.989, which becomes 10.99.
-         spVariant.Price = RoundMoney(CDec(pLocalProduct.Price * (If(pLocalProduct.Taxable, 1.1, 1))))
+         ' For example, 9.99 taxable at a TaxRate of 0.1 gives 10.989, which becomes 10.99.
+         spVariant.Price = RoundMoney(pLocalProduct.Price * (If(pLocalProduct.Taxable, 1 + supplier.TaxRate, 1)))
          spVariant.Title = "Default Title"
          spVariant.Taxable = pLocalProduct.Taxable
          spRemoteProduct.Variants.Add(spVariant)
@@ -262,8 +261,8 @@ Public Class clsShopifyUpload
                spVariant.Code = pLocalProduct.Code & supplier.VariantDelimiter & wvLoopWeightVariant.Identifier
                blnSyncPropertyChanged = True
             End If
-            If spVariant.Price <> RoundMoney(pLocalProduct.Price * wvLoopWeightVariant.WeightKg * (If(pLocalProduct.Taxable, 1.1, 1))) Then
-               spVariant.Price = RoundMoney(pLocalProduct.Price * wvLoopWeightVariant.WeightKg * (If(pLocalProduct.Taxable, 1.1, 1)))
+            If spVariant.Price <> RoundMoney(pLocalProduct.Price * wvLoopWeightVariant.WeightKg * (If(pLocalProduct.Taxable, 1 + supplier.TaxRate, 1))) Then
+               spVariant.Price = RoundMoney(pLocalProduct.Price * wvLoopWeightVariant.WeightKg * (If(pLocalProduct.Taxable, 1 + supplier.TaxRate, 1)))
                blnSyncPropertyChanged = True
             End If
             If spVariant.Title <> wvLoopWeightVariant.Title Then
@@ -320,8 +319,8 @@ Public Class clsShopifyUpload
             spVariant.Code = pLocalProduct.Code
             blnSyncPropertyChanged = True
          End If
-         If spVariant.Price <> RoundMoney(CDec(pLocalProduct.Price * (If(pLocalProduct.Taxable, 1.1, 1)))) Then
-            spVariant.Price = RoundMoney(CDec(pLocalProduct.Price * (If(pLocalProduct.Taxable, 1.1, 1))))
+         If spVariant.Price <> RoundMoney(pLocalProduct.Price * (If(pLocalProduct.Taxable, 1 + supplier.TaxRate, 1))) Then
+            spVariant.Price = RoundMoney(pLocalProduct.Price * (If(pLocalProduct.Taxable, 1 + supplier.TaxRate, 1)))
             blnSyncPropertyChanged = True
          End If
          ' Single-variant products always use the fixed title "Default Title".
