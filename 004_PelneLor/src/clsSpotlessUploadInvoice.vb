@@ -120,14 +120,13 @@ Public Class clsSpotlessUploadInvoice
         Using cmdReadPendingOrders As New SqlClient.SqlCommand(strQuery, scConnection)
             Using drReader As SqlClient.SqlDataReader = cmdReadPendingOrders.ExecuteReader()
                 While drReader.Read()
-                    ' CStr throws on a DBNull column, so one pending order with a NULL
-                    ' BuyerOrderID, branch or axis ends the whole run before any invoice is
-                    ' sent.
+                    ' A NULL BuyerOrderID, branch or axis column is read as Nothing, so one
+                    ' such order does not end the whole run.
                     orders.Add(New PendingOrder() With {
                                                     .OrderID = CInt(drReader(0)),
-                                                    .CustomerOrderID = CStr(drReader(1)),
-                                                    .SpotlessBranchID = CStr(drReader(2)),
-                                                    .MincomAxis = CStr(drReader(3))
+                                                    .CustomerOrderID = If(drReader.IsDBNull(1), Nothing, CStr(drReader(1))),
+                                                    .SpotlessBranchID = If(drReader.IsDBNull(2), Nothing, CStr(drReader(2))),
+                                                    .MincomAxis = If(drReader.IsDBNull(3), Nothing, CStr(drReader(3)))
                                                     })
                 End While
             End Using
