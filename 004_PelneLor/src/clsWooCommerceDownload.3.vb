@@ -155,7 +155,7 @@ Partial Public Class clsWooCommerceDownload
         ' variation, which is then the only possible choice.
         If wooLineItem.VariationID = 0 Then
           wooProductVariations = Await wooData.GetProductVariationsAsync(wooLineItem.ProductID)
-          If wooProductVariations.Count <> 1 Then
+          If wooProductVariations Is Nothing OrElse wooProductVariations.Count <> 1 Then
             failures.Add(New FailureEntry(
                          "WooCommerce product is variable, but VariationID is 0 and product has more than one variation; order is likely corrupt",
                          Nothing,
