@@ -211,12 +211,29 @@ Partial Public Class clsWooCommerceDownload
                             Exit Select
                         End If
 
-                        ' Reached by non-variable products. Here only the presence of a code is
-                        ' checked; no IXRORIO or SMS lookup follows.
+                        ' Reached by non-variable products. The code must be present and is then
+                        ' checked against the IXRORIO and SMS product tables.
                         NewWooProductCode = SearchMetaData(product, supplier.WooProductPluMetadataFields)
                         If String.IsNullOrEmpty(NewWooProductCode) Then
                             ErrorList.Add(New WooProductResolveError("PLU not set in WooCommerce product metadata",
                                                                       Nothing, product))
+                        Else
+                            Dim ixrorioProduct As DbIxrorioProduct = IxrorioProducts(NewWooProductCode).FirstOrDefault()
+                            If ixrorioProduct Is Nothing Then
+                                ErrorList.Add(New WooProductResolveError("Product PLU not found in IXRORIO database",
+                                                                          NewWooProductCode, product))
+                            ElseIf Not ixrorioProduct.ProductActive Then
+                                ErrorList.Add(New WooProductResolveError("Product in IXRORIO database is marked inactive",
+                                                                          NewWooProductCode, product, , ixrorioProduct))
+                            End If
+                            Dim smsProduct As DbSmsProduct = SmsProducts(NewWooProductCode).FirstOrDefault()
+                            If smsProduct Is Nothing Then
+                                ErrorList.Add(New WooProductResolveError("Product PLU not found in SMS database",
+                                                                          NewWooProductCode, product, , ixrorioProduct))
+                            ElseIf smsProduct.ProductInactive Then
+                                ErrorList.Add(New WooProductResolveError("Product in SMS database is marked inactive",
+                                                                          NewWooProductCode, product, , ixrorioProduct, smsProduct))
+                            End If
                         End If
 
                     ' Any source value not handled above stops the whole check.
