@@ -112,12 +112,6 @@ Partial Public Class clsWooCommerceDownload
                                                                           connSms, connIxrorio, sqlTransSms, sqlTransIxrorio)
 
                                         If smsOrder IsNot Nothing Then
-                                            ' Also runs in a dry run, but the value is then never
-                                            ' saved.
-                                            If newLastOrderID < wcOrder.ID Then
-                                                newLastOrderID = wcOrder.ID
-                                            End If
-
                                             ' Logged before commit, so dry runs log "Imported
                                             ' order" for changes that are then rolled back.
                                             Call LogInfo($"Imported order. WebOrderSiteName='{site.WebOrderSiteName}', WooCommerceOrderID={wcOrder.ID}, SmsOrderID={smsOrder.OrderID}")
@@ -128,6 +122,12 @@ Partial Public Class clsWooCommerceDownload
                                             Else
                                                 sqlTransIxrorio.Commit()
                                                 sqlTransSms.Commit()
+                                            End If
+
+                                            ' Also runs in a dry run, but the value is then never
+                                            ' saved.
+                                            If newLastOrderID < wcOrder.ID Then
+                                                newLastOrderID = wcOrder.ID
                                             End If
 
                                             ' The email is sent only after both commits, so a
