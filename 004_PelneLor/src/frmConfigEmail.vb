@@ -58,10 +58,10 @@ Public Class frmConfigEmail
     End Sub
 
     ''' <summary>
-    ''' The sender and password boxes are not hooked here, so editing them does not re-enable or
-    ''' disable Test and OK.
+    ''' The password box is not hooked here, so editing it does not re-enable or disable Test
+    ''' and OK.
     ''' </summary>
-    Private Sub Controls_Changed(sender As Object, e As EventArgs) Handles txtEmailServer.TextChanged, cmbEmailEncryption.SelectedIndexChanged, txtEmailUsername.TextChanged
+    Private Sub Controls_Changed(sender As Object, e As EventArgs) Handles txtEmailServer.TextChanged, cmbEmailEncryption.SelectedIndexChanged, txtEmailUsername.TextChanged, txtEmailSender.TextChanged
         ValidateForm()
         UpdateTokenInfoDisplay()
     End Sub
@@ -367,8 +367,8 @@ Public Class frmConfigEmail
         Catch exception As Exception
             MessageBox.Show(Me, $"There was an error performing this operation.{vbNewLine}{vbNewLine}{exception.GetType.Name}: {exception.Message}", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         Finally
-            ' txtEmailSender has no change handler, so setting it above does not revalidate. This
-            ' block does it, and it also runs after a failed authorization.
+            ' This block revalidates after the token changes, and it also runs after a failed
+            ' authorization.
             ValidateForm()
             UpdateTokenInfoDisplay()
             Me.Enabled = True
