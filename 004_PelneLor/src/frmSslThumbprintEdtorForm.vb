@@ -173,20 +173,26 @@ Public Class frmSslThumbprintEdtorForm
             butCancel.Enabled = False
 
             Dim wrWebRequest = DirectCast(WebRequest.Create("https://" & txtHost.Text), HttpWebRequest)
+            Dim exRequest As Exception = Nothing
             Try
                 ' Response errors are ignored on purpose. The TLS handshake has already stored the
                 ' certificate on the ServicePoint, even when the HTTP status fails.
                 Using response As HttpWebResponse = DirectCast(wrWebRequest.GetResponse(), HttpWebResponse)
                     response.Close()
                 End Using
+            Catch ex As WebException
+                exRequest = ex
+                If ex.Response IsNot Nothing Then ex.Response.Close()
             Catch ex As Exception
+                exRequest = ex
             End Try
 
             Dim _servicePoint = wrWebRequest.ServicePoint
 
-            ' This is Nothing if no handshake took place. The next line then throws, and the outer
-            ' handler reports the error.
+            ' This is Nothing if no handshake took place. The request's failure is then rethrown,
+            ' and the outer handler reports the error.
             Dim cCert As X509Certificate = _servicePoint.Certificate
+            If cCert Is Nothing AndAlso exRequest IsNot Nothing Then Throw exRequest
 
             ' This is the SHA-1 hash as 40 hex characters.
             m_blThumbprints(lbThumbprints.SelectedIndex).Thumbprint = cCert.GetCertHashString()
