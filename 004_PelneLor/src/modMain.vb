@@ -12,14 +12,21 @@ Module modMain
         Dim blnEditConfig As Boolean
         Dim blnManual As Boolean
 
-        ' A missing or unreadable settings file falls back to defaults, and the settings are saved
-        ' on every start either way.
+        Dim exSettingsLoad As Exception = Nothing
+
+        ' A missing or unreadable settings file falls back to defaults. The settings are saved on
+        ' start when they loaded or the file was missing, so an unreadable file is left as it is.
         Try
             Settings = clsSettings.LoadSettings
+        Catch ex As IO.FileNotFoundException
+            Settings = New clsSettings
         Catch ex As Exception
+            exSettingsLoad = ex
             Settings = New clsSettings
         End Try
-        Settings.SaveSettings()
+        If exSettingsLoad Is Nothing Then
+            Settings.SaveSettings()
+        End If
 
         ms_fllFileLog = New FileLogListener(Settings.LogLevel, clsSettings.LoggingPath, "Log")
         Log.AddListener(ms_fllFileLog)
@@ -32,6 +39,10 @@ Module modMain
 
         Log.LogInfo("PelneLor")
         Log.LogInfo("Version " & My.Application.Info.Version.ToString)
+
+        If exSettingsLoad IsNot Nothing Then
+            Log.LogInfo("Settings could not be loaded, using defaults without saving: " & exSettingsLoad.ToString)
+        End If
 
         ' Switches match case-insensitively, and only the first of /config or /manual found is
         ' used.
