@@ -265,11 +265,11 @@ Public Class ClientApi
 
     Public Overrides Function ReadJson(ByVal reader As JsonReader, ByVal objectType As Type, ByVal existingValue As Object,
      ByVal serializer As JsonSerializer) As Object
-      ' The text is parsed as a decimal integer, and the alpha byte is forced to FF, so a colour
-      ' read here is always fully opaque. For example, "255" gives ARGB FF0000FF. A value that is
-      ' not a string fails the DirectCast, and one that is not a decimal number fails
-      ' Integer.Parse.
-      Return Drawing.Color.FromArgb(Integer.Parse(DirectCast(reader.Value, String)) Or &HFF000000)
+      ' The text is parsed as a hexadecimal RRGGBB integer, and the alpha byte is forced to FF, so
+      ' a colour read here is always fully opaque. For example, "0000FF" gives ARGB FF0000FF. A
+      ' value that is not a string fails the DirectCast, and one that is not a hexadecimal number
+      ' fails Integer.Parse.
+      Return Drawing.Color.FromArgb(Integer.Parse(DirectCast(reader.Value, String), Globalization.NumberStyles.HexNumber) Or &HFF000000)
     End Function
 
     Public Overrides Sub WriteJson(ByVal writer As JsonWriter, ByVal value As Object, ByVal serializer As JsonSerializer)
