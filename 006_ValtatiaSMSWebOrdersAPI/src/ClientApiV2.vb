@@ -284,9 +284,13 @@ Public Class ClientApiV2
 				End Try
 			End If
 			' This is reached either when the flag was already false or when the ping just
-			' failed. Open re-authenticates with the stored credentials.
+			' failed. Open re-authenticates with the stored credentials, and LogIn restores
+			' the session for the stored supplier.
 			If Not m_blnOpen Then
-				Open()
+				Await OpenAsync()
+				If m_csSupplier IsNot Nothing Then
+					Await LogInAsync(m_csSupplier)
+				End If
 			End If
 		End If
 	End Function
@@ -306,6 +310,9 @@ Public Class ClientApiV2
 			End If
 			If Not m_blnOpen Then
 				Open()
+				If m_csSupplier IsNot Nothing Then
+					LogIn(m_csSupplier)
+				End If
 			End If
 		End If
 	End Sub
