@@ -120,6 +120,7 @@ Partial Public Class SupplierApiV3
             note.IsNew = False
             note.IsDirty = False
             sdsNotes.Add(note)
+            intProgress += 1
         Next
 
         ' Math.Max keeps the reported total from falling below the progress value.
