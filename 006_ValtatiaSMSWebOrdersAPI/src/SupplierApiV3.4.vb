@@ -83,7 +83,7 @@ Partial Public Class SupplierApiV3
                     ReportProgress("Deleting companies", intCounter, lstForDelete.Count)
                 End If
             Next
-            If lstChunk.Count >= 0 Then
+            If lstChunk.Count > 0 Then
                 Await CompanyDeleteListAsync(lstChunk)
                 intCounter += lstChunk.Count
                 lstChunk.Clear()
@@ -112,7 +112,7 @@ Partial Public Class SupplierApiV3
                     ReportProgress("Uploading companies", intCounter, lstForUpload.Count)
                 End If
             Next
-            If lstUploadChunk.Count >= 0 Then
+            If lstUploadChunk.Count > 0 Then
                 Await CompanyUploadListAsync(lstUploadChunk)
                 intCounter += lstUploadChunk.Count
                 lstUploadChunk.Clear()
