@@ -140,10 +140,15 @@ Public Class Email
             mmMessage.Attachments.Add(mlAttachment)
         Next
 
-        stpClient.Send(mmMessage)
-        For Each itmI In lstMemStreams
-            itmI.Dispose()
-        Next
+        Try
+            stpClient.Send(mmMessage)
+        Finally
+            mmMessage.Dispose()
+            stpClient.Dispose()
+            For Each itmI In lstMemStreams
+                itmI.Dispose()
+            Next
+        End Try
 
     End Sub
 
