@@ -68,6 +68,14 @@ Public Class UpgraderTests
         Assert.Contains("SELECT CAST([OrderID] AS [BIGINT]), CAST([Code] AS [NVARCHAR](20)) FROM [Orders]", strBatch)
 
         Assert.Throws(Of Exception)(Sub() Schema.GenerateUpgradeScripts(dCurrent, Db(Orders("<Column name=""Code"" type=""int"" />").Replace(ORDERS_ID, strRequiredId))))
+
+        ' A rebuilt table's own foreign key is dropped once and added back after the rebuild.
+        Dim strKey = "<ForeignKeys><ForeignKey name=""FK_Orders_Orders"" referencedTable=""Orders"" onUpdate=""NoAction"" onDelete=""NoAction""><Reference column=""ParentID"" referencedColumn=""OrderID"" /></ForeignKey></ForeignKeys>"
+        Dim lstScripts = Schema.GenerateUpgradeScripts(Db(Orders("<Column name=""ParentID"" type=""int"" />", strKey)),
+                                                       Db(Orders("<Column name=""ParentID"" type=""int"" />", strKey).Replace(ORDERS_ID, strRequiredId)))
+        Assert.Equal("ALTER TABLE [Orders] DROP CONSTRAINT [FK_Orders_Orders];", lstScripts(0))
+        Assert.Equal("ALTER TABLE [Orders] ADD CONSTRAINT [FK_Orders_Orders] FOREIGN KEY ([ParentID]) REFERENCES [Orders] ([OrderID]) ON UPDATE NO ACTION ON DELETE NO ACTION;", lstScripts.Last)
+        Assert.Equal(3, lstScripts.Count)
     End Sub
 
     <Fact>
