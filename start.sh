@@ -5,7 +5,7 @@
 # Run `bash .ci/run` once first: it installs the packages and builds everything.
 set -u
 cd "$(dirname "$0")"
-bin=004_PelneLor/src/bin/Debug/net48
+bin=PelneLor/bin/Debug/net48
 mkdir -p run
 
 service postgresql start >/dev/null

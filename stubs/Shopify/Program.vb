@@ -1,5 +1,5 @@
 ' Stand-in for a Shopify store's Admin REST API (version 2023-10) as the Shopify client library
-' (part 002) calls it: products (paged by Link header and page_info), variants, orders (since_id,
+' (Valtatia.Shopify) calls it: products (paged by Link header and page_info), variants, orders (since_id,
 ' ids, fields), order update (tags), order close, transactions (capture), fulfillment orders,
 ' fulfillments, and the client-credentials token. Data is held in memory as JSON objects.
 ' POST /seed {"products":[...],"orders":[...]} adds data (an order may carry "transactions" and

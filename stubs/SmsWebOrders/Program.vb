@@ -1,4 +1,4 @@
-' Stand-in for the remote web-orders API server that the web-orders client library (part 006) talks to:
+' Stand-in for the remote web-orders API server that the web-orders client library (Valtatia.SMSWebOrders.API) talks to:
 ' the V1 RPC paths (supplier/... and client/...), the V2/V3 REST supplier paths and the v2 client
 ' auth. It keeps the data in memory in one store keyed by entity and ID.
 ' Usage: mono SmsWebOrders.exe [port=5080] [apiKey=demo-key] [apiPassword=demo-pass]

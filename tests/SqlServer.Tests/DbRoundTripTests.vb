@@ -1,7 +1,7 @@
 Imports System.Data.SqlClient
 Imports Xunit
 
-' Runs the 004 Db class DbSmsUnitOfMeasure through System.Data.SqlClient against the SQL Server
+' Runs the PelneLor Db class DbSmsUnitOfMeasure through System.Data.SqlClient against the SQL Server
 ' stand-in (stubs/SqlServer), which must be listening on 127.0.0.1:SQLSERVER_STANDIN_PORT (default 1433).
 Public Class DbRoundTripTests
     Private Shared ReadOnly ConnectionString As String =
