@@ -3,7 +3,7 @@ Imports Valtatia.SMSOrders.Data
 Imports Valtatia.WooCommerce
 
 ''' <summary>
-''' The order import itself, and the members this class takes from clsWooCommerceDownload.5
+''' The order import itself, and the members this class takes from clsWooCommerceDownload.TestOrder.vb
 ''' (GetSiteAsync, RecordOrderDownloadedAsync, TaskProcAsync, TestOrderDownloadAsync).
 ''' </summary>
 Partial Public Class TaskWooCommerceDownload
