@@ -77,11 +77,11 @@ Partial Public Class TaskWooCommerceProducts
 
 		'Get remote Media Library images and index by media ID
 		LogDebug("Retrieving remote product image information")
-		Dim dicDownloadedImagesByMediaID = (Await wcaApi.ListImagesAsync()).ToDictionary(Of Integer)("MediaID")
-
+		' The caller's dictionary is filled in place, as a ByVal parameter cannot be replaced for
+		' it. As with ToDictionary, a repeated media ID keeps the last image.
 		dicRemoteWooProductImagesByMediaID.Clear()
-		For Each kvpImage In dicDownloadedImagesByMediaID
-			dicRemoteWooProductImagesByMediaID.Add(kvpImage.Key, kvpImage.Value)
+		For Each wpiImage In Await wcaApi.ListImagesAsync()
+			dicRemoteWooProductImagesByMediaID(wpiImage.MediaID) = wpiImage
 		Next
 
 		'Execute remaining tasks
