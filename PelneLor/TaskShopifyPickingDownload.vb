@@ -35,6 +35,7 @@ Public Class TaskShopifyPickingDownload
             supplier.ApiPassword)
         Dim shopifyOrders As List(Of ShopifyOrder)
         Dim nextOrderID As Long
+        Dim blnOrderFailed As Boolean
         Dim dicIxrorioProduct As New Dictionary(Of String, DbIxrorioProduct)
         Dim tags As New List(Of String)
 
@@ -87,10 +88,11 @@ Public Class TaskShopifyPickingDownload
 
                         Else
                             Try
-                                If Not supplier.DownloadedOrderTagEnable Then
+                                If Not supplier.DownloadedOrderTagEnable AndAlso Not blnOrderFailed Then
                                     ' The high-water mark moves before the shipping check and the
-                                    ' import. An order skipped for its shipping method, or one
-                                    ' that fails, is not fetched again in this mode.
+                                    ' import. An order skipped for its shipping method is not
+                                    ' fetched again in this mode. After a failed order the mark
+                                    ' stays below it, so the next run fetches it again.
                                     If nextOrderID < shopifyOrder.ID Then
                                         nextOrderID = shopifyOrder.ID
                                     End If
@@ -126,6 +128,8 @@ Public Class TaskShopifyPickingDownload
 
                             Catch exError As Exception
                                 LogError(exError, "Shopify order failed to download. ShopifyOrderID=" & shopifyOrder.ID)
+                                If Not blnOrderFailed Then nextOrderID = shopifyOrder.ID - 1
+                                blnOrderFailed = True
                             End Try
                         End If
                     Next shopifyOrder
