@@ -336,9 +336,9 @@ Partial Public Class TaskWooCommerceDownload
                             ' Item type
                             Dim itemType As String = If(Not String.IsNullOrEmpty(supplier.ItemTypeOverride), supplier.ItemTypeOverride, CStr(ordProductReader("ProductTypeOrder")))
 
-                            ' Freight is only added when its PLU is not already a line in this
-                            ' order. It carries line ID -1, quantity 1 and the whole shipping
-                            ' amount as its unit price.
+                            ' Freight is added as its own line when its PLU is not already a
+                            ' line in this order. It carries line ID -1, quantity 1 and the whole
+                            ' shipping amount as its unit price.
                             If Not result.ContainsKey(ordProductReader("ProductPLUCode")) Then
                                 ' add the unique freight item
                                 result.Add(ordProductReader("ProductPLUCode"), New OrderLineItem(-1,
@@ -352,10 +352,16 @@ Partial Public Class TaskWooCommerceDownload
                                                                                                  0,
                                                                                                  "Freight, do not pick",
                                                                                                  OrderLineItemTypeEnum.Freight))
+                            Else
+                                ' The shipping amount is summed into the line that already holds
+                                ' the freight PLU, whose quantity stays.
+                                Dim freightLine = result(ordProductReader("ProductPLUCode"))
+                                freightLine.UnitPriceEx += unitPriceEx / freightLine.Quantity
+                                freightLine.UnitPriceInc += unitPriceInc / freightLine.Quantity
                             End If
 
-                            ' Set even when the PLU was already present and nothing was added,
-                            ' which still skips the PLU lookup below.
+                            ' Set also when the PLU was already present and the shipping was
+                            ' summed into it, which still skips the PLU lookup below.
                             freightProductSuccess = True
                         Else
                             ' The PLU lookup below still runs, but the method returns Nothing
@@ -420,6 +426,12 @@ Partial Public Class TaskWooCommerceDownload
                                                                                                  0,
                                                                                                  "Freight, do not pick",
                                                                                                  OrderLineItemTypeEnum.Freight))
+                            Else
+                                ' The shipping amount is summed into the line that already holds
+                                ' the freight PLU, whose quantity stays.
+                                Dim freightLine = result(ordProductReader("ProductPLUCode"))
+                                freightLine.UnitPriceEx += unitPriceEx / freightLine.Quantity
+                                freightLine.UnitPriceInc += unitPriceInc / freightLine.Quantity
                             End If
 
                         Else

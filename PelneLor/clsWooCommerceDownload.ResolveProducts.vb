@@ -221,11 +221,15 @@ Partial Public Class clsWooCommerceDownload
                             '' To keep things simple we will first see if the order already contains a line item for this product plu and if so, sum them else add a new line item
                             '' HACK! This list needs to be sorted by line item type, otherwise product quantity will be wrong
                             If Not orderItems.ContainsKey(CStr(rdr("ProductPLUCode"))) Then
-                                ' If a product line already holds this PLU, the freight line is
-                                ' not added and the shipping amount is dropped from the order.
                                 orderItems.Add(rdr("ProductPLUCode"), New OrderLineItem(rdr("ProductPLUCode"), prodTypeOrder,
                                             bSupplierPriceIncludesTax, prodUnitPriceEx, prodUnitPriceInc, Decimal.One,
                                             False, Decimal.Zero, "Freight, do not pick", OrderLineItemTypeEnum.Freight))
+                            Else
+                                ' If a product line already holds this PLU, the shipping amount
+                                ' is summed into it and its quantity stays.
+                                Dim oliFreight = orderItems(rdr("ProductPLUCode"))
+                                oliFreight.UnitPriceEx += prodUnitPriceEx / oliFreight.Quantity
+                                oliFreight.UnitPriceInc += prodUnitPriceInc / oliFreight.Quantity
                             End If
                             ' Set only when the lookup by ID finds the product, which is what
                             ' suppresses the PLU fallback.
@@ -286,6 +290,10 @@ Partial Public Class clsWooCommerceDownload
                                 orderItems.Add(rdr("ProductPLUCode"), New OrderLineItem(rdr("ProductPLUCode"), prodTypeOrder,
                                             bSupplierPriceIncludesTax, prodUnitPriceEx, prodUnitPriceInc, Decimal.One,
                                             False, Decimal.Zero, "Freight, do not pick", OrderLineItemTypeEnum.Freight))
+                            Else
+                                Dim oliFreight = orderItems(rdr("ProductPLUCode"))
+                                oliFreight.UnitPriceEx += prodUnitPriceEx / oliFreight.Quantity
+                                oliFreight.UnitPriceInc += prodUnitPriceInc / oliFreight.Quantity
                             End If
 
                         Else

@@ -65,8 +65,8 @@ Public Class WooOrdersTests
         Return joOrder("meta_data")?.FirstOrDefault(Function(m) CStr(m("key")) = strKey)?("value")?.ToString()
     End Function
 
-    Private Sub SeedOrder(intID As Integer, strLineItems As String)
-        m_wsStore.Seed("{""orders"":[{""id"":" & intID & ",""number"":""" & intID & """,""status"":""on-hold"",""date_created_gmt"":""2026-01-02T03:04:05"",""total"":""22.00"",""shipping_total"":""0.00"",""shipping_tax"":""0.00""," &
+    Private Sub SeedOrder(intID As Integer, strLineItems As String, Optional strShipping As String = "0.00")
+        m_wsStore.Seed("{""orders"":[{""id"":" & intID & ",""number"":""" & intID & """,""status"":""on-hold"",""date_created_gmt"":""2026-01-02T03:04:05"",""total"":""22.00"",""shipping_total"":""" & strShipping & """,""shipping_tax"":""0.00""," &
                        """billing"":{""first_name"":""Ann"",""last_name"":""Lee"",""email"":""ann@example.test"",""phone"":""0400""}," &
                        """shipping"":{""first_name"":""Ann"",""last_name"":""Lee"",""address_1"":""1 Hay St"",""city"":""Perth"",""state"":""WA"",""postcode"":""6000"",""country"":""AU""}," &
                        """line_items"":[" & strLineItems & "]}]}")
@@ -89,6 +89,16 @@ Public Class WooOrdersTests
         Assert.Contains("To: ops@example.test", strMail)
         Assert.Contains("WooCommerce order 501 imported from Shop", strMail)
         Assert.Contains("Apples 1kg bag", strMail)
+    End Function
+
+    <Fact>
+    Public Async Function ShippingIsSummedIntoALineOfTheFreightProduct() As Task
+        SeedOrder(504, "{""id"":1,""product_id"":100,""sku"":""A100"",""quantity"":2,""total"":""20.00"",""total_tax"":""2.00""}", "5.00")
+        m_wcsSupplier.SMSFreightProductID = 1
+
+        Await New TaskWooCommerceDownload().DoTaskAsync(m_wcsSupplier)
+
+        Assert.Equal({2D, 12.5D}, Rows(m_scSms, "SELECT CAST([ItemQuantity] AS MONEY), [ItemUnitPrice] FROM [OrdersDetails]").Single().Select(Function(o) CDec(o)))
     End Function
 
     <Fact>
