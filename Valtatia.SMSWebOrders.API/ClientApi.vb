@@ -667,9 +667,12 @@ Public Class ClientApi
 
       ' Reopen if required.
       If Not m_blnOpen Then
-        ' Open refreshes only the supplier list. It does not restore the session key or the open
-        ' flag.
+        ' Open refreshes only the supplier list. A supplier that was logged in to is logged in to
+        ' again, which restores the session key and the open flag.
         Open()
+        If m_sdSupplierDetails IsNot Nothing Then
+          LogIn(m_sdSupplierDetails)
+        End If
       End If
 
     End If
@@ -708,6 +711,9 @@ Public Class ClientApi
         ' This call is the blocking Open, so the reopen step runs synchronously even on this
         ' asynchronous path.
         Open()
+        If m_sdSupplierDetails IsNot Nothing Then
+          Await LogInAsync(m_sdSupplierDetails)
+        End If
       End If
 
     End If
