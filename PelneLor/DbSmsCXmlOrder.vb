@@ -140,9 +140,9 @@ Public Class DbSmsCXmlOrder
 
         m_gCXmlOrderID = drReader(0)
         m_gCXmlSourceID = drReader(1)
-        m_strCXmlSourceOrderPayload = drReader(2)
-        m_strCXmlOrderAggregatorOrderID = drReader(3)
-        m_strCXmlOrderIdentifierJson = drReader(4)
+        m_strCXmlSourceOrderPayload = If(drReader.IsDBNull(2), Nothing, drReader(2))
+        m_strCXmlOrderAggregatorOrderID = If(drReader.IsDBNull(3), Nothing, drReader(3))
+        m_strCXmlOrderIdentifierJson = If(drReader.IsDBNull(4), Nothing, drReader(4))
         m_intOrderID = drReader(5)
     End Sub
 
@@ -158,13 +158,13 @@ Public Class DbSmsCXmlOrder
             m_gCXmlSourceID = drReader(oOrdinals.FieldCXmlSourceID)
         End If
         If oOrdinals.FieldCXmlSourceOrderPayload > -1 Then
-            m_strCXmlSourceOrderPayload = drReader(oOrdinals.FieldCXmlSourceOrderPayload)
+            m_strCXmlSourceOrderPayload = If(drReader.IsDBNull(oOrdinals.FieldCXmlSourceOrderPayload), Nothing, drReader(oOrdinals.FieldCXmlSourceOrderPayload))
         End If
         If oOrdinals.FieldCXmlOrderAggregatorOrderID > -1 Then
-            m_strCXmlOrderAggregatorOrderID = drReader(oOrdinals.FieldCXmlOrderAggregatorOrderID)
+            m_strCXmlOrderAggregatorOrderID = If(drReader.IsDBNull(oOrdinals.FieldCXmlOrderAggregatorOrderID), Nothing, drReader(oOrdinals.FieldCXmlOrderAggregatorOrderID))
         End If
         If oOrdinals.FieldCXmlOrderIdentifierJson > -1 Then
-            m_strCXmlOrderIdentifierJson = drReader(oOrdinals.FieldCXmlOrderIdentifierJson)
+            m_strCXmlOrderIdentifierJson = If(drReader.IsDBNull(oOrdinals.FieldCXmlOrderIdentifierJson), Nothing, drReader(oOrdinals.FieldCXmlOrderIdentifierJson))
         End If
         If oOrdinals.FieldOrderID > -1 Then
             m_intOrderID = drReader(oOrdinals.FieldOrderID)
@@ -186,9 +186,9 @@ Public Class DbSmsCXmlOrder
 
         scCommand.Parameters(0).Value = m_gCXmlOrderID
         scCommand.Parameters(1).Value = m_gCXmlSourceID
-        scCommand.Parameters(2).Value = m_strCXmlSourceOrderPayload
-        scCommand.Parameters(3).Value = m_strCXmlOrderAggregatorOrderID
-        scCommand.Parameters(4).Value = m_strCXmlOrderIdentifierJson
+        scCommand.Parameters(2).Value = If(m_strCXmlSourceOrderPayload Is Nothing, DBNull.Value, CType(m_strCXmlSourceOrderPayload, Object))
+        scCommand.Parameters(3).Value = If(m_strCXmlOrderAggregatorOrderID Is Nothing, DBNull.Value, CType(m_strCXmlOrderAggregatorOrderID, Object))
+        scCommand.Parameters(4).Value = If(m_strCXmlOrderIdentifierJson Is Nothing, DBNull.Value, CType(m_strCXmlOrderIdentifierJson, Object))
         scCommand.Parameters(5).Value = m_intOrderID
     End Sub
 
@@ -196,9 +196,9 @@ Public Class DbSmsCXmlOrder
 
         scCommand.Parameters(0).Value = m_gCXmlOrderID
         scCommand.Parameters(1).Value = m_gCXmlSourceID
-        scCommand.Parameters(2).Value = m_strCXmlSourceOrderPayload
-        scCommand.Parameters(3).Value = m_strCXmlOrderAggregatorOrderID
-        scCommand.Parameters(4).Value = m_strCXmlOrderIdentifierJson
+        scCommand.Parameters(2).Value = If(m_strCXmlSourceOrderPayload Is Nothing, DBNull.Value, CType(m_strCXmlSourceOrderPayload, Object))
+        scCommand.Parameters(3).Value = If(m_strCXmlOrderAggregatorOrderID Is Nothing, DBNull.Value, CType(m_strCXmlOrderAggregatorOrderID, Object))
+        scCommand.Parameters(4).Value = If(m_strCXmlOrderIdentifierJson Is Nothing, DBNull.Value, CType(m_strCXmlOrderIdentifierJson, Object))
         scCommand.Parameters(5).Value = m_intOrderID
     End Sub
 

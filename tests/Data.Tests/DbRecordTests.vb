@@ -79,6 +79,17 @@ Public Class DbRecordTests
     End Sub
 
     <Fact>
+    Public Sub UnsetText_CXmlOrder()
+        Using sc = Open()
+            Dim coOrder As New Valtatia.SMSOrders.Data.DbSmsCXmlOrder With {.OrderID = 5}
+            coOrder.Save(sc)
+            Dim coLoaded = Valtatia.SMSOrders.Data.DbSmsCXmlOrder.LoadByID(coOrder.CXmlOrderID, sc)
+            Assert.Equal(5, coLoaded.OrderID)
+            Assert.Null(coLoaded.CXmlSourceOrderPayload)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub CompositeKey_SpecialProduct()
         Using sc = Open()
             RoundTrip(Function(i) New DbSmsSpecialProduct With {.SpecialID = 7, .ProductID = i, .SpecialPrice = i},
