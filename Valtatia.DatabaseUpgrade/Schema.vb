@@ -81,7 +81,8 @@ Public MustInherit Class Schema
 			doc.Save(ms)
 			bytes = ms.ToArray
 		End Using
-		Return System.Text.Encoding.UTF8.GetString(bytes)
+		' The byte order mark that the save writes is left out of the string.
+		Return System.Text.Encoding.UTF8.GetString(bytes).TrimStart(ChrW(&HFEFF))
 	End Function
 
 	''' <summary>
@@ -365,10 +366,12 @@ Public MustInherit Class Schema
 	''' <summary>
 	''' The column list follows tToApply in its order. Columns found only in tExisting are not
 	''' carried over. Keys and indexes come only from tToApply, so those held only by tExisting are dropped.
+	''' The primary key constraint name is kept from tExisting when tToApply names none.
 	''' </summary>
 	Private Shared Function CombineTables(ByVal tExisting As Table, ByVal tToApply As Table) As Table
 		Dim tBase As New Table
 		tBase.TableName = tExisting.TableName
+		tBase.PrimaryKeyConstraint = If(tToApply.PrimaryKeyConstraint, tExisting.PrimaryKeyConstraint)
 		' Get the columns for matching definitions
 		For Each cValueNew As Column In tToApply.Columns
 			Dim add As Boolean = False

@@ -143,6 +143,7 @@ FROM [Orders] WHERE [Total] &gt; 0</Sql>
 
         Assert.Equal(CascadeAction.Cascade, dDatabase.Tables(0).ForeignKeys(0).DeleteAction)
         Assert.Equal(xdOriginal.OuterXml, Schema.SaveSchemaXmlDocument(dDatabase).OuterXml)
+        Assert.Equal(xdOriginal.OuterXml, Schema.SaveSchemaXmlDocument(Schema.LoadSchemaFromString(Schema.SaveSchemaXmlString(dDatabase))).OuterXml)
     End Sub
 
 End Class
