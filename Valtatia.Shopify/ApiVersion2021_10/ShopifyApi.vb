@@ -144,9 +144,15 @@ Public Class ShopifyApi
     ''' </summary>
     ''' <returns>List of ShopifyProduct objects</returns>
     Public Function DownloadProducts() As List(Of ShopifyProduct)
-        ' One request with no since_id paging, so the result holds only the products returned in
-        ' that single response.
-        Return m_rRequestor.ProcessGet(Of DownloadProductsModel)("products.json").Products
+        Dim lstProducts As New List(Of ShopifyProduct)
+        Dim strGetEndpoint As String = "products.json"
+        ' Pages follow the next link that the store returns, until there is none.
+        Do
+            Dim rResult = m_rRequestor.ProcessGetNav(Of DownloadProductsModel)(strGetEndpoint)
+            lstProducts.AddRange(rResult.Value.Products)
+            strGetEndpoint = rResult.NextEndpoint
+        Loop While Not String.IsNullOrEmpty(strGetEndpoint)
+        Return lstProducts
     End Function
 
     ''' <summary>
@@ -449,8 +455,14 @@ Public Class ShopifyApi
     Public Async Function DownloadProductsAsync() As Threading.Tasks.Task(Of List(Of ShopifyProduct))
         ' The async methods send the same requests as their synchronous counterparts and unwrap
         ' the same envelope models.
-        Dim tplsRet = Await m_rRequestor.ProcessGetAsync(Of DownloadProductsModel)("products.json")
-        Return tplsRet.Products
+        Dim lstProducts As New List(Of ShopifyProduct)
+        Dim strGetEndpoint As String = "products.json"
+        Do
+            Dim rResult = Await m_rRequestor.ProcessGetNavAsync(Of DownloadProductsModel)(strGetEndpoint)
+            lstProducts.AddRange(rResult.Value.Products)
+            strGetEndpoint = rResult.NextEndpoint
+        Loop While Not String.IsNullOrEmpty(strGetEndpoint)
+        Return lstProducts
     End Function
     '*** End of DownloadProducts
     '*** DownloadProductVariant
