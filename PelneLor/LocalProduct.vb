@@ -1150,16 +1150,20 @@ Partial Public Class LocalProduct
     End Function
 
     ''' <summary>
-    ''' Writes one child element per public instance property, named after the property. A Nothing
-    ''' value gives an empty element. GetProperties does not promise any particular order, so
-    ''' element order is not guaranteed.
+    ''' Writes one child element per public instance property that takes no index, named after
+    ''' the property. A Nothing value gives an empty element. GetProperties does not promise any
+    ''' particular order, so element order is not guaranteed.
     ''' </summary>
     Private Shared Function DataToXml(ByVal objModel As Object, ByVal strName As String) As XElement
 
         Dim xmlReservationData As XElement = New XElement(strName)
 
         For Each piProperty As Reflection.PropertyInfo In objModel.GetType.GetProperties(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public)
-            xmlReservationData.Add(New XElement(piProperty.Name, piProperty.GetValue(objModel)))
+            ' Indexed properties are skipped because GetValue without index arguments throws for
+            ' them.
+            If piProperty.GetIndexParameters().Length = 0 Then
+                xmlReservationData.Add(New XElement(piProperty.Name, piProperty.GetValue(objModel)))
+            End If
         Next
 
         Return xmlReservationData
@@ -1223,7 +1227,7 @@ Partial Public Class LocalProduct
                 End If
 
             Catch ex As Exception
-                Stop
+                ' The hash is recomputed below.
             End Try
 
             If MD5Data Is Nothing Then
@@ -1255,7 +1259,7 @@ Partial Public Class LocalProduct
                     End Using
 
                 Catch ex As Exception
-                    Stop
+                    ' The hash is returned without its cache.
                 End Try
             End If
 
