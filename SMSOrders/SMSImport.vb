@@ -113,7 +113,7 @@ Public Class SMSImport
 
             ' --- Upload order using service. ---
 
-            Dim sscClient As New Receiver_General.ReceiveSoapClient(New BasicHttpBinding(), New EndpointAddress(strUrl))
+            Dim sscClient As New Receiver_General.ReceiveSoapClient(New BasicHttpBinding(If(strUrl.StartsWith("https:", StringComparison.OrdinalIgnoreCase), BasicHttpSecurityMode.Transport, BasicHttpSecurityMode.None)), New EndpointAddress(strUrl))
             Dim uroResult As Receiver_General.UploadResult
 
             ' The challenge and the upload go through the same opened client. The nonce returned
@@ -512,7 +512,7 @@ Public Class SMSImport
 
             ' --- Upload order using service. ---
 
-            Dim sscClient As New AldaVel.ElriRexClient(New BasicHttpBinding(), New EndpointAddress(strUrl))
+            Dim sscClient As New AldaVel.ElriRexClient(New BasicHttpBinding(If(strUrl.StartsWith("https:", StringComparison.OrdinalIgnoreCase), BasicHttpSecurityMode.Transport, BasicHttpSecurityMode.None)), New EndpointAddress(strUrl))
             Dim uroResult As AldaVel.UploadResult
 
             sscClient.Open()
